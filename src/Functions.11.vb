@@ -250,16 +250,6 @@ Partial Public Class Functions
 	End Function
 #End Region
 
-	Public Enum redirectEntity
-		Activity = 1
-		Expense
-		Estimate
-		Task
-		Meeting
-		Time
-		PurchaseOrder
-		ProjectRequest
-	End Enum
 
 	Public Function getReportApiLimit(ByVal colsCount As Long) As Long
 		If colsCount < 10 Then
