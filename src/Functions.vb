@@ -18,6 +18,11 @@ Partial Public Class Functions
     Public MarkupMode As Short
     Private u As GALTEVIO.Framework.Utilities
 
+    Public Sub New()
+        d = New DAL
+        u = New Utilities
+    End Sub
+
 #Region "SSO Authentication"
 
     ''' <summary>
