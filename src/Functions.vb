@@ -72,6 +72,38 @@ Partial Public Class Functions
         Return url.Substring(0, url.IndexOf("."))
     End Function
 
+    ''' <summary>
+    ''' Checks a sign-in against the user's row: ErrorCode 0 and the UserKey when the user is active
+    ''' and the password is the one SavePassword stored. A password that no longer meets the
+    ''' company's rules gives ErrorCode 12 with the rules in PasswordRequirements.
+    ''' </summary>
+    Public Function validateLogin(ByVal userID As String, ByVal password As String, ByVal version As String, ByVal ssoURL As String) As com.TheSilentGroup.Fluorine.ASObject
+        Dim result As New com.TheSilentGroup.Fluorine.ASObject
+        result("ErrorCode") = 0
+        result("ErrorString") = ""
+        result("UserKey") = 0
+        result("PasswordRequirements") = ""
+
+        d.RemoveParameters(False)
+        d.AddParameter("@UserID", userID)
+        Dim drUser As DataRow = d.ExecuteDataRow("sptUserGetByID")
+        Dim requirements As String = ""
+        If drUser Is Nothing OrElse password.Length = 0 OrElse u.Decrypt(u.OverrideNull(drUser("Password")), True, False) <> password Then
+            result("ErrorCode") = 3
+            result("ErrorString") = "Invalid login information - 001"
+        ElseIf Not u.DBBool(drUser("Active")) Then
+            result("ErrorCode") = 4
+            result("ErrorString") = "This user is not active"
+        ElseIf ValidatePasswordFormat(password, userID, drUser("UserKey"), requirements) < 0 Then
+            result("ErrorCode") = 12
+            result("ErrorString") = "Your password no longer meets the password requirements"
+            result("PasswordRequirements") = requirements
+        Else
+            result("UserKey") = drUser("UserKey")
+        End If
+        Return result
+    End Function
+
 #End Region
 #Region "Chargeback"
     ''' <summary>

@@ -65,16 +65,16 @@ Namespace Chilkat
                 msg.Bcc.Add(a)
             Next
             msg.Headers.Add(email.Headers)
-            msg.Subject = ApplyPatterns(email, email.Subject)
-            If email.PlainTextAlternative IsNot Nothing Then msg.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(ApplyPatterns(email, email.PlainTextAlternative), Nothing, "text/plain"))
-            msg.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(ApplyPatterns(email, email.Body), Nothing, If(email.HasHtmlBody, "text/html", "text/plain")))
-            ' A message-level content-transfer-encoding is the encoding of the bodies, not a header of the outer part.
-            If LCase(msg.Headers("content-transfer-encoding")) = "base64" Then
-                For Each v As AlternateView In msg.AlternateViews
-                    v.TransferEncoding = Net.Mime.TransferEncoding.Base64
-                Next
-            End If
+            ' content-transfer-encoding belongs to the body parts, not the outer part; SmtpClient chooses it (Mail issue).
             msg.Headers.Remove("content-transfer-encoding")
+            msg.Subject = ApplyPatterns(email, email.Subject)
+            If email.HasHtmlBody AndAlso email.PlainTextAlternative IsNot Nothing Then
+                msg.Body = ApplyPatterns(email, email.PlainTextAlternative)
+                msg.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(ApplyPatterns(email, email.Body), Nothing, "text/html"))
+            Else
+                msg.Body = ApplyPatterns(email, email.Body)
+                msg.IsBodyHtml = email.HasHtmlBody
+            End If
             For Each f As KeyValuePair(Of String, Byte()) In email.Attachments
                 msg.Attachments.Add(New Attachment(New IO.MemoryStream(f.Value), f.Key, Web.MimeMapping.GetMimeMapping(f.Key)))
             Next

@@ -1,0 +1,35 @@
+#!/usr/bin/env bash
+# Builds the library into web/bin, starts MariaDB with db/ loaded, and serves web/ through
+# mono-fastcgi-server4 behind nginx on http://127.0.0.1:8080/ (the remoting gateway is /gateway.aspx).
+set -euo pipefail
+cd "$(dirname "$0")"
+root=$PWD
+export MONO_IOMAP=all
+dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
+bash db/start-mariadb.sh
+mkdir -p .data/web
+pkill -f fastcgi-mono-server4 || true
+nohup fastcgi-mono-server4 /applications=/:"$root/web" /socket=tcp:127.0.0.1:9000 /loglevels=Error > .data/web/fastcgi.log 2>&1 &
+cat > .data/web/nginx.conf <<CONF
+daemon on;
+pid $root/.data/web/nginx.pid;
+error_log $root/.data/web/nginx-error.log;
+events {}
+http {
+  access_log off;
+  client_body_temp_path $root/.data/web;
+  server {
+    listen 127.0.0.1:8080;
+    location / {
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME $root/web\$fastcgi_script_name;
+      fastcgi_pass 127.0.0.1:9000;
+    }
+  }
+}
+CONF
+[ -f .data/web/nginx.pid ] && kill "$(cat .data/web/nginx.pid)" 2>/dev/null || true
+sleep 0.5
+nginx -c "$root/.data/web/nginx.conf"
+echo "serving http://127.0.0.1:8080/gateway.aspx"
