@@ -16,7 +16,7 @@ SERVER_OPTS=(--no-defaults --datadir="$DATA/db" --lower-case-table-names=1
     --character-set-server=utf8mb4 --collation-server=utf8mb4_general_ci
     --sql-mode=STRICT_TRANS_TABLES,ERROR_FOR_DIVISION_BY_ZERO,NO_ENGINE_SUBSTITUTION,NO_BACKSLASH_ESCAPES)
 [ "$(id -u)" = 0 ] && SERVER_OPTS+=(--user=root)
-ROOT_SQL=(mariadb --no-defaults --socket="$SOCK" -uroot)
+ROOT_SQL=(mariadb --no-defaults --default-character-set=utf8mb4 --socket="$SOCK" -uroot)
 
 alive() { mariadb-admin --no-defaults --socket="$SOCK" -uroot ping >/dev/null 2>&1; }
 

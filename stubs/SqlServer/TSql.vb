@@ -10,7 +10,7 @@ Namespace SqlServer
 
         ''' <summary>
         ''' Turns T-SQL text into MariaDB text. Covers the constructs the code's text uses: (nolock) hints, two-argument
-        ''' ISNULL, + between strings, TOP n, #temp tables, the sysobjects drop test, "SELECT name = value" aliases, DELETE
+        ''' ISNULL, + between strings, TOP n, #temp tables and their smalldatetime columns, the sysobjects drop test, "SELECT name = value" aliases, DELETE
         ''' without FROM, a number glued to a keyword, qualified ORDER BY columns after UNION and dates pasted as text.
         ''' GETDATE, GETUTCDATE and LEN are stored functions in db/.
         ''' </summary>
@@ -27,6 +27,7 @@ Namespace SqlServer
             sql = Regex.Replace(sql, "(\bWITH\s*)?\(\s*NOLOCK\s*\)", " ", Opts)
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", Opts)
             sql = Regex.Replace(sql, "\bCREATE\s+TABLE\s+#", "CREATE TEMPORARY TABLE #", Opts)
+            sql = Regex.Replace(sql, "\bsmalldatetime\b", "datetime", Opts)
             sql = Regex.Replace(sql, "#(\w+)", "`#$1`")
             sql = Regex.Replace(sql, "\bDELETE\s+(?!FROM\b)", "DELETE FROM ", Opts)
             sql = Regex.Replace(sql, "\b(\d+)(ORDER|GROUP|AND|OR)\b", "$1 $2", Opts)

@@ -1,0 +1,14 @@
+-- Spec sheets.
+
+CREATE TABLE tSpecSheet (
+    SpecSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY
+);
+
+DELIMITER //
+
+CREATE PROCEDURE sptSpecSheetDelete(IN SpecSheetKey INT)
+BEGIN
+    DELETE FROM tSpecSheet WHERE tSpecSheet.SpecSheetKey = SpecSheetKey;
+END//
+
+DELIMITER ;

@@ -1,0 +1,119 @@
+Imports com.TheSilentGroup.Fluorine
+
+''' <summary>
+''' Base of the cloud backends (Box, Amazon S3, Dropbox). It signs in through authenticate as soon
+''' as it is built, and implements IReview for them: a backend names with Implements only the
+''' members it adds.
+''' </summary>
+Public MustInherit Class ThirdPartyWebDAV
+    Inherits WebDAVBase
+    Implements IReview
+
+    Protected d As New DAL
+
+    Public Sub New(ByVal userKey As Long, ByVal companyKey As Long, ByRef server As HttpServerUtility, ByVal serverOptions As WebDAVServerOptions, Optional ByRef response As ASObject = Nothing)
+        MyBase.New(userKey, companyKey, server, serverOptions, response)
+        authenticate()
+    End Sub
+
+    Public Sub New(ByVal userKey As Long, ByVal companyKey As Long, ByRef server As HttpServerUtility, ByRef response As ASObject, ByVal projectKey As Long, ByVal serverOptions As WebDAVServerOptions, Optional ByVal projectNumber As String = "", Optional ByVal projectName As String = "", Optional ByVal clientID As String = "", Optional ByVal clientName As String = "", Optional ByVal projectFilesArchived As Short = -1)
+        MyBase.New(userKey, companyKey, server, response, projectKey, serverOptions, projectNumber, projectName, clientID, clientName, projectFilesArchived)
+        authenticate()
+    End Sub
+
+    ''' <summary>
+    ''' Loads the backend's credentials; False when none could be had.
+    ''' </summary>
+    Protected MustOverride Function authenticate() As Boolean
+
+    Protected Overrides Sub writeToLog(ByVal msg As String)
+        log(msg)
+    End Sub
+
+    Protected Shared Sub log(ByVal msg As String)
+        Dim u As New Utilities
+        u.logDebug(msg)
+    End Sub
+
+    ''' <summary>
+    ''' The path under the project root; without a root the path is used as given.
+    ''' </summary>
+    Public Overrides Function setPath(ByVal path As String) As String
+        If rootPath.Length > 0 Then Return u.EndsWith(rootPath, "/") & path
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' The child of folder with that name and type, or Nothing. Names are compared without regard
+    ''' to case, as the cloud stores treat them.
+    ''' </summary>
+    Protected Function getItem(ByVal folder As WebDAVListItem, ByVal name As String, ByVal type As WebDAVListItem.ListItemType) As WebDAVListItem
+        If folder Is Nothing OrElse Not folder.hasChildren Then Return Nothing
+        For Each item As WebDAVListItem In folder.children
+            If item.type = type AndAlso String.Equals(item.name, name, StringComparison.OrdinalIgnoreCase) Then Return item
+        Next
+        Return Nothing
+    End Function
+
+#Region "IReview"
+    Private Function reviewTestServer() As String Implements IReview.testServer
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Sub reviewClearFolder(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long) Implements IReview.clearReviewFolder
+        clearReviewFolder(reviewDeliverableKey, reviewRoundKey)
+    End Sub
+
+    Private Function reviewGenerateFile(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long, ByVal filePath As String, ByVal isURL As Boolean, ByVal reviewRoundFileKey As Long, ByVal prevResponse As GenerateReviewResponse) As GenerateReviewResponse Implements IReview.generateReviewFile
+        Return generateReviewFile(reviewDeliverableKey, reviewRoundKey, filePath, isURL, reviewRoundFileKey, prevResponse)
+    End Function
+
+    Private Function reviewGetRoundFolder(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long) As WebDAVListItem Implements IReview.getRoundFolder
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Function reviewCreateSourceFolder(ByVal roundFolder As WebDAVListItem) As String Implements IReview.createSourceFolder
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Function reviewCopyFileToSource(ByVal filePath As String, ByVal sourceFolderID As String, ByVal reviewRoundFileKey As Long) As String Implements IReview.copyReviewFileToSource
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Sub reviewCopySourceFileToRound(ByVal roundFolder As WebDAVListItem, ByVal sourceFileID As String, ByVal newFileName As String) Implements IReview.copySourceFileToRound
+        Throw New NotImplementedException("File storage issue")
+    End Sub
+
+    Private Function reviewSourceFileDownloadURL(ByVal sourceFileID As String, Optional ByVal isForDeliverable As Boolean = False) As String Implements IReview.sourceFileDownloadURL
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Function reviewSourceFileDownload(ByVal sourceFileID As String, ByVal localFilePath As String) As Boolean Implements IReview.sourceFileDownload
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private ReadOnly Property reviewClassPerformsDownload As Boolean Implements IReview.classPerformsDownload
+        Get
+            Throw New NotImplementedException("File storage issue")
+        End Get
+    End Property
+
+    Private ReadOnly Property reviewClassPerformsUpload As Boolean Implements IReview.classPerformsUpload
+        Get
+            Throw New NotImplementedException("File storage issue")
+        End Get
+    End Property
+
+    Private Function reviewUpload(ByVal roundFolderID As String, ByVal localFilePath As String) As Boolean Implements IReview.reviewFileUpload
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Function reviewUploadURL(ByVal roundFolderID As String) As String Implements IReview.reviewFileUploadURL
+        Throw New NotImplementedException("File storage issue")
+    End Function
+
+    Private Sub reviewAppendError(ByVal message As String) Implements IReview.appendError, IReview.appendReviewError
+        appendError(message, "", 0, "")
+    End Sub
+#End Region
+End Class

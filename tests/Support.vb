@@ -1,0 +1,51 @@
+Imports System.Web
+Imports GALTEVIO.Framework
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Builds remoting requests, runs services behind the licence check as design.md says, and writes
+''' test rows through the library's own DAL.
+''' </summary>
+Public Module Support
+
+    ''' <summary>A request envelope whose parameters are the given name/value pairs.</summary>
+    Public Function Request(ByVal ParamArray pairs() As Object) As ASObject
+        Dim parameters As New ASObject
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            parameters(pairs(i)) = pairs(i + 1)
+        Next
+        Dim r As New ASObject
+        r("parameters") = parameters
+        Return r
+    End Function
+
+    ''' <summary>The service in the handler's own in-process mode for company 1, user 1.</summary>
+    Public Function Behind(Of T As RemoteObjectHandler)(ByVal service As T) As T
+        service.isSynchronous = True
+        service.companyKey = 1
+        service.userKey = 1
+        Return service
+    End Function
+
+    Public Sub Sql(ByVal ParamArray statements() As String)
+        Dim d As New DAL
+        For Each statement As String In statements
+            d.ExecNonQuery(CommandType.Text, statement)
+        Next
+    End Sub
+
+    Public Function Scalar(ByVal text As String) As Object
+        Return New DAL().ExecScalar(CommandType.Text, text)
+    End Function
+
+    ''' <summary>
+    ''' A current HttpContext; registered puts the application state that a passed licence check
+    ''' writes (AppRegistrationKey), as design.md allows tests to do.
+    ''' </summary>
+    Public Sub WebContext(ByVal registered As Boolean)
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New IO.StringWriter))
+        HttpContext.Current.Application("AppRegistrationKey") = If(registered, "REGISTERED", "")
+    End Sub
+
+End Module
