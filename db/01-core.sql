@@ -5,18 +5,67 @@ CREATE TABLE tCompany (
     CompanyName VARCHAR(200) NULL,
     CustomerID VARCHAR(50) NULL,
     ParentCompanyKey INT NULL,
+    OwnerCompanyKey INT NULL,
+    TimeZoneIndex INT NULL,
+    WebSite VARCHAR(200) NULL,
+    Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1
 );
 
 CREATE TABLE tUser (
     UserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     CompanyKey INT NULL,
-    OwnerCompanyKey INT NULL
+    OwnerCompanyKey INT NULL,
+    UserID VARCHAR(100) NULL,
+    Password VARCHAR(500) NULL,
+    FirstName VARCHAR(100) NULL,
+    LastName VARCHAR(100) NULL,
+    Email VARCHAR(200) NULL,
+    Active TINYINT NOT NULL DEFAULT 1,
+    Administrator TINYINT NOT NULL DEFAULT 0,
+    ClientVendorLogin TINYINT NOT NULL DEFAULT 0,
+    SecurityGroupKey INT NULL,
+    SecurityLevel INT NULL,
+    RightLevel INT NULL,
+    RateLevel INT NULL,
+    GLCompanyKey INT NULL,
+    TimeZoneIndex INT NULL,
+    ProductVersion VARCHAR(20) NULL,
+    RequestToken VARCHAR(500) NULL,
+    TimeApprover INT NULL,
+    BackupApprover INT NULL,
+    ExpenseApprover INT NULL,
+    POLimit DECIMAL(24,4) NULL,
+    IOLimit DECIMAL(24,4) NULL,
+    BCLimit DECIMAL(24,4) NULL,
+    DefaultReminderTime INT NULL,
+    DefaultCMFolderKey INT NULL,
+    DefaultCalendarColor VARCHAR(50) NULL,
+    CalendarReminder TINYINT NULL,
+    QuickMeeting TINYINT NULL,
+    RequireUserTimeDetails TINYINT NULL
 );
 
 CREATE TABLE tPreference (
     CompanyKey INT NOT NULL PRIMARY KEY,
-    RestrictToGLCompany TINYINT NOT NULL DEFAULT 0
+    RestrictToGLCompany TINYINT NOT NULL DEFAULT 0,
+    PostToGL TINYINT NULL, RequireGLAccounts TINYINT NULL, TrackWIP TINYINT NULL,
+    UseGLCompany TINYINT NULL, RequireGLCompany TINYINT NULL, UseOffice TINYINT NULL, RequireOffice TINYINT NULL,
+    UseDepartment TINYINT NULL, RequireDepartment TINYINT NULL, UseItems TINYINT NULL, RequireItems TINYINT NULL,
+    UseTasks TINYINT NULL, RequireTasks TINYINT NULL, UseClass TINYINT NULL, RequireClasses TINYINT NULL,
+    GLClosedDate DATETIME NULL, FirstMonth INT NULL, DefaultClassID VARCHAR(50) NULL,
+    FixedFeeBillingClassDetail TINYINT NULL, DefaultExpenseAccountFromItem TINYINT NULL, RequireRequest TINYINT NULL,
+    GetItemRate TINYINT NULL, SendAssignmentEmail TINYINT NULL, RequireMasterTask TINYINT NULL,
+    RequireTimeDetails TINYINT NULL, UseMilitaryTime TINYINT NULL, Customizations VARCHAR(1000) NULL,
+    SystemEmail VARCHAR(200) NULL, ForceSystemAsFrom TINYINT NULL, UseCompanyFolders TINYINT NULL,
+    UseContactFolders TINYINT NULL, UseLeadFolders TINYINT NULL, UseActivityFolders TINYINT NULL,
+    UseOppFolders TINYINT NULL, ShowICTSetup TINYINT NULL, MultiCompanyClosingDate TINYINT NULL,
+    MultiCurrency TINYINT NULL, AllowTransferDate TINYINT NULL, UseBillingTitles TINYINT NULL,
+    IdleLogout INT NULL, LargeLogo VARCHAR(200) NULL, SmallLogo VARCHAR(200) NULL, CustomLogo VARCHAR(200) NULL,
+    ReportLogo VARCHAR(200) NULL,
+    PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
+    PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
+    PwdNotSimilarToUserID TINYINT NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (
@@ -24,3 +73,12 @@ CREATE TABLE tUserGLCompanyAccess (
     GLCompanyKey INT NOT NULL,
     PRIMARY KEY (UserKey, GLCompanyKey)
 );
+
+DELIMITER //
+
+CREATE PROCEDURE sptPreferenceGet(IN CompanyKey INT)
+BEGIN
+    SELECT * FROM tPreference p WHERE p.CompanyKey = CompanyKey;
+END//
+
+DELIMITER ;

@@ -13,6 +13,6 @@ Public Class AttachmentProperties
         Dim n As Integer = p.Length
         entity = String.Join("_", p, 0, n - 8)
         entityKey = p(n - 8)
-        dateAdded = New Date(p(n - 7), p(n - 6), p(n - 5), p(n - 4), p(n - 3), p(n - 2), p(n - 1))
+        dateAdded = Date.ParseExact(String.Join("_", p, n - 7, 6), "yyyy_M_d_H_m_s", Nothing).AddMilliseconds(p(n - 1))
     End Sub
 End Class

@@ -64,11 +64,21 @@ Public Class DAL
         Add(name, value)
     End Sub
 
+    ' The literal 0 also converts to SqlDbType and ParameterDirection, so ("@x", 0, 0, 0) needs an exact form.
+    Public Sub AddParameter(ByVal name As String, ByVal value As Integer, ByVal a As Integer, ByVal b As Integer)
+        Add(name, value)
+    End Sub
+
     Public Sub AddParameter(ByVal name As String, ByVal type As SqlDbType, ByVal value As Object)
         Add(name, value).MySqlDbType = MySqlType(type)
     End Sub
 
     Public Sub AddParameter(ByVal name As String, ByVal type As SqlDbType, ByVal size As Integer, ByVal value As Object)
+        Add(name, value).MySqlDbType = MySqlType(type)
+    End Sub
+
+    ' The exact form for ("@x", SqlDbType.Int, 16, 0), which the form above would share with ("@x", 0, 0, 0).
+    Public Sub AddParameter(ByVal name As String, ByVal type As SqlDbType, ByVal size As Integer, ByVal value As Integer)
         Add(name, value).MySqlDbType = MySqlType(type)
     End Sub
 

@@ -10,6 +10,11 @@ Public MustInherit Class ThirdPartyWebDAV
     Implements IReview
 
     Protected d As New DAL
+    ''' <summary>
+    ''' BoxWebDAV.vb:755 uses f as the loop variable of a walk over folder children. This hides
+    ''' WebDAVBase.f (Functions), which no cloud backend uses.
+    ''' </summary>
+    Protected Shadows f As WebDAVListItem
 
     Public Sub New(ByVal userKey As Long, ByVal companyKey As Long, ByRef server As HttpServerUtility, ByVal serverOptions As WebDAVServerOptions, Optional ByRef response As ASObject = Nothing)
         MyBase.New(userKey, companyKey, server, serverOptions, response)

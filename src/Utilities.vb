@@ -1,4 +1,5 @@
 Imports com.TheSilentGroup.Fluorine
+Imports Microsoft.VisualBasic.CompilerServices
 Imports System.Configuration
 Imports System.Globalization
 Imports System.IO
@@ -43,32 +44,20 @@ Public Class Utilities
     End Function
 
     ''' <summary>
-    ''' The override when the value is Nothing, DBNull or equal to blank, else the value; the
-    ''' result has the override's type.
+    ''' The override when the value is Nothing, DBNull or equal to blank, else the value converted
+    ''' to the override's type (String, Boolean, Long, Date, an enum ...).
     ''' </summary>
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As String, Optional ByVal blank As String = "") As String
+    Public Function OverrideBlank(Of T)(ByVal value As Object, ByVal override As T, Optional ByVal blank As String = "") As T
         If IsBlank(value, blank) Then Return override
-        Return CStr(value)
+        Return CType(Conversions.ChangeType(value, GetType(T)), T)
     End Function
 
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Boolean, Optional ByVal blank As String = "") As Boolean
-        If IsBlank(value, blank) Then Return override
-        Return CBool(value)
-    End Function
-
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Int64, Optional ByVal blank As String = "") As Int64
-        If IsBlank(value, blank) Then Return override
-        Return CLng(value)
-    End Function
-
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Date, Optional ByVal blank As String = "") As Date
-        If IsBlank(value, blank) Then Return override
-        Return CDate(value)
-    End Function
-
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Object, Optional ByVal blank As String = "") As Object
-        If IsBlank(value, blank) Then Return override
-        Return value
+    ''' <summary>
+    ''' As above for a whole-number override, with a Long result (keys can pass Integer's range).
+    ''' A Nothing override also lands here, as 0.
+    ''' </summary>
+    Public Function OverrideBlank(ByVal value As Object, ByVal override As Integer, Optional ByVal blank As String = "") As Int64
+        Return OverrideBlank(value, CLng(override), blank)
     End Function
 
     ''' <summary>The value as text; "" for Nothing or DBNull.</summary>

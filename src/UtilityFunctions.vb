@@ -10,23 +10,11 @@ Public Module UtilityFunctions
         Return sharedUtilities.OverrideBlank(value)
     End Function
 
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As String, Optional ByVal blank As String = "") As String
+    Public Function OverrideBlank(Of T)(ByVal value As Object, ByVal override As T, Optional ByVal blank As String = "") As T
         Return sharedUtilities.OverrideBlank(value, override, blank)
     End Function
 
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Boolean, Optional ByVal blank As String = "") As Boolean
-        Return sharedUtilities.OverrideBlank(value, override, blank)
-    End Function
-
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Int64, Optional ByVal blank As String = "") As Int64
-        Return sharedUtilities.OverrideBlank(value, override, blank)
-    End Function
-
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Date, Optional ByVal blank As String = "") As Date
-        Return sharedUtilities.OverrideBlank(value, override, blank)
-    End Function
-
-    Public Function OverrideBlank(ByVal value As Object, ByVal override As Object, Optional ByVal blank As String = "") As Object
+    Public Function OverrideBlank(ByVal value As Object, ByVal override As Integer, Optional ByVal blank As String = "") As Int64
         Return sharedUtilities.OverrideBlank(value, override, blank)
     End Function
 

@@ -9,7 +9,7 @@ Namespace SprightlySoftAWS.S3
         End Function
 
         Public Function StringToBase64(ByVal text As String) As String
-            Return Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(text))
+            Return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(text))
         End Function
     End Class
 End Namespace
