@@ -44,7 +44,7 @@ Public Class Encryptor
                 cipher = cipher.PadRight(cipher.Length + (4 - cipher.Length Mod 4) Mod 4, "="c)
             End If
             Dim data As Byte() = Convert.FromBase64String(cipher)
-            If data.Length < 32 Then Return ""
+            If data.Length < 32 OrElse data.Length Mod 16 <> 0 Then Return ""
             Using alg As Aes = Aes.Create()
                 alg.Key = CryptKey(key)
                 alg.IV = data.Take(16).ToArray()

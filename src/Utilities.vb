@@ -19,11 +19,12 @@ Public Class Utilities
     Private Const TICKET_KEY_ALT As String = "GALTEVIO.Framework.Utilities.Secure"
 
     ' The time-zone work is done by Functions; one instance with its zones loaded serves all.
-    Private Shared ReadOnly timeZones As New Lazy(Of Functions)(Function()
-                                                                   Dim f As New Functions
-                                                                   f.LoadTimeZones()
-                                                                   Return f
-                                                               End Function)
+    Private Shared ReadOnly zoneFunctions As New Lazy(Of Functions)(
+        Function()
+            Dim f As New Functions
+            f.LoadTimeZones()
+            Return f
+        End Function)
 
     Private errors As New List(Of String)
 
@@ -191,11 +192,11 @@ Public Class Utilities
 #Region "Time zones"
 
     Public Function ToLocalTime(ByVal utc As Date, ByVal timeZoneIndex As Integer, Optional ByVal organizerTimeZoneIndex As Integer = -1, Optional ByVal daylightCheckDate As Date = #1/1/1900#) As Date
-        Return timeZones.Value.ToLocalTime(utc, timeZoneIndex, organizerTimeZoneIndex, daylightCheckDate)
+        Return zoneFunctions.Value.ToLocalTime(utc, timeZoneIndex, organizerTimeZoneIndex, daylightCheckDate)
     End Function
 
     Public Function ToUTCTime(ByVal local As Date, ByVal timeZoneIndex As Integer) As Date
-        Return timeZones.Value.ToUTCTime(local, timeZoneIndex)
+        Return zoneFunctions.Value.ToUTCTime(local, timeZoneIndex)
     End Function
 
     ''' <summary>The zone's offset from UTC at that UTC time, daylight time included.</summary>

@@ -9,6 +9,17 @@ Imports GALTEVIO.Framework
 ''' </summary>
 Public Module Support
 
+    ''' <summary>
+    ''' The tests run as the web application does: its web.config, copied beside them, gives the
+    ''' connection string and settings through ASP.NET's configuration under Mono.
+    ''' </summary>
+    Sub New()
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".:!MonoAspNetHostedApp!:.", "yes")
+        WebContext(registered:=False)
+    End Sub
+
     ''' <summary>A request envelope whose parameters are the given name/value pairs.</summary>
     Public Function Request(ByVal ParamArray pairs() As Object) As ASObject
         Dim parameters As New ASObject

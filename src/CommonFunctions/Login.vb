@@ -196,7 +196,6 @@ Namespace CommonFunctions
 
             data("ErrorString") = ""
             data("ErrorCode") = 0
-            initRequest(request, False, False)
 
             mlErr = 0
 
