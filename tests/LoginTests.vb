@@ -11,7 +11,7 @@ Public Class LoginTests
         WebContext(registered:=False)
         Dim reply As ASObject = Data(New Login().login(Request("UserID", "jdoe", "Password", "Secret1!")))
         Assert.Equal(99, reply("ErrorCode"))
-        Assert.StartsWith("Registration Error: ", reply("ErrorString"))
+        Assert.Equal("Registration Error: Invalid Registration Code", reply("ErrorString"))
     End Sub
 
     <Fact>
