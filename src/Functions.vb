@@ -73,32 +73,56 @@ Partial Public Class Functions
     End Function
 
     ''' <summary>
-    ''' Checks a sign-in against the user's row: ErrorCode 0 and the UserKey when the user is active
-    ''' and the password is the one SavePassword stored. A password that no longer meets the
-    ''' company's rules gives ErrorCode 12 with the rules in PasswordRequirements.
+    ''' Checks a sign-in: ErrorCode 0 and the UserKey when the user is active and the password is the one
+    ''' SavePassword stored. A password that no longer meets the company's rules gives ErrorCode 12 with the
+    ''' rules in PasswordRequirements. A company whose SSO settings (found by the prefix of ssoURL, else by the
+    ''' user's company) name an LDAP server checks the password against its directory instead, and the user's
+    ''' row is created or updated from the directory's attributes.
     ''' </summary>
     Public Function validateLogin(ByVal userID As String, ByVal password As String, ByVal version As String, ByVal ssoURL As String) As com.TheSilentGroup.Fluorine.ASObject
         Dim result As New com.TheSilentGroup.Fluorine.ASObject
         result("ErrorCode") = 0
-        result("ErrorString") = ""
+        result("ErrorString") = "Invalid login information - 001"
         result("UserKey") = 0
         result("PasswordRequirements") = ""
 
         d.RemoveParameters(False)
+        d.AddParameter("@SSOURLPrefix", getSSOURLPRefix(ssoURL))
         d.AddParameter("@UserID", userID)
-        Dim drUser As DataRow = d.ExecuteDataRow("sptUserGetByID")
+        Dim ssoSettings As DataRow = d.ExecuteDataRow("sptPreferenceGetSSO")
+        Dim drUser As DataRow = Nothing
+        If ssoSettings Is Nothing Then
+            d.RemoveParameters(False)
+            d.AddParameter("@UserID", userID)
+            drUser = d.ExecuteDataRow("sptUserGetByID")
+            If drUser IsNot Nothing AndAlso (password.Length = 0 OrElse u.Decrypt(u.OverrideNull(drUser("Password")), True, False) <> password) Then drUser = Nothing
+        Else
+            Dim oLDAP As Object
+            With ssoSettings
+                If .Item("LDAPSSLMode") = "" Then
+                    oLDAP = New LDAP(.Item("LDAPServer"), .Item("LDAPRootDN"), .Item("LDAPTimeout"), .Item("LDAPPort"), .Item("LDAPAdminUserID"), .Item("LDAPAdminPassword"), .Item("LDAPUseAD"), .Item("LDAPSearchAttr"), .Item("LDAPVersion"), .Item("LDAPSearchScope"))
+                Else
+                    oLDAP = New LDAPS(.Item("LDAPServer"), .Item("LDAPRootDN"), .Item("LDAPTimeout"), .Item("LDAPPort"), .Item("LDAPAdminUserID"), .Item("LDAPAdminPassword"), .Item("LDAPUseAD"), .Item("LDAPSearchAttr"), .Item("LDAPSSLMode"), .Item("LDAPVersion"), .Item("LDAPSearchScope"))
+                End If
+            End With
+            If oLDAP.Authenticate(userID, password) = LDAP.AuthenticateResult.Validated Then
+                drUser = updateSSOUser(userID, ssoSettings, oLDAP)
+            ElseIf oLDAP.ErrorString <> "" Then
+                result("ErrorString") = oLDAP.ErrorString
+            End If
+        End If
         Dim requirements As String = ""
-        If drUser Is Nothing OrElse password.Length = 0 OrElse u.Decrypt(u.OverrideNull(drUser("Password")), True, False) <> password Then
+        If drUser Is Nothing Then
             result("ErrorCode") = 3
-            result("ErrorString") = "Invalid login information - 001"
         ElseIf Not u.DBBool(drUser("Active")) Then
             result("ErrorCode") = 4
             result("ErrorString") = "This user is not active"
-        ElseIf ValidatePasswordFormat(password, userID, drUser("UserKey"), requirements) < 0 Then
+        ElseIf ssoSettings Is Nothing AndAlso ValidatePasswordFormat(password, userID, drUser("UserKey"), requirements) < 0 Then
             result("ErrorCode") = 12
             result("ErrorString") = "Your password no longer meets the password requirements"
             result("PasswordRequirements") = requirements
         Else
+            result("ErrorString") = ""
             result("UserKey") = drUser("UserKey")
         End If
         Return result

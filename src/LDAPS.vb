@@ -228,12 +228,12 @@ Public Class LDAPS
     Dim mAttributes As LDAPAttributeList
     Dim mResult As DirectoryServices.SearchResult
 
-    Private msServerName$,
+    Private msServerName$ = "",
             miServerPort% = 389,
-            msRootDN$,
+            msRootDN$ = "",
             miTimeout% = 10,
-            msAdminUserID$,
-            msAdminPassword$,
+            msAdminUserID$ = "",
+            msAdminPassword$ = "",
             msErrorString$ = "",
             msUserDN$ = "",
             mbUseAD As Boolean,
