@@ -15,8 +15,8 @@ DELIMITER //
 CREATE PROCEDURE sptPreferenceGetSSO(IN SSOURLPrefix VARCHAR(100), IN UserID VARCHAR(100))
 BEGIN
     SELECT p.* FROM tPreference p
-    WHERE p.LDAPServer <> '' AND (p.SSOURLPrefix = SSOURLPrefix OR (IFNULL(SSOURLPrefix, '') = ''
-        AND p.CompanyKey = (SELECT IFNULL(u.OwnerCompanyKey, u.CompanyKey) FROM tUser u WHERE u.UserID = UserID)));
+    WHERE p.LDAPServer <> '' AND IF(IFNULL(SSOURLPrefix, '') <> '', p.SSOURLPrefix = SSOURLPrefix,
+        p.CompanyKey = (SELECT IFNULL(u.OwnerCompanyKey, u.CompanyKey) FROM tUser u WHERE u.UserID = UserID));
 END//
 
 -- Creates the user of an SSO company (in the client company named CompanyName, when the company owns one) or

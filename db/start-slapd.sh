@@ -9,8 +9,8 @@ DIR="$PWD/.data/slapd"
 setting() { sed -n "s/.*key=\"$1\" value=\"\([^\"]*\)\".*/\1/p" web/web.config; }
 PORT=$(setting LDAPPort); SPORT=$(setting LDAPSPort)
 
-if [ ! -x /usr/sbin/slapd ] || [ ! -x /usr/bin/ldapsearch ] || [ ! -x /usr/bin/openssl ]; then
-    apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y slapd ldap-utils openssl
+if [ ! -x /usr/sbin/slapd ] || [ ! -x /usr/bin/ldapsearch ]; then
+    apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y slapd ldap-utils
 fi
 PID=$(cat "$DIR/slapd.pid" 2>/dev/null || true)
 if [ -n "$PID" ] && grep -qs "$DIR/slapd.conf" "/proc/$PID/cmdline"; then
