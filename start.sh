@@ -7,6 +7,7 @@ root=$PWD
 export MONO_IOMAP=all
 dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
 bash db/start-mariadb.sh
+bash mail/start-mail.sh
 mkdir -p .data/web
 pkill -f fastcgi-mono-server4 || true
 nohup fastcgi-mono-server4 /applications=/:"$root/web" /socket=tcp:127.0.0.1:9000 /loglevels=Error > .data/web/fastcgi.log 2>&1 &

@@ -43,7 +43,8 @@ CREATE TABLE tUser (
     DefaultCalendarColor VARCHAR(50) NULL,
     CalendarReminder TINYINT NULL,
     QuickMeeting TINYINT NULL,
-    RequireUserTimeDetails TINYINT NULL
+    RequireUserTimeDetails TINYINT NULL,
+    OfficeKey INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -65,7 +66,10 @@ CREATE TABLE tPreference (
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
-    PwdNotSimilarToUserID TINYINT NULL
+    PwdNotSimilarToUserID TINYINT NULL,
+    SMTPServer VARCHAR(200) NULL, SMTPUserID VARCHAR(200) NULL, SMTPPassword VARCHAR(500) NULL,
+    SMTPAuthMethod VARCHAR(50) NULL, SMTPPort INT NULL, SMTPSSL SMALLINT NULL, EmailFooter TEXT NULL,
+    SSOURLPrefix VARCHAR(100) NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (

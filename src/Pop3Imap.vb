@@ -32,6 +32,7 @@ Public Class Pop3Imap
         oImap.Ssl = mbPopUseSSL
         oImap.Connect(msPopServer)
         oImap.Login(msPopUserID, msPopPassword)
+        oImap.SelectMailbox("Inbox")
         Dim msgIdsAll As Chilkat.MessageSet
         ' Download all emails
         msgIdsAll = oImap.Search("ALL", True)

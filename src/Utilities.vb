@@ -426,8 +426,14 @@ Public Class Utilities
         logToFile(message, 3, "debug.wjlog")
     End Sub
 
+    ''' <summary>Mails an error report to the address of the ErrorEmail setting.</summary>
     Public Sub EmailError(ByVal subject As String, ByVal body As String)
-        Throw New NotImplementedException("Mail issue")
+        Dim mail As New SMTP
+        mail.AddTo(GetAppSetting("ErrorEmail"))
+        mail.From = ""
+        mail.Subject = subject
+        mail.Body = body
+        mail.SendMail()
     End Sub
 
     ''' <summary>One id for the log rows of one send.</summary>
@@ -435,8 +441,19 @@ Public Class Utilities
         Return Guid.NewGuid().ToString("N")
     End Function
 
+    ''' <summary>Writes one step of a send (its status) as a row of the e-mail log.</summary>
     Public Sub logEmailToDB(ByVal id As String, ByVal companyKey As Long, ByVal userKey As Long, ByVal from As String, ByVal [to] As String, ByVal subject As String, ByVal body As String, ByVal method As String, ByVal status As String)
-        Throw New NotImplementedException("Mail issue")
+        Dim d As New DAL
+        d.AddParameter("@EmailID", id)
+        d.AddParameter("@CompanyKey", companyKey)
+        d.AddParameter("@UserKey", userKey)
+        d.AddParameter("@FromAddress", from)
+        d.AddParameter("@ToAddress", [to])
+        d.AddParameter("@Subject", subject)
+        d.AddParameter("@Body", body)
+        d.AddParameter("@Method", method)
+        d.AddParameter("@Status", status)
+        d.ExecNonQuery("sptEmailLogInsert")
     End Sub
 
 #End Region
