@@ -9,7 +9,18 @@ CREATE TABLE tCompany (
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    ParentCompany TINYINT NOT NULL DEFAULT 0,
+    BillableClient TINYINT NOT NULL DEFAULT 0,
+    Vendor TINYINT NOT NULL DEFAULT 0,
+    VendorID VARCHAR(50) NULL,
+    PrimaryContact INT NULL,
+    ContactOwnerKey INT NULL,
+    CMFolderKey INT NULL,
+    DefaultAddressKey INT NULL,
+    BillingAddressKey INT NULL,
+    LayoutKey INT NULL,
+    DefaultExpenseAccountKey INT NULL
 );
 
 CREATE TABLE tUser (
@@ -43,7 +54,12 @@ CREATE TABLE tUser (
     DefaultCalendarColor VARCHAR(50) NULL,
     CalendarReminder TINYINT NULL,
     QuickMeeting TINYINT NULL,
-    RequireUserTimeDetails TINYINT NULL
+    RequireUserTimeDetails TINYINT NULL,
+    Title VARCHAR(100) NULL,
+    Contractor TINYINT NOT NULL DEFAULT 0,
+    OwnerKey INT NULL,
+    CMFolderKey INT NULL,
+    DefaultServiceKey INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -60,7 +76,7 @@ CREATE TABLE tPreference (
     SystemEmail VARCHAR(200) NULL, ForceSystemAsFrom TINYINT NULL, UseCompanyFolders TINYINT NULL,
     UseContactFolders TINYINT NULL, UseLeadFolders TINYINT NULL, UseActivityFolders TINYINT NULL,
     UseOppFolders TINYINT NULL, ShowICTSetup TINYINT NULL, MultiCompanyClosingDate TINYINT NULL,
-    MultiCurrency TINYINT NULL, AllowTransferDate TINYINT NULL, UseBillingTitles TINYINT NULL,
+    MultiCurrency TINYINT NULL, CurrencyID VARCHAR(10) NULL, AllowTransferDate TINYINT NULL, UseBillingTitles TINYINT NULL,
     IdleLogout INT NULL, LargeLogo VARCHAR(200) NULL, SmallLogo VARCHAR(200) NULL, CustomLogo VARCHAR(200) NULL,
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,

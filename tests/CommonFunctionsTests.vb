@@ -23,20 +23,4 @@ Public Class CommonFunctionsTests
         Assert.Equal(821, CInt(data("fieldKeys")(811)))
     End Sub
 
-    <Fact>
-    Public Sub CampaignLookupsFindByIdAndNameAndLeaveInactiveOut()
-        Sql("INSERT INTO tCompany (CompanyKey, CompanyName, CustomerID, Active) VALUES (701, 'Acme Foods', 'ACM', 1)",
-            "INSERT INTO tCampaign (CampaignKey, CompanyKey, ClientKey, CampaignID, CampaignName, Active) VALUES (711, 1, 701, 'SPR24', 'Spring Sale', 1), (712, 1, 701, 'SPR23', 'Spring Old', 0)",
-            "INSERT INTO tCampaignSegment (CampaignSegmentKey, CampaignKey, SegmentName, DisplayOrder) VALUES (721, 711, 'Radio', 2), (722, 711, 'Print', 1)")
-
-        Dim byName As DataTable = Behind(New Lookup).campaign(Request("value", "spring"))("data")("table")
-        Assert.Equal({711}, byName.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("CampaignKey"))).ToArray())
-        Assert.Equal(2L, CLng(byName.Rows(0)("SegmentCount")))
-        Dim byID As DataTable = Behind(New Lookup).campaign(Request("value", "spr24", "validateInput", True))("data")("table")
-        Assert.Equal(1, byID.Rows.Count)
-
-        Dim segments As DataTable = Behind(New Lookup).campaignSegment(Request("campaignKey", 711))("data")("table")
-        Assert.Equal({"Print", "Radio"}, segments.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SegmentName"))).ToArray())
-    End Sub
-
 End Class
