@@ -87,11 +87,11 @@ Public Class LookupTests
 
     <Fact>
     Public Sub J23PeopleInEachSearchMode()
-        Sql("INSERT INTO tCompany (CompanyKey, CompanyName, OwnerCompanyKey) VALUES (6350, 'Smith & Co', 6000)",
+        Sql("INSERT INTO tCompany (CompanyKey, CompanyName, OwnerCompanyKey, ParentCompanyKey) VALUES (6350, 'Smith & Co', 6000, NULL), (6356, 'Junior Ltd', 6000, 6350)",
             "INSERT INTO tUser (UserKey, CompanyKey, OwnerCompanyKey, OwnerKey, UserID, FirstName, LastName, Email, Title, Active, Contractor) VALUES " &
             "(6351, 6000, NULL, NULL, 'ssmith', 'Sam', 'Smith', NULL, NULL, 1, 0), (6352, 6000, NULL, NULL, 'ssmithers', 'Sally', 'Smithers', NULL, NULL, 0, 0), " &
             "(6353, 6000, NULL, NULL, NULL, 'Carl', 'Cole', NULL, NULL, 1, 1), (6354, 6350, 6000, 6001, NULL, 'Sue', 'Smith', 'sue@smith.example', 'Buyer', 1, 0), " &
-            "(6355, 6350, 6000, 9999, NULL, 'Tom', 'Jones', NULL, NULL, 1, 0)",
+            "(6355, 6350, 6000, 9999, NULL, 'Tom', 'Jones', NULL, NULL, 1, 0), (6357, 6356, 6000, 6001, NULL, 'Pat', 'Parker', NULL, NULL, 1, 0)",
             "INSERT INTO tProject (ProjectKey, CompanyKey) VALUES (6360, 6000)",
             "INSERT INTO tAssignment (ProjectKey, UserKey) VALUES (6360, 6351), (6360, 6352), (6360, 6354)",
             "INSERT INTO tTask (TaskKey, ProjectKey) VALUES (6361, 6360)",
@@ -103,6 +103,7 @@ Public Class LookupTests
         Assert.Equal({6354L}, Keys(Look().contact(Request("value", "smi"))))
         Assert.Equal({6354L, 6355L}, Keys(Look().contact(Request("value", "smi", "viewOtherContactsRight", True))))
         Assert.Equal({6354L}, Keys(Look().contact(Request("value", "sue@smith.example", "validateInput", True))))
+        Assert.Equal({6357L, 6354L}, Keys(Look().contact(Request("restictCompanyKey", 6356, "includeParentCompany", True))))
         Assert.Equal({6351L}, Keys(Look().contact(Request("searchMode", "users", "value", "smi", "activeOnly", True))))
         Assert.Equal({6352L, 6351L}, Keys(Look().contact(Request("searchMode", "staff", "value", "smi"))))
         Assert.Equal({6351L, 6354L}, Keys(Look().contact(Request("searchMode", "projectTeam", "projectKey", 6360, "value", "smi", "activeOnly", True))))
