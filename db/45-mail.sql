@@ -1,5 +1,6 @@
 -- Mail: the e-mail log that SMTP writes each step of a send to, and what the notification mails of
--- Functions read (projects, tasks and their assignees, notification subscribers, the action log).
+-- Functions read (tasks with their assignees, notification subscribers, the action log; the project,
+-- task and assignment tables are in 40-lookups.sql).
 
 CREATE TABLE tEmailLog (
     EmailLogKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -13,43 +14,6 @@ CREATE TABLE tEmailLog (
     Method VARCHAR(200) NULL,
     Status VARCHAR(2000) NULL,
     LogDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
-);
-
-CREATE TABLE tProject (
-    ProjectKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ProjectNumber VARCHAR(50) NULL,
-    ProjectName VARCHAR(200) NULL,
-    OfficeKey INT NULL,
-    AccountManager INT NULL
-);
-
-CREATE TABLE tAssignment (
-    AssignmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    UserKey INT NOT NULL
-);
-
-CREATE TABLE tTask (
-    TaskKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    TaskID VARCHAR(50) NULL,
-    TaskName VARCHAR(500) NULL,
-    Description TEXT NULL,
-    PlanStart DATETIME NULL,
-    PlanComplete DATETIME NULL,
-    DueBy VARCHAR(50) NULL,
-    ActStart DATETIME NULL,
-    ActComplete DATETIME NULL,
-    PercComp INT NULL,
-    Comments TEXT NULL
-);
-
-CREATE TABLE tTaskUser (
-    TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    TaskKey INT NOT NULL,
-    UserKey INT NOT NULL,
-    Hours DECIMAL(24,4) NULL
 );
 
 -- A user's subscription to a notification (NEWCLIENT, TASKUPDATE, ...); Value is the rule that picks
@@ -92,11 +56,6 @@ CREATE PROCEDURE sptEmailLogInsert(IN EmailID VARCHAR(50), IN CompanyKey INT, IN
 BEGIN
     INSERT INTO tEmailLog (EmailID, CompanyKey, UserKey, FromAddress, ToAddress, Subject, Body, Method, Status)
     VALUES (EmailID, CompanyKey, UserKey, FromAddress, ToAddress, Subject, Body, Method, Status);
-END//
-
-CREATE PROCEDURE sptCompanyGet(IN CompanyKey INT)
-BEGIN
-    SELECT * FROM tCompany c WHERE c.CompanyKey = CompanyKey;
 END//
 
 CREATE PROCEDURE sptActionLogInsert(IN Entity VARCHAR(50), IN EntityKey INT, IN CompanyKey INT, IN ProjectKey INT,
