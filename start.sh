@@ -7,6 +7,7 @@ root=$PWD
 export MONO_IOMAP=all
 dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
 bash db/start-mariadb.sh
+bash mail/start-mail.sh
 bash db/start-slapd.sh
 mkdir -p .data/web
 pkill -f fastcgi-mono-server4 || true
