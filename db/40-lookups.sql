@@ -12,7 +12,9 @@ CREATE TABLE tProject (
     BillingMethod SMALLINT NULL, BillingGroupKey INT NULL, NonBillable TINYINT NULL,
     Active TINYINT NOT NULL DEFAULT 1, Closed TINYINT NOT NULL DEFAULT 0,
     Template TINYINT NULL, TemplateActive TINYINT NULL, AnyoneChargeTime TINYINT NOT NULL DEFAULT 0,
-    AccountManager INT NULL
+    AccountManager INT NULL,
+    WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
+    WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL
 );
 
 CREATE TABLE tProjectStatus (
@@ -261,7 +263,8 @@ CREATE TABLE tReviewDeliverable (
     CompanyKey INT NOT NULL,
     ProjectKey INT NOT NULL,
     DeliverableName VARCHAR(200) NULL,
-    Completed TINYINT NULL
+    Completed TINYINT NULL,
+    OwnerKey INT NULL
 );
 
 CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, RequestName VARCHAR(200) NULL);

@@ -4,7 +4,8 @@ Imports MySqlConnector
 ''' Data access over MariaDB. Parameters stay attached until RemoveParameters. A stored procedure gets every parameter
 ''' it declares: the ones given (matched by name, with or without "@"), NULL for the others; given parameters it does
 ''' not declare are left out. Its OUT parameter ReturnValue, where declared, stands for SQL Server's RETURN value.
-''' Text commands go through the T-SQL stand-in first. SQL errors are counted in ErrorCount and thrown on.
+''' Text commands, and dates sent as text to a date parameter, go through the T-SQL stand-in first. SQL errors are
+''' counted in ErrorCount and thrown on.
 ''' </summary>
 Public Class DAL
     Private Shared ReadOnly procedures As New Dictionary(Of String, List(Of String()))(StringComparer.OrdinalIgnoreCase)
@@ -207,11 +208,15 @@ Public Class DAL
                         Dim p As MySqlParameter = If(Find(declared(0)), New MySqlParameter With {.Value = DBNull.Value})
                         p.ParameterName = "@" & declared(0)
                         p.Direction = If(declared(1) = "OUT", ParameterDirection.Output, If(declared(1) = "INOUT", ParameterDirection.InputOutput, ParameterDirection.Input))
+                        If declared(2).Contains("date") OrElse declared(2) = "timestamp" Then p.Value = SqlServer.TSql.ToMariaDBValue(p.Value)
                         cmd.Parameters.Add(p)
                     Next
                 Else
                     cmd.CommandText = SqlServer.TSql.ToMariaDB(text)
-                    cmd.Parameters.AddRange(parameters.FindAll(Function(p) p.Direction = ParameterDirection.Input).ToArray())
+                    For Each p As MySqlParameter In parameters.FindAll(Function(x) x.Direction = ParameterDirection.Input)
+                        p.Value = SqlServer.TSql.ToMariaDBValue(p.Value)
+                        cmd.Parameters.Add(p)
+                    Next
                 End If
                 Try
                     If target Is Nothing Then
@@ -242,16 +247,16 @@ Public Class DAL
         Return target
     End Function
 
-    ''' <summary>Name and mode (IN, OUT, INOUT) of each parameter a procedure declares, read once per name.</summary>
+    ''' <summary>Name, mode (IN, OUT, INOUT) and type of each parameter a procedure declares, read once per name.</summary>
     Private Function DeclaredParameters(ByVal spName As String) As List(Of String())
         SyncLock procedures
             If Not procedures.ContainsKey(spName) Then
                 Dim list As New List(Of String())
-                Using cmd As New MySqlCommand("SELECT PARAMETER_NAME, PARAMETER_MODE FROM information_schema.PARAMETERS WHERE SPECIFIC_SCHEMA = DATABASE() AND SPECIFIC_NAME = @name AND ROUTINE_TYPE = 'PROCEDURE' ORDER BY ORDINAL_POSITION", connection, transaction)
+                Using cmd As New MySqlCommand("SELECT PARAMETER_NAME, PARAMETER_MODE, DATA_TYPE FROM information_schema.PARAMETERS WHERE SPECIFIC_SCHEMA = DATABASE() AND SPECIFIC_NAME = @name AND ROUTINE_TYPE = 'PROCEDURE' ORDER BY ORDINAL_POSITION", connection, transaction)
                     cmd.Parameters.AddWithValue("@name", spName)
                     Using r As MySqlDataReader = cmd.ExecuteReader()
                         While r.Read()
-                            list.Add({r.GetString(0), r.GetString(1)})
+                            list.Add({r.GetString(0), r.GetString(1), r.GetString(2)})
                         End While
                     End Using
                 End Using

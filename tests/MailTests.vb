@@ -10,32 +10,10 @@ Imports MimeKit
 Public Class MailTests
 
     Private Shared ReadOnly u As New Utilities
-    Private Shared ReadOnly MailRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.data/mail"))
 
     Public Sub New()
         WebContext(registered:=False)
     End Sub
-
-    Private Shared Sub ClearFolder(ByVal folder As String)
-        For Each sub_ As String In {"new", "cur"}
-            Dim dir As String = Path.Combine(MailRoot, folder, sub_)
-            If Directory.Exists(dir) Then
-                For Each f As String In Directory.GetFiles(dir)
-                    File.Delete(f)
-                Next
-            End If
-        Next
-    End Sub
-
-    ''' <summary>The messages the sink received since it was last cleared.</summary>
-    Private Shared Function Received() As List(Of MimeMessage)
-        Return Directory.GetFiles(Path.Combine(MailRoot, "sink", "new")).OrderBy(Function(f) File.GetLastWriteTimeUtc(f)) _
-            .Select(Function(f) MimeMessage.Load(f)).ToList()
-    End Function
-
-    Private Shared Function Addresses(ByVal list As InternetAddressList) As String
-        Return String.Join(",", list.Mailboxes.Select(Function(m) m.Address))
-    End Function
 
     ''' <summary>Empties the test mailbox and puts one message in it for each subject.</summary>
     Private Shared Sub FillMailbox(ByVal ParamArray subjects() As String)

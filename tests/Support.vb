@@ -1,5 +1,7 @@
+Imports System.IO
 Imports System.Web
 Imports GALTEVIO.Framework
+Imports MimeKit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -55,8 +57,32 @@ Public Module Support
     ''' writes (AppRegistrationKey), as design.md allows tests to do.
     ''' </summary>
     Public Sub WebContext(ByVal registered As Boolean)
-        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New IO.StringWriter))
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New StringWriter))
         HttpContext.Current.Application("AppRegistrationKey") = If(registered, "REGISTERED", "")
     End Sub
+
+    ''' <summary>The mail servers' folders (mail/start-mail.sh): the SMTP sink keeps what it receives in sink/.</summary>
+    Public ReadOnly MailRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.data/mail"))
+
+    Public Sub ClearFolder(ByVal folder As String)
+        For Each sub_ As String In {"new", "cur"}
+            Dim dir As String = Path.Combine(MailRoot, folder, sub_)
+            If Directory.Exists(dir) Then
+                For Each f As String In Directory.GetFiles(dir)
+                    File.Delete(f)
+                Next
+            End If
+        Next
+    End Sub
+
+    ''' <summary>The messages the sink received since it was last cleared.</summary>
+    Public Function Received() As List(Of MimeMessage)
+        Return Directory.GetFiles(Path.Combine(MailRoot, "sink", "new")).OrderBy(Function(f) File.GetLastWriteTimeUtc(f)) _
+            .Select(Function(f) MimeMessage.Load(f)).ToList()
+    End Function
+
+    Public Function Addresses(ByVal list As InternetAddressList) As String
+        Return String.Join(",", list.Mailboxes.Select(Function(m) m.Address))
+    End Function
 
 End Module

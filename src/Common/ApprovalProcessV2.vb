@@ -909,7 +909,7 @@ Public Class ApprovalProcessV2
                               Optional ByVal message As String = "", Optional ByVal subject As String = "", Optional ByVal fromRoot As Boolean = False)
         Try
             Dim userList As New Hashtable
-            For Each user In assignedUserKeys
+            For Each user As Object In assignedUserKeys
                 If userList.ContainsKey(user("AssignedUserKey")) Then
                     userList(user("AssignedUserKey")) = userList(user("AssignedUserKey")) & "," & entityKey
                 Else

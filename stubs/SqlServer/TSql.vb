@@ -57,6 +57,16 @@ Namespace SqlServer
             Return "CONCAT(" & String.Join(", ", operands) & ")"
         End Function
 
+        ''' <summary>
+        ''' A parameter value for a date: text in the current culture's date format (Date.ToString, ToShortDateString),
+        ''' which SQL Server reads as a date, becomes 'yyyy-MM-dd HH:mm:ss' text; other values stay.
+        ''' </summary>
+        Public Shared Function ToMariaDBValue(ByVal value As Object) As Object
+            If Not TypeOf value Is String Then Return value
+            Dim literal As String = DateLiteral("'" & CStr(value) & "'")
+            Return literal.Substring(1, literal.Length - 2)
+        End Function
+
         ' A date pasted in as text in the current culture's format becomes 'yyyy-MM-dd HH:mm:ss'.
         Private Shared Function DateLiteral(ByVal literal As String) As String
             Dim d As Date
