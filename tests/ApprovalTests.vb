@@ -237,4 +237,17 @@ Public Class ApprovalTests
         Assert.Equal("15002 2027-01-15 13:00:00,15003 -", Scalar("SELECT GROUP_CONCAT(CONCAT(AssignedUserKey, ' ', IFNULL(StartReminder, '-')) ORDER BY DisplayOrder) FROM tApprovalStepUser WHERE ApprovalStepKey = 15212"))
     End Sub
 
+    <Fact>
+    Public Sub DueDatesCountWorkingDaysAndStepOverWeekendsAndCompanyBlackoutDays()
+        Dim saturday As Date = Today.AddDays(13 - Today.DayOfWeek)
+        Sql("DELETE FROM tCalendar WHERE CalendarKey IN (15001, 15002)",
+            "INSERT IGNORE INTO tProject (ProjectKey, CompanyKey, ProjectName, WorkMon, WorkTue, WorkWed, WorkThur, WorkFri, WorkSat, WorkSun) VALUES (15001, 15000, 'Every day', 1, 1, 1, 1, 1, 1, 1)",
+            "INSERT IGNORE INTO tCMFolder (CMFolderKey, CompanyKey, UserKey, FolderName) VALUES (15000, 15000, NULL, 'Holidays')",
+            $"INSERT INTO tCalendar (CalendarKey, CompanyKey, Subject, EventStart, EventEnd, BlockOutOnSchedule) VALUES (15001, 15000, 'Closed', '{Today.AddDays(1):yyyy-MM-dd} 08:00', '{Today.AddDays(1):yyyy-MM-dd} 18:00', 1), " &
+                $"(15002, 15000, 'Closed', '{saturday.AddDays(2):yyyy-MM-dd} 08:00', '{saturday.AddDays(2):yyyy-MM-dd} 18:00', 1)",
+            "INSERT IGNORE INTO tCalendarAttendee (CalendarKey, Entity, EntityKey, CMFolderKey) VALUES (15001, 'Organizer', 15001, 15000), (15002, 'Organizer', 15001, 15000)")
+        Assert.Equal(saturday.AddDays(3).AddHours(10), getReviewStepUserDueDate(0, 15000, 15001, saturday.AddHours(10).ToString(), currentProjectKey:=15000))
+        Assert.Equal(CDate(Today.ToShortDateString() & " 5:00PM").ToUniversalTime().AddDays(3), getReviewStepUserDueDate(0, 15000, 15001, currentProjectKey:=15001, prefDefaultApproveDays:=3))
+    End Sub
+
 End Class
