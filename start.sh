@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the library into web/bin, starts MariaDB with db/ loaded, and serves web/ through
+# Builds the library into web/bin, starts MariaDB with db/ loaded and the WebDAV servers, and serves web/ through
 # mono-fastcgi-server4 behind nginx on http://127.0.0.1:8080/ (the remoting gateway is /gateway.aspx).
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -7,6 +7,7 @@ root=$PWD
 export MONO_IOMAP=all
 dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
 bash db/start-mariadb.sh
+bash stubs/start-webdav.sh
 mkdir -p .data/web
 pkill -f fastcgi-mono-server4 || true
 nohup fastcgi-mono-server4 /applications=/:"$root/web" /socket=tcp:127.0.0.1:9000 /loglevels=Error > .data/web/fastcgi.log 2>&1 &

@@ -8,6 +8,8 @@ CREATE TABLE tCompany (
     OwnerCompanyKey INT NULL,
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
+    WebDavClientID VARCHAR(50) NULL,
+    WebDavCompanyName VARCHAR(200) NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1
 );
@@ -65,7 +67,8 @@ CREATE TABLE tPreference (
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
-    PwdNotSimilarToUserID TINYINT NULL
+    PwdNotSimilarToUserID TINYINT NULL,
+    WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(1000) NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (

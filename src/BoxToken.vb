@@ -11,20 +11,20 @@ Public Class BoxToken
     ''' Loads the stored tokens of the server.
     ''' </summary>
     Public Sub New(ByVal serverKey As Long)
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Sub
 
     ''' <summary>
     ''' Stores access_token and refresh_token of an OAuth reply for the server.
     ''' </summary>
     Public Sub New(ByVal serverKey As Long, ByVal oauthResponse As ASObject)
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Sub
 
     ''' <summary>
     ''' Refreshes the tokens through BoxWebDav.refreshAccessCode and stores them.
     ''' </summary>
     Public Sub getNewToken()
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Sub
 End Class

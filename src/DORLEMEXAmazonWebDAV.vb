@@ -15,7 +15,7 @@ Public Class DORLEMEXAmazonWebDAV
     End Sub
 
     Public Shared Function getDORLEMEXBucketName(ByVal type As WebDAV.ServerType) As String
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     ''' <summary>
@@ -23,7 +23,7 @@ Public Class DORLEMEXAmazonWebDAV
     ''' </summary>
     Public ReadOnly Property pathPrefix As String
         Get
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Get
     End Property
 End Class

@@ -273,7 +273,7 @@ Partial Public Class Functions
 
 
 			' Deletes the whole folder named by Path under attachments, not a single file.
-			If Not webDavClient.deleteFolder(webDavClient.pathEndsWith(webDavClient.webDAVServerURL) & "attachments/" & sPath, boxParentID) Then
+			If Not webDavClient.deleteFolder(webDavClient.pathEndsWith(webDavClient.webDAVServerURL) & "attachments/" & sPath, boxParentID, False) Then
 
 				d.RollbackTransaction()
 				Return False
@@ -404,7 +404,7 @@ Partial Public Class Functions
 						toFolderID = webDavClient.newFolder(webDavClient.pathEndsWith(webDavClient.serverOptions.rootPath) & webDavClient.pathEndsWith("attachments"), fromFolder, boxAttachID)
 
 					Case Else
-						toFolderID = webDavClient.newFolder(webDavClient.pathEndsWith(webDavClient.webDAVServerURL) & "attachments", fromFolder, "")
+						toFolderID = webDavClient.newFolder(webDavClient.pathEndsWith(webDavClient.webDAVServerURL) & "attachments", fromFolder, "", False)
 
 				End Select
 

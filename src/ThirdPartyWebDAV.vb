@@ -62,7 +62,7 @@ Public MustInherit Class ThirdPartyWebDAV
 
 #Region "IReview"
     Private Function reviewTestServer() As String Implements IReview.testServer
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Sub reviewClearFolder(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long) Implements IReview.clearReviewFolder
@@ -74,47 +74,47 @@ Public MustInherit Class ThirdPartyWebDAV
     End Function
 
     Private Function reviewGetRoundFolder(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long) As WebDAVListItem Implements IReview.getRoundFolder
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Function reviewCreateSourceFolder(ByVal roundFolder As WebDAVListItem) As String Implements IReview.createSourceFolder
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Function reviewCopyFileToSource(ByVal filePath As String, ByVal sourceFolderID As String, ByVal reviewRoundFileKey As Long) As String Implements IReview.copyReviewFileToSource
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Sub reviewCopySourceFileToRound(ByVal roundFolder As WebDAVListItem, ByVal sourceFileID As String, ByVal newFileName As String) Implements IReview.copySourceFileToRound
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Sub
 
     Private Function reviewSourceFileDownloadURL(ByVal sourceFileID As String, Optional ByVal isForDeliverable As Boolean = False) As String Implements IReview.sourceFileDownloadURL
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Function reviewSourceFileDownload(ByVal sourceFileID As String, ByVal localFilePath As String) As Boolean Implements IReview.sourceFileDownload
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private ReadOnly Property reviewClassPerformsDownload As Boolean Implements IReview.classPerformsDownload
         Get
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Get
     End Property
 
     Private ReadOnly Property reviewClassPerformsUpload As Boolean Implements IReview.classPerformsUpload
         Get
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Get
     End Property
 
     Private Function reviewUpload(ByVal roundFolderID As String, ByVal localFilePath As String) As Boolean Implements IReview.reviewFileUpload
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Function reviewUploadURL(ByVal roundFolderID As String) As String Implements IReview.reviewFileUploadURL
-        Throw New NotImplementedException("File storage issue")
+        Throw New NotImplementedException("Cloud storage issue")
     End Function
 
     Private Sub reviewAppendError(ByVal message As String) Implements IReview.appendError, IReview.appendReviewError

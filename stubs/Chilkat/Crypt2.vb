@@ -19,7 +19,7 @@ Namespace Chilkat
         ''' The HMAC of text, keyed with the HMAC key, in EncodingMode.
         ''' </summary>
         Public Function HmacStringENC(ByVal text As String) As String
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Function
     End Class
 End Namespace

@@ -25,7 +25,7 @@ Namespace nsoftware.IPWorksSSL
         ''' Posts the form; a failure throws.
         ''' </summary>
         Public Sub Upload()
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Sub
     End Class
 End Namespace

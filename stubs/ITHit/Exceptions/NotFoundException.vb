@@ -2,5 +2,9 @@
 Namespace ITHit.WebDAV.Client.Exceptions
     Public Class NotFoundException
         Inherits Exception
+
+        Public Sub New(ByVal message As String)
+            MyBase.New(message)
+        End Sub
     End Class
 End Namespace

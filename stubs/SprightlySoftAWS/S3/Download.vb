@@ -2,7 +2,7 @@
 Namespace SprightlySoftAWS.S3
     Public Class Download
         Public Function DownloadFile(ByVal requestURL As String, ByVal requestMethod As String, ByVal extraRequestHeaders As Dictionary(Of String, String), ByVal localFileName As String, ByVal resumeDownload As Boolean) As Boolean
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Function
     End Class
 End Namespace

@@ -5,7 +5,7 @@ Namespace SprightlySoftAWS.S3
         ''' A GET link signed in its query string, valid until expires.
         ''' </summary>
         Public Function BuildExpiresURL(ByVal useSSL As Boolean, ByVal requestEndPoint As String, ByVal bucketName As String, ByVal keyName As String, ByVal queryString As String, ByVal expires As Date, ByVal awsAccessKeyId As String, ByVal awsSecretAccessKey As String) As String
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Function
 
         Public Function StringToBase64(ByVal text As String) As String

@@ -14,7 +14,7 @@ Namespace SprightlySoftAWS.S3
         Public ReadOnly Property BucketItemsArrayList As New ArrayList
 
         Public Function ListBucket(ByVal useSSL As Boolean, ByVal requestEndPoint As String, ByVal bucketName As String, ByVal delimiter As String, ByVal prefix As String, ByVal awsAccessKeyId As String, ByVal awsSecretAccessKey As String) As Boolean
-            Throw New NotImplementedException("File storage issue")
+            Throw New NotImplementedException("Cloud storage issue")
         End Function
     End Class
 End Namespace
