@@ -11,7 +11,18 @@ CREATE TABLE tCompany (
     WebDavClientID VARCHAR(50) NULL,
     WebDavCompanyName VARCHAR(200) NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    ParentCompany TINYINT NOT NULL DEFAULT 0,
+    BillableClient TINYINT NOT NULL DEFAULT 0,
+    Vendor TINYINT NOT NULL DEFAULT 0,
+    VendorID VARCHAR(50) NULL,
+    PrimaryContact INT NULL,
+    ContactOwnerKey INT NULL,
+    CMFolderKey INT NULL,
+    DefaultAddressKey INT NULL,
+    BillingAddressKey INT NULL,
+    LayoutKey INT NULL,
+    DefaultExpenseAccountKey INT NULL
 );
 
 CREATE TABLE tUser (
@@ -23,6 +34,7 @@ CREATE TABLE tUser (
     FirstName VARCHAR(100) NULL,
     LastName VARCHAR(100) NULL,
     Email VARCHAR(200) NULL,
+    Phone1 VARCHAR(50) NULL,
     Active TINYINT NOT NULL DEFAULT 1,
     Administrator TINYINT NOT NULL DEFAULT 0,
     ClientVendorLogin TINYINT NOT NULL DEFAULT 0,
@@ -45,7 +57,13 @@ CREATE TABLE tUser (
     DefaultCalendarColor VARCHAR(50) NULL,
     CalendarReminder TINYINT NULL,
     QuickMeeting TINYINT NULL,
-    RequireUserTimeDetails TINYINT NULL
+    RequireUserTimeDetails TINYINT NULL,
+    Title VARCHAR(100) NULL,
+    Contractor TINYINT NOT NULL DEFAULT 0,
+    OwnerKey INT NULL,
+    CMFolderKey INT NULL,
+    DefaultServiceKey INT NULL,
+    OfficeKey INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -62,12 +80,23 @@ CREATE TABLE tPreference (
     SystemEmail VARCHAR(200) NULL, ForceSystemAsFrom TINYINT NULL, UseCompanyFolders TINYINT NULL,
     UseContactFolders TINYINT NULL, UseLeadFolders TINYINT NULL, UseActivityFolders TINYINT NULL,
     UseOppFolders TINYINT NULL, ShowICTSetup TINYINT NULL, MultiCompanyClosingDate TINYINT NULL,
-    MultiCurrency TINYINT NULL, AllowTransferDate TINYINT NULL, UseBillingTitles TINYINT NULL,
+    MultiCurrency TINYINT NULL, CurrencyID VARCHAR(10) NULL, AllowTransferDate TINYINT NULL, UseBillingTitles TINYINT NULL,
     IdleLogout INT NULL, LargeLogo VARCHAR(200) NULL, SmallLogo VARCHAR(200) NULL, CustomLogo VARCHAR(200) NULL,
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
     PwdNotSimilarToUserID TINYINT NULL,
+    SMTPServer VARCHAR(200) NULL, SMTPUserID VARCHAR(200) NULL, SMTPPassword VARCHAR(500) NULL,
+    SMTPAuthMethod VARCHAR(50) NULL, SMTPPort INT NULL, SMTPSSL SMALLINT NULL, EmailFooter TEXT NULL,
+    SSOURLPrefix VARCHAR(100) NULL,
+    LDAPServer VARCHAR(200) NOT NULL DEFAULT '', LDAPPort INT NOT NULL DEFAULT 0, LDAPRootDN VARCHAR(500) NOT NULL DEFAULT '',
+    LDAPTimeout INT NOT NULL DEFAULT 0, LDAPAdminUserID VARCHAR(500) NOT NULL DEFAULT '',
+    LDAPAdminPassword VARCHAR(500) NOT NULL DEFAULT '', LDAPUseAD TINYINT NOT NULL DEFAULT 0,
+    LDAPSearchAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPSSLMode VARCHAR(20) NOT NULL DEFAULT '',
+    LDAPVersion INT NOT NULL DEFAULT 3, LDAPSearchScope SMALLINT NOT NULL DEFAULT 2,
+    LDAPFirstNameAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPLastNameAttr VARCHAR(100) NOT NULL DEFAULT '',
+    LDAPEmailAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPPhoneAttr VARCHAR(100) NOT NULL DEFAULT '',
+    LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT '',
     WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(1000) NULL
 );
 

@@ -1,5 +1,6 @@
--- File storage: storage servers, offices and projects as the folders name them, attachments, file history,
--- per-folder view rights and short links.
+-- File storage: storage servers, the folder names of projects (tProject.WebDavProjectNumber/WebDavProjectName:
+-- the names a project's folder was made with, when they differ), attachments, file history, per-folder view
+-- rights and short links.
 
 CREATE TABLE tWebDavServer (
     WebDavServerKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -14,26 +15,6 @@ CREATE TABLE tWebDavServer (
     Password VARCHAR(500) NULL,
     RootPath VARCHAR(1000) NULL,
     AuthToken VARCHAR(2000) NULL
-);
-
-CREATE TABLE tOffice (
-    OfficeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    OfficeName VARCHAR(200) NULL,
-    WebDavServerKey INT NULL
-);
-
--- WebDavProjectNumber / WebDavProjectName: the names the project's folder was made with, when they differ.
-CREATE TABLE tProject (
-    ProjectKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ProjectNumber VARCHAR(50) NULL,
-    ProjectName VARCHAR(200) NULL,
-    ClientKey INT NULL,
-    OfficeKey INT NULL,
-    FilesArchived TINYINT NOT NULL DEFAULT 0,
-    WebDavProjectNumber VARCHAR(50) NULL,
-    WebDavProjectName VARCHAR(200) NULL
 );
 
 CREATE TABLE tAttachment (
@@ -101,16 +82,6 @@ END//
 CREATE PROCEDURE sptOfficeGet(IN OfficeKey INT)
 BEGIN
     SELECT * FROM tOffice o WHERE o.OfficeKey = OfficeKey;
-END//
-
-CREATE PROCEDURE sptCompanyGet(IN CompanyKey INT)
-BEGIN
-    SELECT * FROM tCompany c WHERE c.CompanyKey = CompanyKey;
-END//
-
-CREATE PROCEDURE sptUserGet(IN UserKey INT)
-BEGIN
-    SELECT * FROM tUser u WHERE u.UserKey = UserKey;
 END//
 
 CREATE PROCEDURE sptProjectGetWebDavFolderNames(IN ProjectKey INT)
