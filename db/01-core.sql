@@ -8,6 +8,10 @@ CREATE TABLE tCompany (
     OwnerCompanyKey INT NULL,
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
+    Phone VARCHAR(50) NULL,
+    Fax VARCHAR(50) NULL,
+    DefaultAddressKey INT NULL,
+    AccountManagerKey INT NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1
 );
@@ -21,6 +25,8 @@ CREATE TABLE tUser (
     FirstName VARCHAR(100) NULL,
     LastName VARCHAR(100) NULL,
     Email VARCHAR(200) NULL,
+    Phone1 VARCHAR(50) NULL,
+    AddressKey INT NULL,
     Active TINYINT NOT NULL DEFAULT 1,
     Administrator TINYINT NOT NULL DEFAULT 0,
     ClientVendorLogin TINYINT NOT NULL DEFAULT 0,
@@ -65,7 +71,8 @@ CREATE TABLE tPreference (
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
-    PwdNotSimilarToUserID TINYINT NULL
+    PwdNotSimilarToUserID TINYINT NULL,
+    CalendarNotificationsToStaffOnly TINYINT NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (

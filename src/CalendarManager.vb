@@ -2053,7 +2053,7 @@ Public Class CalendarManager
                  " Where ls.Active = 1 AND l.CompanyKey = " & companyKey & " AND (UPPER(Subject) like '%" & searchText & "%'" + _
                  "     OR UPPER(c.CompanyName) like '%" & searchText & "%')"
                 If viewOtherOppRight = False Then
-                    SQL = SQL & " AND AccountManagerKey = " & userKey
+                    SQL = SQL & " AND l.AccountManagerKey = " & userKey
                 End If
                 If oppFolderKeys.Length > 0 Then
                     SQL = SQL & " AND (l.CMFolderKey is null OR l.CMFolderKey in (" & oppFolderKeys & "))"
