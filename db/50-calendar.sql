@@ -1,24 +1,8 @@
 -- Calendar screen: calendar folders, events with their attendees and links, the sync queue, and the
--- activities, tasks, forms and time entries that the calendar shows beside events.
+-- activities, forms and time entries that the calendar shows beside events (projects, tasks, leads,
+-- addresses and vUserName are in 40-lookups.sql).
 -- Events are stored in UTC. An event's folder is its organizer row's CMFolderKey; each attendee's row
 -- holds the folder the event shows in for that attendee. Attendee Status: 1 tentative, 2 accepted, 3 declined.
-
-CREATE TABLE tAddress (
-    AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    AddressName VARCHAR(200) NULL,
-    Address1 VARCHAR(200) NULL,
-    Address2 VARCHAR(200) NULL,
-    Address3 VARCHAR(200) NULL,
-    City VARCHAR(100) NULL,
-    State VARCHAR(100) NULL,
-    PostalCode VARCHAR(20) NULL,
-    Country VARCHAR(100) NULL
-);
-
-CREATE VIEW vUserName AS
-SELECT u.UserKey, CONCAT_WS(' ', u.FirstName, u.LastName) AS UserName, u.FirstName, u.LastName, u.UserID, u.Email, u.Phone1,
-    u.TimeZoneIndex, u.CompanyKey, u.OwnerCompanyKey, u.ClientVendorLogin, u.Active, c.CompanyName
-FROM tUser u LEFT JOIN tCompany c ON c.CompanyKey = u.CompanyKey;
 
 -- Calendar (and other record) folders; UserKey NULL is a public calendar of the company.
 CREATE TABLE tCMFolder (
@@ -156,40 +140,6 @@ CREATE TABLE tDistributionGroupUser (
     PRIMARY KEY (DistributionGroupKey, UserKey)
 );
 
-CREATE TABLE tProject (
-    ProjectKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ProjectNumber VARCHAR(50) NULL,
-    ProjectName VARCHAR(200) NULL,
-    Description TEXT NULL,
-    ClientKey INT NULL,
-    BillingContact INT NULL,
-    Active TINYINT NOT NULL DEFAULT 1,
-    RecalcRequired TINYINT NOT NULL DEFAULT 0
-);
-
-CREATE TABLE tAssignment (
-    AssignmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    UserKey INT NOT NULL
-);
-
-CREATE TABLE tLeadStatus (
-    LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    LeadStatusName VARCHAR(200) NULL,
-    Active TINYINT NOT NULL DEFAULT 1
-);
-
-CREATE TABLE tLead (
-    LeadKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ContactCompanyKey INT NULL,
-    Subject VARCHAR(200) NULL,
-    LeadStatusKey INT NULL,
-    AccountManagerKey INT NULL,
-    CMFolderKey INT NULL
-);
-
 CREATE TABLE tActivity (
     ActivityKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     CompanyKey INT NULL,
@@ -201,22 +151,6 @@ CREATE TABLE tActivity (
     Completed TINYINT NOT NULL DEFAULT 0,
     UID VARCHAR(500) NULL,
     LastModified DATETIME NULL
-);
-
-CREATE TABLE tTask (
-    TaskKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    TaskName VARCHAR(200) NULL,
-    PlanStart DATETIME NULL,
-    PlanComplete DATETIME NULL,
-    PercComp INT NOT NULL DEFAULT 0
-);
-
-CREATE TABLE tTaskUser (
-    TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    TaskKey INT NOT NULL,
-    UserKey INT NOT NULL,
-    Hours DECIMAL(24,4) NULL
 );
 
 CREATE TABLE tTaskPredecessor (
@@ -267,16 +201,6 @@ CREATE TABLE tAttachment (
 );
 
 DELIMITER //
-
-CREATE PROCEDURE sptUserGet(IN UserKey INT)
-BEGIN
-    SELECT u.*, u.TimeZoneIndex AS TimeZone, CONCAT_WS(' ', u.FirstName, u.LastName) AS UserName, u.Phone1 AS Phone,
-        c.CompanyName, a.Address1, a.Address2, a.Address3, a.City, a.State, a.PostalCode
-    FROM tUser u
-    LEFT JOIN tCompany c ON c.CompanyKey = u.CompanyKey
-    LEFT JOIN tAddress a ON a.AddressKey = u.AddressKey
-    WHERE u.UserKey = UserKey;
-END//
 
 -- ---------------------------------------------------------------- calendar folders
 
@@ -415,9 +339,9 @@ BEGIN
     JOIN tProject p ON p.ProjectKey = t.ProjectKey
     WHERE EXISTS (SELECT 1 FROM tTaskUser tu WHERE tu.TaskKey = t.TaskKey AND tu.UserKey = UserKey)
         AND t.PlanStart < DATE_ADD(DATE(EndDate), INTERVAL 1 DAY) AND t.PlanComplete >= DATE(StartDate)
-        AND (IFNULL(ExcludeCompletedTasks, 0) = 0 OR t.PercComp < 100)
+        AND (IFNULL(ExcludeCompletedTasks, 0) = 0 OR IFNULL(t.PercComp, 0) < 100)
         AND (IFNULL(PredecessorsComplete, 0) = 0 OR NOT EXISTS (SELECT 1 FROM tTaskPredecessor tp JOIN tTask pt ON pt.TaskKey = tp.PredecessorKey
-                                                               WHERE tp.TaskKey = t.TaskKey AND pt.PercComp < 100))
+                                                               WHERE tp.TaskKey = t.TaskKey AND IFNULL(pt.PercComp, 0) < 100))
     ORDER BY t.PlanStart;
 END//
 

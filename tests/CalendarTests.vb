@@ -182,34 +182,43 @@ Public Class CalendarTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE CalendarKey IN (" & series & "," & child & ")"))
     End Sub
 
-    ' J39: the invitation goes to each attendee with the event's .ics, and the attendees are marked as notified.
+    ' J39: each attendee gets the invitation with the event's .ics, and the attendees are marked as notified.
     <Fact>
-    Public Sub InvitationsAreBuiltWithIcsAndMarkedSent()
+    Public Sub InvitationsAreMailedWithIcsAndMarkedSent()
         Dim key As Long = SaveEvent("Launch", "2024-08-05 14:00", "2024-08-05 15:00", {8002, 8003})
-        Dim ics As New Sync.ICS(New DAL, "system@cal.example", True)
-        ics.BuildICS(key, "Attendee", 8002, True, True, 35)
-        Assert.True(ics.FileBuilt)
-        Dim text As String = System.Text.Encoding.UTF8.GetString(ics.ICSData)
-        Assert.Contains("ORGANIZER:CN=Olga Organizer:MAILTO:olga@cal.example", text)
-        Assert.Contains("ATTENDEE;CN=""Adam Attendee"";PARTSTAT=NEEDS-ACTION", text)
-
+        ClearFolder("sink")
         Dim reply As ASObject = Cal().sendNotifications(Request("event", Obj("CalendarKey", key, "Subject", "Launch", "DBEventStart", "2024-08-05 14:00",
                                                                            "DBEventEnd", "2024-08-05 15:00", "ActualFolderKey", 8101),
                                                                 "sendToAll", True, "newCalendarEvent", True, "reloadAttendees", True))
+        Dim mails = Received()
+        Assert.Equal({"adam@cal.example", "gina@cal.example"}, mails.Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a).ToArray())
+        Assert.StartsWith("Calendar Event Notification: Launch", mails(0).Subject)
+        Assert.Contains("You have been invited to the following meeting.", mails(0).HtmlBody)
+        Dim ics As MimeKit.MimePart = mails(0).Attachments.OfType(Of MimeKit.MimePart)().Single()
+        Assert.Equal("Event" & key & ".ics", ics.FileName)
+        Dim text As String = New IO.StreamReader(ics.Content.Open()).ReadToEnd()
+        Assert.Contains("ORGANIZER:CN=Olga Organizer:MAILTO:olga@cal.example", text)
+        Assert.Contains("ATTENDEE;CN=""Adam Attendee"";PARTSTAT=NEEDS-ACTION", text)
+
         Assert.Equal(3, Rows(reply, "attendees").Rows.Count)
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM tCalendarAttendee WHERE NoticeSent = 1 AND Entity = 'Attendee' AND CalendarKey = " & key))
     End Sub
 
-    ' J40: the answer is stored and queued for sync.
+    ' J40: the answer is stored, mailed to the organizer and queued for sync.
     <Fact>
-    Public Sub AnswerIsStoredAndQueued()
+    Public Sub AnswerIsStoredMailedAndQueued()
         Dim key As Long = SaveEvent("Offsite", "2024-09-10 09:00", "2024-09-10 17:00", {8002})
+        ClearFolder("sink")
         WebContext(registered:=True)
         Cal(8002).updateAttendance(Request("application", "wmjcalendarmanager", "event", Obj("CalendarKey", key, "Subject", "Offsite", "OrganizerKey", 8001,
                                                                                              "DBEventStart", "2024-09-10 09:00", "DBEventEnd", "2024-09-10 17:00", "AttendeeStatus", 2),
                                            "status", 2, "comments", "Will attend"))
         Assert.Equal("2|Will attend", Scalar("SELECT CONCAT_WS('|', Status, Comments) FROM tCalendarAttendee WHERE EntityKey = 8002 AND CalendarKey = " & key))
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM tSyncCalendarAttendee WHERE AttendanceUpdate = 1 AND EntityKey = 8002 AND CalendarKey = " & key))
+        Dim mail = Received().Single()
+        Assert.Equal("olga@cal.example", mail.To.Mailboxes.Single().Address)
+        Assert.StartsWith("Calendar Event Update: Offsite", mail.Subject)
+        Assert.Contains("has accepted your meeting invitation", mail.HtmlBody)
     End Sub
 
     ' J41: an activity and a time entry move on the calendar; a time entry on a submitted time sheet is refused (-4).
