@@ -17,21 +17,6 @@ CREATE TABLE tWebDavServer (
     AuthToken VARCHAR(2000) NULL
 );
 
-CREATE TABLE tAttachment (
-    AttachmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    AssociatedEntity VARCHAR(50) NOT NULL,
-    EntityKey INT NOT NULL,
-    AddedBy INT NULL,
-    DateAdded DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
-    FileName VARCHAR(300) NULL,
-    Comments VARCHAR(4000) NULL,
-    Path VARCHAR(2000) NULL,
-    FileID VARCHAR(200) NULL,
-    Size BIGINT NULL,
-    SafeFileName TINYINT NOT NULL DEFAULT 0
-);
-
 -- One row a file of a project's storage: Path is the folder under the project's folder, times are UTC.
 CREATE TABLE tWebDavFile (
     FileKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -116,16 +101,11 @@ BEGIN
     DELETE FROM tAttachment WHERE tAttachment.AttachmentKey = AttachmentKey;
 END//
 
-CREATE PROCEDURE sptAttachmentGetEntityList(IN AssociatedEntity VARCHAR(50), IN EntityKey INT)
-BEGIN
-    SELECT * FROM tAttachment a WHERE a.AssociatedEntity = AssociatedEntity AND a.EntityKey = EntityKey ORDER BY a.AttachmentKey;
-END//
-
 CREATE PROCEDURE sptAttachmentInsertWebDav(IN CompanyKey INT, IN AssociatedEntity VARCHAR(50), IN EntityKey INT, IN AddedBy INT,
     IN FileName VARCHAR(300), IN Comments VARCHAR(4000), IN Path VARCHAR(2000), IN FileID VARCHAR(200), IN Size BIGINT, IN SafeFileName TINYINT)
 BEGIN
-    INSERT INTO tAttachment (CompanyKey, AssociatedEntity, EntityKey, AddedBy, FileName, Comments, Path, FileID, Size, SafeFileName)
-    VALUES (CompanyKey, AssociatedEntity, EntityKey, AddedBy, FileName, Comments, Path, FileID, IFNULL(Size, 0), IFNULL(SafeFileName, 0));
+    INSERT INTO tAttachment (CompanyKey, AssociatedEntity, EntityKey, AddedBy, DateAdded, FileName, Comments, Path, FileID, Size, SafeFileName)
+    VALUES (CompanyKey, AssociatedEntity, EntityKey, AddedBy, NOW(), FileName, Comments, Path, FileID, IFNULL(Size, 0), IFNULL(SafeFileName, 0));
 END//
 
 -- Adds a row for each file of the storage's attachment folders (#attList, filled by the caller on the same
@@ -134,8 +114,8 @@ CREATE PROCEDURE sptWebDavAttachmentSync(IN CompanyKey INT, IN UserKey INT)
 BEGIN
     UPDATE `#attList` l SET l.AddAttachment = 1
     WHERE NOT EXISTS (SELECT 1 FROM tAttachment a WHERE a.CompanyKey = CompanyKey AND a.Path = l.Path AND a.FileName = l.FileName);
-    INSERT INTO tAttachment (CompanyKey, AssociatedEntity, EntityKey, AddedBy, FileName, Path)
-    SELECT CompanyKey, l.AssociatedEntity, l.EntityKey, UserKey, l.FileName, l.Path FROM `#attList` l WHERE l.AddAttachment = 1;
+    INSERT INTO tAttachment (CompanyKey, AssociatedEntity, EntityKey, AddedBy, DateAdded, FileName, Path)
+    SELECT CompanyKey, l.AssociatedEntity, l.EntityKey, UserKey, NOW(), l.FileName, l.Path FROM `#attList` l WHERE l.AddAttachment = 1;
 END//
 
 -- The files of a folder (with Recursive, also those below it), with the names of who uploaded and changed them.
