@@ -13,6 +13,10 @@ CREATE TABLE tProject (
     Active TINYINT NOT NULL DEFAULT 1, Closed TINYINT NOT NULL DEFAULT 0,
     Template TINYINT NULL, TemplateActive TINYINT NULL, AnyoneChargeTime TINYINT NOT NULL DEFAULT 0,
     AccountManager INT NULL,
+    FilesArchived TINYINT NOT NULL DEFAULT 0,
+    WebDavProjectNumber VARCHAR(50) NULL,
+    WebDavProjectName VARCHAR(200) NULL,
+    Description TEXT NULL, BillingContact INT NULL, RecalcRequired TINYINT NOT NULL DEFAULT 0,
     WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
     WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL
 );
@@ -46,7 +50,9 @@ CREATE TABLE tTaskUser (TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, Tas
 
 CREATE TABLE tClass (ClassKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ClassID VARCHAR(50) NULL, ClassName VARCHAR(200) NULL);
 
-CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, AddressName VARCHAR(200) NULL);
+CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, AddressName VARCHAR(200) NULL,
+    Address1 VARCHAR(200) NULL, Address2 VARCHAR(200) NULL, Address3 VARCHAR(200) NULL, City VARCHAR(100) NULL,
+    State VARCHAR(100) NULL, PostalCode VARCHAR(20) NULL, Country VARCHAR(100) NULL);
 
 -- Ledger companies and which records (Entity 'tCompany', 'tOffice', 'tUser', 'tTeam', 'tGLAccount', 'tItem') belong to them.
 CREATE TABLE tGLCompany (
@@ -91,7 +97,8 @@ CREATE TABLE tOffice (
     CompanyKey INT NOT NULL,
     OfficeID VARCHAR(50) NULL,
     OfficeName VARCHAR(200) NULL,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    WebDavServerKey INT NULL
 );
 
 CREATE TABLE tTeam (TeamKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TeamName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
@@ -397,7 +404,7 @@ CREATE VIEW vUserName AS
     SELECT u.UserKey, u.UserID, u.FirstName, u.LastName,
         TRIM(CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, ''))) AS UserName,
         TRIM(CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, ''))) AS UserFullName,
-        u.Email, u.Title, u.CompanyKey, c.CompanyName, c.ParentCompanyKey, u.OwnerCompanyKey, u.OwnerKey, u.CMFolderKey,
+        u.Email, u.Phone1, u.Title, u.CompanyKey, c.CompanyName, c.ParentCompanyKey, u.OwnerCompanyKey, u.OwnerKey, u.CMFolderKey,
         u.Active, u.ClientVendorLogin, u.Contractor, u.GLCompanyKey, u.TimeZoneIndex
     FROM tUser u LEFT JOIN tCompany c ON c.CompanyKey = u.CompanyKey;
 
@@ -410,8 +417,10 @@ END//
 
 CREATE PROCEDURE sptUserGet(IN UserKey INT)
 BEGIN
-    SELECT u.*, v.UserName, v.CompanyName, u.TimeZoneIndex AS TimeZone
+    SELECT u.*, v.UserName, v.CompanyName, u.TimeZoneIndex AS TimeZone, u.Phone1 AS Phone,
+        a.Address1, a.Address2, a.Address3, a.City, a.State, a.PostalCode
     FROM tUser u INNER JOIN vUserName v ON v.UserKey = u.UserKey
+    LEFT JOIN tAddress a ON a.AddressKey = u.AddressKey
     WHERE u.UserKey = UserKey;
 END//
 

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Web
-Imports GALTEVIO.Framework
 Imports MimeKit
+Imports GALTEVIO.Framework
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -52,16 +52,7 @@ Public Module Support
         Return New DAL().ExecScalar(CommandType.Text, text)
     End Function
 
-    ''' <summary>
-    ''' A current HttpContext; registered puts the application state that a passed licence check
-    ''' writes (AppRegistrationKey), as design.md allows tests to do.
-    ''' </summary>
-    Public Sub WebContext(ByVal registered As Boolean)
-        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New StringWriter))
-        HttpContext.Current.Application("AppRegistrationKey") = If(registered, "REGISTERED", "")
-    End Sub
-
-    ''' <summary>The mail servers' folders (mail/start-mail.sh): the SMTP sink keeps what it receives in sink/.</summary>
+    ''' <summary>The Maildirs of mail/start-mail.sh: the SMTP sink's (sink) and the test mailbox's.</summary>
     Public ReadOnly MailRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.data/mail"))
 
     Public Sub ClearFolder(ByVal folder As String)
@@ -75,11 +66,20 @@ Public Module Support
         Next
     End Sub
 
-    ''' <summary>The messages the sink received since it was last cleared.</summary>
+    ''' <summary>The messages the SMTP sink received since it was last cleared.</summary>
     Public Function Received() As List(Of MimeMessage)
         Return Directory.GetFiles(Path.Combine(MailRoot, "sink", "new")).OrderBy(Function(f) File.GetLastWriteTimeUtc(f)) _
             .Select(Function(f) MimeMessage.Load(f)).ToList()
     End Function
+
+    ''' <summary>
+    ''' A current HttpContext; registered puts the application state that a passed licence check
+    ''' writes (AppRegistrationKey), as design.md allows tests to do.
+    ''' </summary>
+    Public Sub WebContext(ByVal registered As Boolean)
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1/", ""), New HttpResponse(New StringWriter))
+        HttpContext.Current.Application("AppRegistrationKey") = If(registered, "REGISTERED", "")
+    End Sub
 
     Public Function Addresses(ByVal list As InternetAddressList) As String
         Return String.Join(",", list.Mailboxes.Select(Function(m) m.Address))
