@@ -8,8 +8,13 @@ export MONO_IOMAP=all
 dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
 bash db/start-mariadb.sh
 mkdir -p .data/web
-pkill -f fastcgi-mono-server4 || true
+# Only the servers this script started before are stopped, by the process ids it recorded.
+if [ -f .data/web/fastcgi.pid ]; then
+    pid=$(cat .data/web/fastcgi.pid)
+    kill "$pid" 2>/dev/null && while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
+fi
 nohup fastcgi-mono-server4 /applications=/:"$root/web" /socket=tcp:127.0.0.1:9000 /loglevels=Error > .data/web/fastcgi.log 2>&1 &
+echo $! > .data/web/fastcgi.pid
 cat > .data/web/nginx.conf <<CONF
 daemon on;
 pid $root/.data/web/nginx.pid;

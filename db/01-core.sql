@@ -43,7 +43,8 @@ CREATE TABLE tUser (
     DefaultCalendarColor VARCHAR(50) NULL,
     CalendarReminder TINYINT NULL,
     QuickMeeting TINYINT NULL,
-    RequireUserTimeDetails TINYINT NULL
+    RequireUserTimeDetails TINYINT NULL,
+    Culture INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -65,7 +66,9 @@ CREATE TABLE tPreference (
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
-    PwdNotSimilarToUserID TINYINT NULL
+    PwdNotSimilarToUserID TINYINT NULL,
+    Culture INT NULL, WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(500) NULL, DefaultContactSecurityGroupKey INT NULL,
+    LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
 );
 
 CREATE TABLE tUserGLCompanyAccess (

@@ -85,4 +85,16 @@ Public Class TimeZones
         }
     End Function
 
+    ''' <summary>
+    ''' The zones' iCalendar rules by index (TimeZones.xml, built into the library), as the application keeps
+    ''' them in Application("xmlTimeZones").
+    ''' </summary>
+    Public Shared Function GetXmlTimeZones() As Xml.XmlDocument
+        Dim doc As New Xml.XmlDocument
+        Using s As IO.Stream = GetType(TimeZones).Assembly.GetManifestResourceStream("TimeZones.xml")
+            doc.Load(s)
+        End Using
+        Return doc
+    End Function
+
 End Class
