@@ -7,6 +7,7 @@ root=$PWD
 export MONO_IOMAP=all
 dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
 bash db/start-mariadb.sh
+bash mail/start-mail.sh
 mkdir -p .data/web
 # Only the servers this script started before are stopped, by the process ids it recorded.
 if [ -f .data/web/fastcgi.pid ]; then

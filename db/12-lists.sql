@@ -10,16 +10,6 @@ CREATE TABLE tDBLog (
     EndTime DATETIME NULL
 );
 
-CREATE TABLE tOffice (
-    OfficeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    OfficeID VARCHAR(50) NULL,
-    OfficeName VARCHAR(200) NULL,
-    Active TINYINT NOT NULL DEFAULT 1,
-    WebDavServerKey INT NULL,
-    LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
-);
-
 CREATE TABLE tFieldSet (
     FieldSetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     OwnerEntityKey INT NOT NULL,
@@ -68,13 +58,6 @@ CREATE TABLE tCalendarAttendee (
 
 DELIMITER //
 
-CREATE PROCEDURE sptUserGet(IN UserKey INT)
-BEGIN
-    SELECT u.*, u.TimeZoneIndex AS TimeZone, CONCAT_WS(' ', u.FirstName, u.LastName) AS UserName, c.CompanyName
-    FROM tUser u LEFT JOIN tCompany c ON c.CompanyKey = u.CompanyKey
-    WHERE u.UserKey = UserKey;
-END//
-
 -- A right is allowed when the user's security group holds it or the user is an administrator.
 CREATE PROCEDURE sptRightsLoadAll(IN UserKey INT, IN SetGroup VARCHAR(100))
 BEGIN
@@ -115,11 +98,6 @@ BEGIN
         DEALLOCATE PREPARE st;
         SET ReturnValue = IF(@found > 0, 1, 0);
     END IF;
-END//
-
-CREATE PROCEDURE sptPreferenceGetWJ(IN CompanyKey INT)
-BEGIN
-    SELECT p.* FROM tPreference p WHERE p.CompanyKey = CompanyKey;
 END//
 
 CREATE PROCEDURE sptLabUserHasLab(IN CompanyKey INT, IN UserKey INT, IN LabID VARCHAR(100), OUT ReturnValue INT)
