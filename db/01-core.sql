@@ -8,6 +8,8 @@ CREATE TABLE tCompany (
     OwnerCompanyKey INT NULL,
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
+    WebDavClientID VARCHAR(100) NULL,
+    WebDavCompanyName VARCHAR(200) NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1
 );
@@ -43,7 +45,8 @@ CREATE TABLE tUser (
     DefaultCalendarColor VARCHAR(50) NULL,
     CalendarReminder TINYINT NULL,
     QuickMeeting TINYINT NULL,
-    RequireUserTimeDetails TINYINT NULL
+    RequireUserTimeDetails TINYINT NULL,
+    DefaultServiceKey INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -65,7 +68,8 @@ CREATE TABLE tPreference (
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
-    PwdNotSimilarToUserID TINYINT NULL
+    PwdNotSimilarToUserID TINYINT NULL,
+    EmailLinkExpirationDays INT NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (

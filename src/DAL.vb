@@ -4,7 +4,8 @@ Imports MySqlConnector
 ''' Data access over MariaDB. Parameters stay attached until RemoveParameters. A stored procedure gets every parameter
 ''' it declares: the ones given (matched by name, with or without "@"), NULL for the others; given parameters it does
 ''' not declare are left out. Its OUT parameter ReturnValue, where declared, stands for SQL Server's RETURN value.
-''' Text commands go through the T-SQL stand-in first. SQL errors are counted in ErrorCount and thrown on.
+''' Populated tells whether rows came back, or for ExecNonQuery whether ReturnValue was set. Text commands go through
+''' the T-SQL stand-in first. SQL errors are counted in ErrorCount and thrown on.
 ''' </summary>
 Public Class DAL
     Private Shared ReadOnly procedures As New Dictionary(Of String, List(Of String()))(StringComparer.OrdinalIgnoreCase)
@@ -228,7 +229,11 @@ Public Class DAL
                     End If
                 Finally
                     For Each p As MySqlParameter In cmd.Parameters
-                        If String.Equals(p.ParameterName, "@ReturnValue", StringComparison.OrdinalIgnoreCase) AndAlso Not IsDBNull(p.Value) Then mReturnValue = CLng(p.Value)
+                        If String.Equals(p.ParameterName, "@ReturnValue", StringComparison.OrdinalIgnoreCase) AndAlso Not IsDBNull(p.Value) Then
+                            mReturnValue = CLng(p.Value)
+                            ' A non-query reads no rows: the value it answers counts as its result.
+                            If target Is Nothing Then mPopulated = True
+                        End If
                     Next
                     cmd.Parameters.Clear()
                 End Try

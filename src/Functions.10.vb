@@ -473,7 +473,8 @@ Partial Public Class Functions
             .Columns.Add(New DataColumn("TimePattern"))
         End With
 
-        For Each ci As System.Globalization.CultureInfo In System.Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.InstalledWin32Cultures)
+        ' Mono reports no Win32 cultures; the specific cultures are the ones it has installed.
+        For Each ci As System.Globalization.CultureInfo In System.Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.InstalledWin32Cultures Or Globalization.CultureTypes.SpecificCultures)
             Dim dr As DataRow = dt.NewRow
             dr("data") = ci.LCID
             dr("label") = ci.EnglishName

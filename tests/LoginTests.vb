@@ -45,7 +45,7 @@ Public Class LoginTests
 
     <Fact>
     Public Sub LoadSessionReturnsSessionsCultureLabsAndPortalLink()
-        Sql("INSERT INTO tLab (LabID) VALUES ('NewLayoutDesign'), ('platRedirectMobile')",
+        Sql("INSERT IGNORE INTO tLab (LabID) VALUES ('NewLayoutDesign'), ('platRedirectMobile')",
             "INSERT INTO tLabCompany (CompanyKey, LabID) VALUES (1, 'NewLayoutDesign')")
         Dim style As New GALTEVIO.Framework.DBSession
         style.Load("style", 1)
