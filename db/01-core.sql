@@ -46,7 +46,8 @@ CREATE TABLE tUser (
     CalendarReminder TINYINT NULL,
     QuickMeeting TINYINT NULL,
     RequireUserTimeDetails TINYINT NULL,
-    DefaultServiceKey INT NULL
+    DefaultServiceKey INT NULL,
+    Culture INT NULL
 );
 
 CREATE TABLE tPreference (
