@@ -1,70 +1,14 @@
 -- Helper library, part 2: scheduling, assignment hours, roll-ups, names and rows by key, preferences,
 -- drop-down lists, links, tokens and short links, calendar time-zone shifts and timelines.
 
--- Projects, tasks, predecessors, assignments and their daily hour buckets.
-CREATE TABLE tProject (
-    ProjectKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ProjectNumber VARCHAR(50) NULL,
-    ProjectName VARCHAR(200) NULL,
-    ClientKey INT NULL,
-    GLCompanyKey INT NULL,
-    ClassKey INT NULL,
-    OfficeKey INT NULL,
-    Active TINYINT NOT NULL DEFAULT 1,
-    StartDate DATETIME NULL,
-    WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
-    WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL,
-    WebDavProjectNumber VARCHAR(50) NULL,
-    WebDavProjectName VARCHAR(200) NULL,
-    FilesArchived TINYINT NOT NULL DEFAULT 0
-);
-
--- TaskConstraint: 0 as soon as possible, 1 must start on, 2 start no earlier than, 3 must finish on,
--- 4 finish no later than ConstraintDate, 5 start on the weekday ConstraintDayOfTheWeek (1 Sunday).
-CREATE TABLE tTask (
-    TaskKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    SummaryTaskKey INT NULL,
-    TaskID VARCHAR(50) NULL,
-    TaskName VARCHAR(300) NULL,
-    Description TEXT NULL,
-    Comments TEXT NULL,
-    TaskConstraint SMALLINT NOT NULL DEFAULT 0,
-    ConstraintDate DATETIME NULL,
-    ConstraintDayOfTheWeek SMALLINT NOT NULL DEFAULT 0,
-    PlanDuration INT NOT NULL DEFAULT 1,
-    PlanStart DATETIME NULL,
-    PlanComplete DATETIME NULL,
-    ActStart DATETIME NULL,
-    ActComplete DATETIME NULL,
-    DueBy VARCHAR(200) NULL,
-    PercComp INT NOT NULL DEFAULT 0,
-    WorkAnyDay TINYINT NOT NULL DEFAULT 0,
-    ScheduleTask TINYINT NOT NULL DEFAULT 1,
-    TrackBudget TINYINT NOT NULL DEFAULT 0,
-    BudgetTaskKey INT NULL,
-    PredecessorsComplete TINYINT NOT NULL DEFAULT 0,
-    ProjectOrder INT NOT NULL DEFAULT 0,
-    TimelineSegmentKey INT NULL,
-    TimelineSegmentDisplayName VARCHAR(200) NULL,
-    KEY (ProjectKey)
-);
-
--- Lag in working days, or in weeks when InWeeks is 1.
+-- Task predecessors and the daily hour buckets of assignments (projects, tasks and assignments are in
+-- 40-lookups.sql). Lag in working days, or in weeks when InWeeks is 1.
 CREATE TABLE tTaskPredecessor (
     TaskKey INT NOT NULL,
     PredecessorKey INT NOT NULL,
     Lag INT NOT NULL DEFAULT 0,
     InWeeks TINYINT NOT NULL DEFAULT 0,
     PRIMARY KEY (TaskKey, PredecessorKey)
-);
-
-CREATE TABLE tTaskUser (
-    TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    TaskKey INT NOT NULL,
-    UserKey INT NULL,
-    Hours DECIMAL(9,2) NULL
 );
 
 CREATE TABLE tTaskUserHour (
@@ -80,20 +24,6 @@ CREATE TABLE tTaskUserStatus (
     CompanyKey INT NOT NULL,
     StatusName VARCHAR(100) NULL,
     DefaultPercentComp INT NULL
-);
-
-CREATE TABLE tTimelineSegment (
-    TimelineSegmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    SegmentName VARCHAR(200) NULL,
-    DisplayName VARCHAR(200) NULL,
-    SegmentColor VARCHAR(50) NULL
-);
-
-CREATE TABLE tAssignment (
-    AssignmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    UserKey INT NOT NULL
 );
 
 -- Transactions rolled up per project: Status 4 approved, 5 posted; billed once InvoiceLineKey is set.
@@ -116,23 +46,6 @@ CREATE TABLE tExpenseReceipt (
     ActualQty DECIMAL(24,4) NOT NULL DEFAULT 1,
     BillableCost DECIMAL(24,4) NOT NULL DEFAULT 0,
     Status SMALLINT NOT NULL DEFAULT 1,
-    InvoiceLineKey INT NULL,
-    WriteOff TINYINT NOT NULL DEFAULT 0
-);
-
-CREATE TABLE tPurchaseOrder (
-    PurchaseOrderKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    PurchaseOrderNumber VARCHAR(50) NULL,
-    Status SMALLINT NOT NULL DEFAULT 1
-);
-
-CREATE TABLE tPurchaseOrderDetail (
-    PurchaseOrderDetailKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    PurchaseOrderKey INT NOT NULL,
-    ProjectKey INT NULL,
-    Quantity DECIMAL(24,4) NOT NULL DEFAULT 1,
-    TotalCost DECIMAL(24,4) NOT NULL DEFAULT 0,
     InvoiceLineKey INT NULL,
     WriteOff TINYINT NOT NULL DEFAULT 0
 );
@@ -208,40 +121,17 @@ CREATE TABLE tAppFavorite (
 );
 
 -- Lists and names by key.
-CREATE TABLE tGLCompany (GLCompanyKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, GLCompanyID VARCHAR(50) NULL, GLCompanyName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tGLCompanyAccess (Entity VARCHAR(50) NOT NULL, EntityKey INT NOT NULL, GLCompanyKey INT NOT NULL, PRIMARY KEY (Entity, EntityKey, GLCompanyKey));
-CREATE TABLE tGLAccount (GLAccountKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, AccountNumber VARCHAR(50) NULL, AccountName VARCHAR(200) NULL);
 CREATE TABLE tGLBudget (GLBudgetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, BudgetName VARCHAR(200) NULL);
-CREATE TABLE tClass (ClassKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClassID VARCHAR(50) NULL, ClassName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tOffice (OfficeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, OfficeID VARCHAR(50) NULL, OfficeName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1, WebDavServerKey INT NULL);
-CREATE TABLE tDepartment (DepartmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, DepartmentName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tSalesTax (SalesTaxKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SalesTaxID VARCHAR(50) NULL, SalesTaxName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 CREATE TABLE tWorkType (WorkTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, WorkTypeID VARCHAR(50) NULL, WorkTypeName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tItem (ItemKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ItemType SMALLINT NOT NULL DEFAULT 0, ItemID VARCHAR(50) NULL, ItemName VARCHAR(200) NULL, DepartmentKey INT NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, Entity VARCHAR(50) NULL, EntityKey INT NULL, AddressName VARCHAR(200) NULL, Address1 VARCHAR(200) NULL, City VARCHAR(100) NULL);
-CREATE TABLE tTeam (TeamKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TeamName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tService (ServiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ServiceCode VARCHAR(50) NULL, Description VARCHAR(200) NULL);
 CREATE TABLE tTitle (TitleKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TitleID VARCHAR(50) NULL, TitleName VARCHAR(200) NULL);
 CREATE TABLE tSkill (SkillKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SkillName VARCHAR(200) NULL);
 CREATE TABLE tFormDef (FormDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, FormName VARCHAR(200) NULL);
-CREATE TABLE tProjectStatus (ProjectStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectStatusID VARCHAR(50) NULL, ProjectStatus VARCHAR(200) NULL);
 CREATE TABLE tProjectBillingStatus (ProjectBillingStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectBillingStatus VARCHAR(200) NULL);
-CREATE TABLE tProjectType (ProjectTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectTypeName VARCHAR(200) NULL);
 CREATE TABLE tTimeRateSheet (TimeRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
 CREATE TABLE tItemRateSheet (ItemRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
 CREATE TABLE tTitleRateSheet (TitleRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
-CREATE TABLE tClientDivision (ClientDivisionKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClientKey INT NULL, DivisionName VARCHAR(200) NULL);
-CREATE TABLE tClientProduct (ClientProductKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ClientKey INT NULL, ClientDivisionKey INT NULL, ProductName VARCHAR(200) NULL);
-CREATE TABLE tLead (LeadKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, Subject VARCHAR(500) NULL, LeadStatusKey INT NULL);
-CREATE TABLE tLeadStatus (LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, LeadStatusName VARCHAR(200) NULL);
 CREATE TABLE tActivity (ActivityKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, Subject VARCHAR(500) NULL, ActivityStatusKey INT NULL);
 CREATE TABLE tActivityStatus (ActivityStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, StatusName VARCHAR(200) NULL);
-CREATE TABLE tRequest (RequestKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RequestID VARCHAR(50) NULL, Subject VARCHAR(500) NULL);
-CREATE TABLE tEstimate (EstimateKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectKey INT NULL, EstimateNumber VARCHAR(50) NULL, EstimateName VARCHAR(200) NULL);
-CREATE TABLE tMediaEstimate (MediaEstimateKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, EstimateID VARCHAR(50) NULL, EstimateName VARCHAR(200) NULL);
-CREATE TABLE tMediaMarket (MediaMarketKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, MarketID VARCHAR(50) NULL, MarketName VARCHAR(200) NULL);
-CREATE TABLE tCompanyMedia (CompanyMediaKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, Name VARCHAR(200) NULL);
-CREATE TABLE tReviewDeliverable (ReviewDeliverableKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ProjectKey INT NOT NULL, DeliverableFolderID VARCHAR(200) NULL);
 CREATE TABLE tReviewRound (ReviewRoundKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ReviewDeliverableKey INT NOT NULL, Platinum TINYINT NOT NULL DEFAULT 0, FolderID VARCHAR(200) NULL);
 CREATE TABLE tApprovalStep (ApprovalStepKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ReviewRoundKey INT NULL, DaysToApprove INT NULL, DueDate DATETIME NULL);
 
@@ -350,13 +240,6 @@ BEGIN
 END//
 
 -- Names and rows by key.
-CREATE PROCEDURE sptUserGet(IN UserKey INT)
-BEGIN
-    SELECT u.*, CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, '')) AS UserName, u.TimeZoneIndex AS TimeZone, c.CompanyName
-    FROM tUser u LEFT JOIN tCompany c ON c.CompanyKey = IFNULL(u.OwnerCompanyKey, u.CompanyKey)
-    WHERE u.UserKey = UserKey;
-END//
-
 CREATE PROCEDURE sptUserGetBasicInfo(IN UserKey INT)
 BEGIN
     SELECT u.UserKey, u.FirstName, u.LastName, u.Email FROM tUser u WHERE u.UserKey = UserKey;
@@ -365,11 +248,6 @@ END//
 CREATE PROCEDURE sptUserGetByEmail(IN Email VARCHAR(200), IN CompanyKey INT)
 BEGIN
     SELECT u.* FROM tUser u WHERE u.Email = Email AND IFNULL(u.OwnerCompanyKey, u.CompanyKey) = CompanyKey;
-END//
-
-CREATE PROCEDURE sptCompanyGet(IN CompanyKey INT)
-BEGIN
-    SELECT c.* FROM tCompany c WHERE c.CompanyKey = CompanyKey;
 END//
 
 CREATE PROCEDURE sptCompanyGetChildren(IN CompanyKey INT)
@@ -413,12 +291,6 @@ END//
 CREATE PROCEDURE sptCampaignGet(IN CampaignKey INT)
 BEGIN
     SELECT ca.* FROM tCampaign ca WHERE ca.CampaignKey = CampaignKey;
-END//
-
-CREATE PROCEDURE sptTaskGet(IN TaskKey INT)
-BEGIN
-    SELECT t.*, p.ProjectNumber, p.ProjectName FROM tTask t INNER JOIN tProject p ON p.ProjectKey = t.ProjectKey
-    WHERE t.TaskKey = TaskKey;
 END//
 
 CREATE PROCEDURE sptTaskUserGetListForTask(IN TaskKey INT)
