@@ -261,7 +261,8 @@ CREATE TABLE tReviewDeliverable (
     CompanyKey INT NOT NULL,
     ProjectKey INT NOT NULL,
     DeliverableName VARCHAR(200) NULL,
-    Completed TINYINT NULL
+    Completed TINYINT NULL,
+    FolderID VARCHAR(200) NULL
 );
 
 CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, RequestName VARCHAR(200) NULL);

@@ -150,7 +150,7 @@ Public Class AmazonWebDAV
 
         ' listBucketObj is shared by the instance, so each listing replaces the previous results.
         ' Callers copy the children out before the next call.
-        listBucketObj.ListBucket(True, URL, bucketName, "/", pathEndsWith(getFullPath(path, relativePath), False), accessKey, secretAccessKey)
+        listBucketObj.ListBucket(True, URL, bucketName, "/", keyName(pathEndsWith(getFullPath(path, relativePath), False)), accessKey, secretAccessKey)
 
         For Each bio As ListBucket.BucketItemObject In listBucketObj.BucketItemsArrayList
             item = New WebDAVListItem()
@@ -210,7 +210,7 @@ Public Class AmazonWebDAV
             extraParam = "response-content-disposition=attachment;filename=" & fileName & ""
         End If
 
-        Dim s As String = hlp.BuildExpiresURL(True, URL, bucketName, path, extraParam, Today.AddYears(1), accessKey, secretAccessKey)
+        Dim s As String = hlp.BuildExpiresURL(True, URL, bucketName, keyName(path), extraParam, Today.AddYears(1), accessKey, secretAccessKey)
 
         If forEmail Then
             ' Only names that were quoted, those with a space, are affected by this escaping.
@@ -419,7 +419,7 @@ Public Class AmazonWebDAV
                     Dim rh As Dictionary(Of String, String)
 
                     'Copies the srcPath to the newPath
-                    addRequestHeader(rh, "x-amz-copy-source", "/" & bucketName & "/" & srcPath)
+                    addRequestHeader(rh, "x-amz-copy-source", "/" & bucketName & "/" & keyName(srcPath))
 
                     ' A PUT carrying x-amz-copy-source makes S3 copy the object server-side, so no
                     ' file data passes through this server. The source is given as "/bucket/key".
@@ -918,6 +918,13 @@ Public Class AmazonWebDAV
         End If
     End Function
 
+    ''' <summary>
+    ''' The S3 key of a storage path; DORLEMEXAmazonWebDAV puts the company's folder before it.
+    ''' </summary>
+    Protected Overridable Function keyName(ByVal path As String) As String
+        Return path
+    End Function
+
     Private Function makeS3Request(ByVal requestMethod As String, ByVal path As String, Optional ByRef extraRequestHeaders As Dictionary(Of String, String) = Nothing, Optional ByVal sendData As String = "") As Boolean
         Return s3Rest.MakeRequest(prepareS3Request(requestMethod, path, extraRequestHeaders), requestMethod, extraRequestHeaders, sendData)
     End Function
@@ -934,7 +941,7 @@ Public Class AmazonWebDAV
         ' object. A literal "+" in a name becomes a space, and "%xx" sequences are decoded.
         path = server.UrlDecode(path)
 
-        getURL = s3Rest.BuildS3RequestURL(True, URL, bucketName, path, "")
+        getURL = s3Rest.BuildS3RequestURL(True, URL, bucketName, keyName(path), "")
 
         'Need to add the x-amz-date
         addRequestHeader(extraRequestHeaders, "x-amz-date", DateTime.UtcNow.ToString("r"))

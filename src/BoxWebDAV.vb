@@ -12,9 +12,9 @@ Public Class BoxWebDav
     Inherits ThirdPartyWebDAV
     Implements IReview
 
-    Public Const TOKEN_URL As String = "https://app.box.com/api/oauth2/token"
-    Public Const URL As String = "https://api.box.com/2.0/"
-    Public Const UPLOAD_URL As String = "https://upload.box.com/api/2.0/files/content"
+    Public Shared ReadOnly TOKEN_URL As String = setting("BoxTokenURL", "https://app.box.com/api/oauth2/token")
+    Public Shared ReadOnly URL As String = setting("BoxAPIURL", "https://api.box.com/2.0/")
+    Public Shared ReadOnly UPLOAD_URL As String = setting("BoxUploadURL", "https://upload.box.com/api/2.0/files/content")
     Public Const CLIENT_ID As String = "<BOX_CLIENT_ID>"
     Public Const CLIENT_SECRET As String = "<BOX_CLIENT_SECRET>"
 
@@ -474,7 +474,7 @@ Or System.Net.SecurityProtocolType.Tls12)
     Private Function getSharedLink(ByVal fileID As String) As String
         If Not userSessionLoaded Then loadSession()
         If bIsForDeliverable And boxSSO Then
-            Return "https://api.box.com/2.0//files/" & fileID.ToString & "/content|Authorization: Bearer " & token.accessToken 'new link for each download; download via URL
+            Return URL & "/files/" & fileID.ToString & "/content|Authorization: Bearer " & token.accessToken 'new link for each download; download via URL
         Else
             Dim o As New ASObject
             o("shared_link") = New ASObject
@@ -1439,7 +1439,7 @@ Or System.Net.SecurityProtocolType.Tls12)
                 'Download to local folder.
                 Dim file = New System.Net.WebClient()
                 file.Headers.Add(authHeader)
-                file.DownloadFile("https://api.box.com/2.0//files/" & fileID.ToString & "/content", localFilePath)
+                file.DownloadFile(URL & "/files/" & fileID.ToString & "/content", localFilePath)
 
                 Return getLocalDownloadURL(localFilePath)
             Catch ex As Exception

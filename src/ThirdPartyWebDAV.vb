@@ -35,6 +35,14 @@ Public MustInherit Class ThirdPartyWebDAV
         log(msg)
     End Sub
 
+    ''' <summary>
+    ''' The app setting, or defaultValue when it is not set (the cloud services' addresses).
+    ''' </summary>
+    Protected Shared Function setting(ByVal key As String, ByVal defaultValue As String) As String
+        Dim u As New Utilities
+        Return u.OverrideBlank(u.GetAppSetting(key), defaultValue)
+    End Function
+
     Protected Shared Sub log(ByVal msg As String)
         Dim u As New Utilities
         u.logDebug(msg)
@@ -61,8 +69,19 @@ Public MustInherit Class ThirdPartyWebDAV
     End Function
 
 #Region "IReview"
+    ' The backends write the review members below as public members of their own, most without
+    ' Implements; each interface call here is handed on to that member of the backend, by name.
+
+    ''' <summary>
+    ''' "" when the server lists the root, else the error.
+    ''' </summary>
     Private Function reviewTestServer() As String Implements IReview.testServer
-        Throw New NotImplementedException("File storage issue")
+        Try
+            getFolderItems("", False, False)
+            Return ""
+        Catch ex As Exception
+            Return ex.Message
+        End Try
     End Function
 
     Private Sub reviewClearFolder(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long) Implements IReview.clearReviewFolder
@@ -74,47 +93,47 @@ Public MustInherit Class ThirdPartyWebDAV
     End Function
 
     Private Function reviewGetRoundFolder(ByVal reviewDeliverableKey As Long, ByVal reviewRoundKey As Long) As WebDAVListItem Implements IReview.getRoundFolder
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).getRoundFolder(reviewDeliverableKey, reviewRoundKey)
     End Function
 
     Private Function reviewCreateSourceFolder(ByVal roundFolder As WebDAVListItem) As String Implements IReview.createSourceFolder
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).createSourceFolder(roundFolder)
     End Function
 
     Private Function reviewCopyFileToSource(ByVal filePath As String, ByVal sourceFolderID As String, ByVal reviewRoundFileKey As Long) As String Implements IReview.copyReviewFileToSource
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).copyReviewFileToSource(filePath, sourceFolderID, reviewRoundFileKey)
     End Function
 
     Private Sub reviewCopySourceFileToRound(ByVal roundFolder As WebDAVListItem, ByVal sourceFileID As String, ByVal newFileName As String) Implements IReview.copySourceFileToRound
-        Throw New NotImplementedException("File storage issue")
+        CObj(Me).copySourceFileToRound(roundFolder, sourceFileID, newFileName)
     End Sub
 
     Private Function reviewSourceFileDownloadURL(ByVal sourceFileID As String, Optional ByVal isForDeliverable As Boolean = False) As String Implements IReview.sourceFileDownloadURL
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).sourceFileDownloadURL(sourceFileID, isForDeliverable)
     End Function
 
     Private Function reviewSourceFileDownload(ByVal sourceFileID As String, ByVal localFilePath As String) As Boolean Implements IReview.sourceFileDownload
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).sourceFileDownload(sourceFileID, localFilePath)
     End Function
 
     Private ReadOnly Property reviewClassPerformsDownload As Boolean Implements IReview.classPerformsDownload
         Get
-            Throw New NotImplementedException("File storage issue")
+            Return CObj(Me).classPerformsDownload
         End Get
     End Property
 
     Private ReadOnly Property reviewClassPerformsUpload As Boolean Implements IReview.classPerformsUpload
         Get
-            Throw New NotImplementedException("File storage issue")
+            Return CObj(Me).classPerformsUpload
         End Get
     End Property
 
     Private Function reviewUpload(ByVal roundFolderID As String, ByVal localFilePath As String) As Boolean Implements IReview.reviewFileUpload
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).reviewFileUpload(roundFolderID, localFilePath)
     End Function
 
     Private Function reviewUploadURL(ByVal roundFolderID As String) As String Implements IReview.reviewFileUploadURL
-        Throw New NotImplementedException("File storage issue")
+        Return CObj(Me).reviewFileUploadURL(roundFolderID)
     End Function
 
     Private Sub reviewAppendError(ByVal message As String) Implements IReview.appendError, IReview.appendReviewError
