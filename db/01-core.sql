@@ -8,6 +8,11 @@ CREATE TABLE tCompany (
     OwnerCompanyKey INT NULL,
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
+    WebDavClientID VARCHAR(50) NULL,
+    WebDavCompanyName VARCHAR(200) NULL,
+    Phone VARCHAR(50) NULL,
+    Fax VARCHAR(50) NULL,
+    AccountManagerKey INT NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1,
     ParentCompany TINYINT NOT NULL DEFAULT 0,
@@ -33,6 +38,7 @@ CREATE TABLE tUser (
     LastName VARCHAR(100) NULL,
     Email VARCHAR(200) NULL,
     Phone1 VARCHAR(50) NULL,
+    AddressKey INT NULL,
     Active TINYINT NOT NULL DEFAULT 1,
     Administrator TINYINT NOT NULL DEFAULT 0,
     ClientVendorLogin TINYINT NOT NULL DEFAULT 0,
@@ -94,7 +100,9 @@ CREATE TABLE tPreference (
     LDAPVersion INT NOT NULL DEFAULT 3, LDAPSearchScope SMALLINT NOT NULL DEFAULT 2,
     LDAPFirstNameAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPLastNameAttr VARCHAR(100) NOT NULL DEFAULT '',
     LDAPEmailAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPPhoneAttr VARCHAR(100) NOT NULL DEFAULT '',
-    LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT ''
+    LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT '',
+    WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(1000) NULL,
+    CalendarNotificationsToStaffOnly TINYINT NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (
