@@ -122,6 +122,8 @@ Public Class AmazonWebDAV
     ''' </summary>
     Public Overrides Function getFolderItems(path As String, Optional ByVal createMissingFolder As Boolean = True, Optional ByVal ignoreGeneralErrors As Boolean = False) As System.Array
         Dim folder As WebDAVListItem = getFolder(path)
+        ' A missing folder is made as the other backends make it: its empty marker object.
+        If createMissingFolder AndAlso Not folder.hasChildren AndAlso Not objectExists(pathEndsWith(getFullPath(path), False)) Then makeS3Request("PUT", pathEndsWith(getFullPath(path), False))
         Dim excludedHT As Hashtable = secList.getFolderExcludedHashTable(path)
         Dim al As ArrayList = New ArrayList()
         Dim showItem As Boolean
@@ -362,6 +364,7 @@ Public Class AmazonWebDAV
             Else
                 srcPath = getFullPath(srcPath, relativePath)
                 newPath = getFullPath(newPath, relativePath)
+                newParPath = getParentPath(newParPath)
             End If
 
             newItemExists = objectExists(newPath)
@@ -466,6 +469,8 @@ Public Class AmazonWebDAV
     ''' final delete of the folder's own marker.
     ''' </summary>
     Public Overrides Function deleteFolder(path As String, Optional relativePath As Boolean = True) As Boolean
+        ' A path given under the server's address (as attachment deletes give it) is taken from there.
+        If webDAVServerURL.Length > 0 AndAlso path.StartsWith(u.EndsWith(webDAVServerURL, "/")) Then path = path.Substring(u.EndsWith(webDAVServerURL, "/").Length)
         Dim fullPath As String = getFullPath(path, relativePath)
 
         If pathEndsWith(fullPath, False).ToLower = pathEndsWith(pathEndsWith(rootPath, False) & "active", False).ToLower Or _

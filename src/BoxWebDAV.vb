@@ -441,7 +441,7 @@ Or System.Net.SecurityProtocolType.Tls12)
     End Function
 
     Public Overrides Function setPath(ByVal path As String) As String
-        Return u.EndsWith(serverOptions.rootPath, "/") & MyBase.setPath(path)
+        Return pathEndsWith(serverOptions.rootPath, False) & MyBase.setPath(path)
     End Function
 
     Public Overrides Function getRelativePath(ByVal path As String) As String
@@ -567,7 +567,11 @@ Or System.Net.SecurityProtocolType.Tls12)
 
     Public Overrides Function newFolder(ByVal path As String, ByVal folderName As String, Optional ByVal relativePath As Boolean = True, Optional ByVal ignoreError As Boolean = False) As String
         Dim bPath As New BoxPath(path)
-        Return newFolderOnBox(bPath.id, folderName)
+        If bPath.id < 0 Then
+            Dim parent As WebDAVListItem = getFolderByPath(bPath.path, relativePath)
+            If Not parent Is Nothing Then bPath.id = parent.id
+        End If
+        Return newFolderOnBox(bPath.id, folderName.TrimEnd("/"))
     End Function
 
     Private Function newFolderOnBox(ByVal parentFolderID As Long, ByVal folderName As String) As String

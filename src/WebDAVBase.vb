@@ -607,13 +607,16 @@ Public MustInherit Class WebDAVBase
                 Else
                     srcPath = u.EndsWith(webDAVServerURL, "/") & statusFolder & u.EndsWith(clientPath, "/") & projectNode
                 End If
-                ' For DORLEMEXWebDAV the destination client folder is created first, with
-                ' ignoreError set, so the move has a parent to land in.
-                If TypeOf (Me) Is DORLEMEXWebDAV Then
+                ' For DORLEMEXWebDAV and BoxWebDav the destination client folder is created first,
+                ' with ignoreError set, so the move has a parent to land in.
+                If TypeOf (Me) Is DORLEMEXWebDAV Or TypeOf (Me) Is BoxWebDav Then
                     newFolder(u.EndsWith(webDAVServerURL, "/") & statusFolder, clientNode, False, True)
                 End If
                 If TypeOf (Me) Is BoxWebDav Then
                     moveSuccess = moveFolder(srcPath, projectNode, destPath, WebDAV.OverwriteOption.REPLACE, True)
+                ElseIf TypeOf (Me) Is AmazonWebDAV Then
+                    ' An S3 folder is moved onto its new path, not into a parent (as copyProjectFolder does).
+                    moveSuccess = moveFolder(srcPath, projectNode, pathEndsWith(destPath, False) & projectNode, WebDAV.OverwriteOption.REPLACE, False)
                 Else
                     moveSuccess = moveFolder(srcPath, projectNode, destPath, WebDAV.OverwriteOption.REPLACE, False)
                 End If
