@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the library into web/bin, starts MariaDB with db/ loaded, the mail servers, slapd (db/start-slapd.sh) and the WebDAV servers, and serves web/ through
+# Builds the library into web/bin, starts MariaDB with db/ loaded, the mail servers, slapd (db/start-slapd.sh), the WebDAV servers and the cloud storage servers, and serves web/ through
 # mono-fastcgi-server4 behind nginx on http://127.0.0.1:8080/ (the remoting gateway is /gateway.aspx).
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -10,6 +10,7 @@ bash db/start-mariadb.sh
 bash mail/start-mail.sh
 bash db/start-slapd.sh
 bash stubs/start-webdav.sh
+bash stubs/start-cloud.sh
 mkdir -p .data/web
 pkill -f fastcgi-mono-server4 || true
 nohup fastcgi-mono-server4 /applications=/:"$root/web" /socket=tcp:127.0.0.1:9000 /loglevels=Error > .data/web/fastcgi.log 2>&1 &

@@ -18,7 +18,7 @@ fi
 
 if ! curl -s -o /dev/null "$S3"; then
     export PATH="$HOME/.pyenv/shims:$PATH"
-    command -v moto_server >/dev/null || python3 -m pip install -q 'moto[server]'
+    command -v moto_server >/dev/null || python3 -m pip install -q 'moto[server]' || python3 -m pip install -q --break-system-packages 'moto[server]'
     hostport=${S3#*://}
     setsid moto_server -H "${hostport%:*}" -p "${hostport##*:}" </dev/null >.data/moto.log 2>&1 &
     for _ in $(seq 60); do curl -s -o /dev/null "$S3" && break; sleep 0.5; done

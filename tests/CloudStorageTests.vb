@@ -259,6 +259,16 @@ Public Class CloudStorageTests
     End Sub
 
     <Fact>
+    Public Sub DropboxGivesAnImagesThumbnail()
+        Dim wd As WebDAV = Project("dropbox", 9)
+        wd.getFolderItems("")
+        Using wc As New WebClient
+            wc.UploadData(wd.getDropboxUploadURL("dot.png", "dot.png"), Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAIAAAACCAIAAAD91JpzAAAAEElEQVR4nGP4z8AARAwQCgAf7gP9i18U1AAAAABJRU5ErkJggg=="))
+        End Using
+        Assert.StartsWith("data:image/jpeg;base64,/9j/", wd.getDropboxThumbnail("", Item(wd, "", "dot.png"), "w32h32"))
+    End Sub
+
+    <Fact>
     Public Sub BoxSignsInWithItsCodeAndAnExpiredTokenIsRefreshedAndTheCallRepeated()
         Assert.False(BoxWebDav.validateAuthCode(14001, "not-a-code"))
         Assert.True(BoxWebDav.validateAuthCode(14001, BoxCode()))
