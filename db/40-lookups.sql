@@ -13,10 +13,13 @@ CREATE TABLE tProject (
     Active TINYINT NOT NULL DEFAULT 1, Closed TINYINT NOT NULL DEFAULT 0,
     Template TINYINT NULL, TemplateActive TINYINT NULL, AnyoneChargeTime TINYINT NOT NULL DEFAULT 0,
     AccountManager INT NULL,
+    FilesArchived TINYINT NOT NULL DEFAULT 0,
+    WebDavProjectNumber VARCHAR(50) NULL,
+    WebDavProjectName VARCHAR(200) NULL,
+    Description TEXT NULL, BillingContact INT NULL, RecalcRequired TINYINT NOT NULL DEFAULT 0,
     StartDate DATETIME NULL,
     WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
-    WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL,
-    WebDavProjectNumber VARCHAR(50) NULL, WebDavProjectName VARCHAR(200) NULL, FilesArchived TINYINT NOT NULL DEFAULT 0
+    WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL
 );
 
 CREATE TABLE tProjectStatus (
@@ -57,7 +60,9 @@ CREATE TABLE tTaskUser (TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, Tas
 
 CREATE TABLE tClass (ClassKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, ClassID VARCHAR(50) NULL, ClassName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 
-CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, Entity VARCHAR(50) NULL, EntityKey INT NULL, AddressName VARCHAR(200) NULL);
+CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, Entity VARCHAR(50) NULL, EntityKey INT NULL, AddressName VARCHAR(200) NULL,
+    Address1 VARCHAR(200) NULL, Address2 VARCHAR(200) NULL, Address3 VARCHAR(200) NULL, City VARCHAR(100) NULL,
+    State VARCHAR(100) NULL, PostalCode VARCHAR(20) NULL, Country VARCHAR(100) NULL);
 
 -- Ledger companies and which records (Entity 'tCompany', 'tOffice', 'tUser', 'tTeam', 'tGLAccount', 'tItem') belong to them.
 CREATE TABLE tGLCompany (
@@ -103,7 +108,8 @@ CREATE TABLE tOffice (
     CompanyKey INT NOT NULL,
     OfficeID VARCHAR(50) NULL,
     OfficeName VARCHAR(200) NULL,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    WebDavServerKey INT NULL
 );
 
 CREATE TABLE tTeam (TeamKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TeamName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
@@ -280,7 +286,7 @@ CREATE TABLE tReviewDeliverable (
     ProjectKey INT NOT NULL,
     DeliverableName VARCHAR(200) NULL,
     Completed TINYINT NULL,
-    DeliverableFolderID VARCHAR(200) NULL
+    FolderID VARCHAR(200) NULL
 );
 
 CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, RequestName VARCHAR(200) NULL);
@@ -413,7 +419,7 @@ CREATE VIEW vUserName AS
     SELECT u.UserKey, u.UserID, u.FirstName, u.LastName,
         TRIM(CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, ''))) AS UserName,
         TRIM(CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, ''))) AS UserFullName,
-        u.Email, u.Title, u.CompanyKey, c.CompanyName, c.ParentCompanyKey, u.OwnerCompanyKey, u.OwnerKey, u.CMFolderKey,
+        u.Email, u.Phone1, u.Title, u.CompanyKey, c.CompanyName, c.ParentCompanyKey, u.OwnerCompanyKey, u.OwnerKey, u.CMFolderKey,
         u.Active, u.ClientVendorLogin, u.Contractor, u.GLCompanyKey, u.TimeZoneIndex
     FROM tUser u LEFT JOIN tCompany c ON c.CompanyKey = u.CompanyKey;
 
@@ -426,8 +432,10 @@ END//
 
 CREATE PROCEDURE sptUserGet(IN UserKey INT)
 BEGIN
-    SELECT u.*, v.UserName, v.CompanyName, u.TimeZoneIndex AS TimeZone
+    SELECT u.*, v.UserName, v.CompanyName, u.TimeZoneIndex AS TimeZone, u.Phone1 AS Phone,
+        a.Address1, a.Address2, a.Address3, a.City, a.State, a.PostalCode
     FROM tUser u INNER JOIN vUserName v ON v.UserKey = u.UserKey
+    LEFT JOIN tAddress a ON a.AddressKey = u.AddressKey
     WHERE u.UserKey = UserKey;
 END//
 

@@ -1,16 +1,8 @@
 -- Helper library, part 2: scheduling, assignment hours, roll-ups, names and rows by key, preferences,
 -- drop-down lists, links, tokens and short links, calendar time-zone shifts and timelines.
 
--- Task predecessors and the daily hour buckets of assignments (projects, tasks and assignments are in
--- 40-lookups.sql). Lag in working days, or in weeks when InWeeks is 1.
-CREATE TABLE tTaskPredecessor (
-    TaskKey INT NOT NULL,
-    PredecessorKey INT NOT NULL,
-    Lag INT NOT NULL DEFAULT 0,
-    InWeeks TINYINT NOT NULL DEFAULT 0,
-    PRIMARY KEY (TaskKey, PredecessorKey)
-);
-
+-- The daily hour buckets of assignments (TaskUserHour); projects, tasks and assignments are in
+-- 40-lookups.sql, predecessors and time entries in 50-calendar.sql.
 CREATE TABLE tTaskUserHour (
     TaskUserKey INT NOT NULL,
     UserKey INT NULL,
@@ -26,20 +18,7 @@ CREATE TABLE tTaskUserStatus (
     DefaultPercentComp INT NULL
 );
 
--- Transactions rolled up per project: Status 4 approved, 5 posted; billed once InvoiceLineKey is set.
-CREATE TABLE tTime (
-    TimeKey CHAR(36) NOT NULL PRIMARY KEY,
-    UserKey INT NULL,
-    ProjectKey INT NULL,
-    TaskKey INT NULL,
-    WorkDate DATETIME NULL,
-    ActualHours DECIMAL(9,2) NOT NULL DEFAULT 0,
-    ActualRate DECIMAL(24,4) NOT NULL DEFAULT 0,
-    Status SMALLINT NOT NULL DEFAULT 1,
-    InvoiceLineKey INT NULL,
-    WriteOff TINYINT NOT NULL DEFAULT 0
-);
-
+-- Expense receipts, rolled up per project as time entries are (tTime).
 CREATE TABLE tExpenseReceipt (
     ExpenseReceiptKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     ProjectKey INT NULL,
@@ -62,24 +41,6 @@ CREATE TABLE tProjectRollup (
     PRIMARY KEY (ProjectKey, TranType)
 );
 
--- Calendar events (stored in UTC) and who organises or attends them.
-CREATE TABLE tCalendar (
-    CalendarKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NULL,
-    Subject VARCHAR(500) NULL,
-    EventStart DATETIME NULL,
-    EventEnd DATETIME NULL,
-    AllDayEvent TINYINT NOT NULL DEFAULT 0,
-    BlockOutOnSchedule TINYINT NOT NULL DEFAULT 0
-);
-
-CREATE TABLE tCalendarAttendee (
-    CalendarKey INT NOT NULL,
-    Entity VARCHAR(50) NOT NULL,
-    EntityKey INT NOT NULL,
-    PRIMARY KEY (CalendarKey, Entity, EntityKey)
-);
-
 -- Links of a record: Type 1 a file, 2 a URL, 3 a form.
 CREATE TABLE tLink (
     LinkKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -91,21 +52,6 @@ CREATE TABLE tLink (
     URL VARCHAR(2000) NULL,
     URLName VARCHAR(300) NULL,
     FormKey INT NULL
-);
-
-CREATE TABLE tForm (
-    FormKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    FormDefKey INT NULL,
-    Subject VARCHAR(500) NULL
-);
-
-CREATE TABLE tUrl (
-    UrlKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NULL,
-    UserKey INT NULL,
-    DestinationURL TEXT NULL,
-    DateExpires DATETIME NULL,
-    DateCreated DATETIME NULL
 );
 
 CREATE TABLE tUserPreference (
@@ -130,9 +76,7 @@ CREATE TABLE tProjectBillingStatus (ProjectBillingStatusKey INT NOT NULL AUTO_IN
 CREATE TABLE tTimeRateSheet (TimeRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
 CREATE TABLE tItemRateSheet (ItemRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
 CREATE TABLE tTitleRateSheet (TitleRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
-CREATE TABLE tActivity (ActivityKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, Subject VARCHAR(500) NULL, ActivityStatusKey INT NULL);
 CREATE TABLE tActivityStatus (ActivityStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, StatusName VARCHAR(200) NULL);
-CREATE TABLE tReviewRound (ReviewRoundKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ReviewDeliverableKey INT NOT NULL, Platinum TINYINT NOT NULL DEFAULT 0, FolderID VARCHAR(200) NULL);
 CREATE TABLE tApprovalStep (ApprovalStepKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ReviewRoundKey INT NULL, DaysToApprove INT NULL, DueDate DATETIME NULL);
 
 DELIMITER //
@@ -271,23 +215,6 @@ BEGIN
     WHERE p.ProjectKey = ProjectKey;
 END//
 
-CREATE PROCEDURE sptProjectGetWebDavFolderNames(IN ProjectKey INT)
-BEGIN
-    SELECT p.OfficeKey, p.WebDavProjectNumber, p.ProjectNumber, p.WebDavProjectName, p.ProjectName,
-        c.WebDavClientID, c.CustomerID, c.WebDavCompanyName, c.CompanyName, p.FilesArchived
-    FROM tProject p LEFT JOIN tCompany c ON c.CompanyKey = p.ClientKey
-    WHERE p.ProjectKey = ProjectKey;
-END//
-
--- A campaign in the shape of a project's folder names.
-CREATE PROCEDURE sptCampaignGetWebDavFolderNames(IN CampaignKey INT)
-BEGIN
-    SELECT NULL AS OfficeKey, NULL AS WebDavProjectNumber, ca.CampaignID AS ProjectNumber, NULL AS WebDavProjectName,
-        ca.CampaignName AS ProjectName, c.WebDavClientID, c.CustomerID, c.WebDavCompanyName, c.CompanyName, 0 AS FilesArchived
-    FROM tCampaign ca LEFT JOIN tCompany c ON c.CompanyKey = ca.ClientKey
-    WHERE ca.CampaignKey = CampaignKey;
-END//
-
 CREATE PROCEDURE sptCampaignGet(IN CampaignKey INT)
 BEGIN
     SELECT ca.* FROM tCampaign ca WHERE ca.CampaignKey = CampaignKey;
@@ -318,12 +245,6 @@ BEGIN
         WHERE u.UserKey = UserKey AND s.DefaultPercentComp = DefaultPercentComp);
 END//
 
-CREATE PROCEDURE sptReviewRoundGet(IN ReviewRoundKey INT)
-BEGIN
-    SELECT r.*, rd.ProjectKey, rd.DeliverableFolderID FROM tReviewRound r
-    INNER JOIN tReviewDeliverable rd ON rd.ReviewDeliverableKey = r.ReviewDeliverableKey WHERE r.ReviewRoundKey = ReviewRoundKey;
-END//
-
 CREATE PROCEDURE sptApprovalStepGetDelAllDetails(IN ApprovalStepKey INT)
 BEGIN
     SELECT s.*, rd.ProjectKey, p.CompanyKey FROM tApprovalStep s
@@ -337,7 +258,6 @@ CREATE PROCEDURE sptGLAccountGet(IN GLAccountKey INT) BEGIN SELECT x.* FROM tGLA
 CREATE PROCEDURE sptGLCompanyGet(IN GLCompanyKey INT) BEGIN SELECT x.* FROM tGLCompany x WHERE x.GLCompanyKey = GLCompanyKey; END//
 CREATE PROCEDURE sptGLBudgetGet(IN GLBudgetKey INT) BEGIN SELECT x.* FROM tGLBudget x WHERE x.GLBudgetKey = GLBudgetKey; END//
 CREATE PROCEDURE sptClassGet(IN ClassKey INT) BEGIN SELECT x.* FROM tClass x WHERE x.ClassKey = ClassKey; END//
-CREATE PROCEDURE sptOfficeGet(IN OfficeKey INT) BEGIN SELECT x.* FROM tOffice x WHERE x.OfficeKey = OfficeKey; END//
 CREATE PROCEDURE sptDepartmentGet(IN DepartmentKey INT) BEGIN SELECT x.* FROM tDepartment x WHERE x.DepartmentKey = DepartmentKey; END//
 CREATE PROCEDURE sptItemGet(IN ItemKey INT) BEGIN SELECT x.* FROM tItem x WHERE x.ItemKey = ItemKey; END//
 CREATE PROCEDURE sptItemDepartmentGet(IN ItemKey INT) BEGIN SELECT d.* FROM tItem x INNER JOIN tDepartment d ON d.DepartmentKey = x.DepartmentKey WHERE x.ItemKey = ItemKey; END//
@@ -504,12 +424,6 @@ CREATE PROCEDURE sptUserPreferenceUpdateToken(IN UserKey INT, IN PrivateUserToke
 BEGIN
     INSERT INTO tUserPreference (UserKey, PrivateUserToken, PublicUserToken) VALUES (UserKey, PrivateUserToken, PublicUserToken)
         ON DUPLICATE KEY UPDATE PrivateUserToken = VALUES(PrivateUserToken), PublicUserToken = VALUES(PublicUserToken);
-END//
-
-CREATE PROCEDURE sptUrlInsert(IN CompanyKey INT, IN UserKey INT, IN DestinationUrl TEXT, IN DateExpires DATETIME, OUT ReturnValue INT)
-BEGIN
-    INSERT INTO tUrl (CompanyKey, UserKey, DestinationURL, DateExpires, DateCreated) VALUES (CompanyKey, UserKey, DestinationUrl, DateExpires, UTC_TIMESTAMP());
-    SET ReturnValue = LAST_INSERT_ID();
 END//
 
 CREATE PROCEDURE sptUrlGet(IN UrlKey INT)

@@ -66,12 +66,12 @@ Public Class Functions2Tests
 
     <Fact>
     Public Sub ProjectRollupFollowsANewTimeEntry()
-        Sql("INSERT INTO tTime (TimeKey, ProjectKey, ActualHours, ActualRate, Status) VALUES ('18000000-0000-0000-0000-000000000001', 18001, 2, 100, 4)")
+        Sql("INSERT INTO tTime (TimeKey, UserKey, ProjectKey, ActualHours, ActualRate, Status) VALUES ('18000000-0000-0000-0000-000000000001', 18002, 18001, 2, 100, 4)")
         f.ProjectRollup(18000, "18001|x|", Functions.ProjectRollupTranType.Time, 1, 1, 1, 1)
         Dim totals = Function() Scalar("SELECT CONCAT(Quantity + 0e0, '/', Amount + 0e0, '/', ApprovedAmount + 0e0, '/', UnbilledAmount + 0e0) FROM tProjectRollup WHERE ProjectKey = 18001 AND TranType = 3")
         Assert.Equal("2/200/200/200", totals())
 
-        Sql("INSERT INTO tTime (TimeKey, ProjectKey, ActualHours, ActualRate, Status) VALUES ('18000000-0000-0000-0000-000000000002', 18001, 1.5, 100, 1)")
+        Sql("INSERT INTO tTime (TimeKey, UserKey, ProjectKey, ActualHours, ActualRate, Status) VALUES ('18000000-0000-0000-0000-000000000002', 18002, 18001, 1.5, 100, 1)")
         ' Only the base totals are recomputed; the approved and unbilled ones stand.
         f.ProjectRollup(18000, "18001", Functions.ProjectRollupTranType.Time, 1, 0, 0, 0)
         Assert.Equal("3.5/350/200/200", totals())
