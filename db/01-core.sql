@@ -9,7 +9,16 @@ CREATE TABLE tCompany (
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    Phone VARCHAR(100) NULL,
+    BillableClient TINYINT NOT NULL DEFAULT 0,
+    Vendor TINYINT NOT NULL DEFAULT 0,
+    VendorID VARCHAR(50) NULL,
+    ItemMarkup DECIMAL(24,4) NULL,
+    IOCommission DECIMAL(24,4) NULL,
+    BCCommission DECIMAL(24,4) NULL,
+    DefaultExpenseAccountKey INT NULL,
+    DefaultSalesAccountKey INT NULL
 );
 
 CREATE TABLE tUser (
@@ -65,7 +74,12 @@ CREATE TABLE tPreference (
     ReportLogo VARCHAR(200) NULL,
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
-    PwdNotSimilarToUserID TINYINT NULL
+    PwdNotSimilarToUserID TINYINT NULL,
+    AdvBillAccountNumber VARCHAR(100) NULL, DefaultAPAccountNumber VARCHAR(100) NULL,
+    DefaultARAccountNumber VARCHAR(100) NULL, DefaultCashAccountNumber VARCHAR(100) NULL,
+    DiscountAccountNumber VARCHAR(100) NULL, UnappliedCashAccountNumber VARCHAR(100) NULL,
+    WriteOffAccountNumber VARCHAR(100) NULL, WIPExpenseAssetAccountNumber VARCHAR(100) NULL,
+    DefaultExpenseAccountNumber VARCHAR(100) NULL, DefaultSalesAccountNumber VARCHAR(100) NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (

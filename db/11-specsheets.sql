@@ -1,7 +1,9 @@
 -- Spec sheets.
 
 CREATE TABLE tSpecSheet (
-    SpecSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY
+    SpecSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+    CompanyKey INT NULL,
+    SpecSheetID VARCHAR(50) NULL
 );
 
 DELIMITER //

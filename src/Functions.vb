@@ -428,7 +428,7 @@ Partial Public Class Functions
                 If TaskID.Length = 0 Then
                     result = 0
                 Else
-                    ItemKey = ValidTask(CompanyKey, TaskID, TaskRestriction.BudgetOnly)
+                    ItemKey = ValidTask(ProjectKey, TaskID, TaskRestriction.BudgetOnly)
                     If ItemKey = Nothing Then
                         result = 0
                     Else
