@@ -2,58 +2,6 @@
 -- working days, rights and the action log of Functions. A Valid* lookup answers the key of the row whose
 -- ID or name matches within the company, or 0 (ReturnValue stands for SQL Server's RETURN value).
 
-CREATE TABLE tProject (
-    ProjectKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ProjectNumber VARCHAR(50) NULL,
-    ProjectName VARCHAR(200) NULL,
-    ClientKey INT NULL,
-    GLCompanyKey INT NULL,
-    ClassKey INT NULL,
-    Active TINYINT NOT NULL DEFAULT 1,
-    GetMarkupFrom SMALLINT NULL,
-    ItemMarkup DECIMAL(24,4) NULL,
-    IOCommission DECIMAL(24,4) NULL,
-    BCCommission DECIMAL(24,4) NULL,
-    ItemRateSheetKey INT NULL,
-    BudgetExpenses DECIMAL(24,4) NULL,
-    WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
-    WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL
-);
-
-CREATE TABLE tTask (
-    TaskKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectKey INT NOT NULL,
-    TaskID VARCHAR(50) NULL,
-    TaskName VARCHAR(500) NULL,
-    TrackBudget TINYINT NOT NULL DEFAULT 1,
-    Markup DECIMAL(24,4) NULL,
-    IOCommission DECIMAL(24,4) NULL,
-    BCCommission DECIMAL(24,4) NULL,
-    BudgetExpenses DECIMAL(24,4) NULL,
-    PercComp INT NULL,
-    TaskConstraint INT NOT NULL DEFAULT 0,
-    ConstraintDate DATETIME NULL
-);
-
-CREATE TABLE tTaskUser (
-    TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    TaskKey INT NOT NULL,
-    UserKey INT NOT NULL
-);
-
-CREATE TABLE tItem (
-    ItemKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    ItemID VARCHAR(50) NULL,
-    ItemName VARCHAR(200) NULL,
-    ItemType SMALLINT NOT NULL DEFAULT 0,
-    Active TINYINT NOT NULL DEFAULT 1,
-    Markup DECIMAL(24,4) NULL,
-    UnitRate DECIMAL(24,4) NULL,
-    ExpenseAccountKey INT NULL
-);
-
 CREATE TABLE tItemRateSheetDetail (
     ItemRateSheetKey INT NOT NULL,
     ItemKey INT NOT NULL,
@@ -63,78 +11,27 @@ CREATE TABLE tItemRateSheetDetail (
     PRIMARY KEY (ItemRateSheetKey, ItemKey)
 );
 
-CREATE TABLE tGLAccount (
-    GLAccountKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    AccountNumber VARCHAR(100) NULL,
-    AccountName VARCHAR(200) NULL,
-    AccountType SMALLINT NULL,
-    Rollup TINYINT NOT NULL DEFAULT 0,
-    Active TINYINT NOT NULL DEFAULT 1
-);
-
--- The GL companies a client, office, item or GL account belongs to (Entity 'tCompany', 'tOffice' ...).
-CREATE TABLE tGLCompanyAccess (
-    Entity VARCHAR(50) NOT NULL,
-    EntityKey INT NOT NULL,
-    GLCompanyKey INT NOT NULL,
-    PRIMARY KEY (Entity, EntityKey, GLCompanyKey)
-);
-
-CREATE TABLE tGLCompany (GLCompanyKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, GLCompanyID VARCHAR(50) NULL, GLCompanyName VARCHAR(200) NULL);
-CREATE TABLE tClass (ClassKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClassID VARCHAR(50) NULL, ClassName VARCHAR(200) NULL);
-CREATE TABLE tOffice (OfficeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, OfficeID VARCHAR(50) NULL, OfficeName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tDepartment (DepartmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, DepartmentName VARCHAR(200) NULL);
-CREATE TABLE tSalesTax (SalesTaxKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SalesTaxID VARCHAR(100) NULL, SalesTaxName VARCHAR(200) NULL);
 CREATE TABLE tPaymentTerms (PaymentTermsKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TermsDescription VARCHAR(100) NULL);
-CREATE TABLE tVoucher (VoucherKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, VendorKey INT NULL, InvoiceNumber VARCHAR(100) NULL);
-CREATE TABLE tInvoice (InvoiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, InvoiceNumber VARCHAR(35) NULL);
-CREATE TABLE tEstimate (EstimateKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, EstimateNumber VARCHAR(50) NULL);
-CREATE TABLE tLayout (LayoutKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, LayoutName VARCHAR(500) NULL, Entity VARCHAR(50) NULL, Active TINYINT NOT NULL DEFAULT 1);
 CREATE TABLE tEstimateTemplate (EstimateTemplateKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TemplateName VARCHAR(100) NULL);
 CREATE TABLE tInvoiceTemplate (InvoiceTemplateKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TemplateName VARCHAR(100) NULL);
 CREATE TABLE tItemRateSheet (ItemRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(100) NULL);
 CREATE TABLE tTimeRateSheet (TimeRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(100) NULL);
 CREATE TABLE tTitleRateSheet (TitleRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(100) NULL);
 CREATE TABLE tWorkType (WorkTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, WorkTypeID VARCHAR(100) NULL, WorkTypeName VARCHAR(200) NULL);
-CREATE TABLE tBillingGroup (BillingGroupKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, BillingGroupCode VARCHAR(50) NULL, GLCompanyKey INT NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tRetainer (RetainerKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClientKey INT NULL, Title VARCHAR(100) NULL);
 CREATE TABLE tJournalEntry (JournalEntryKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, JournalNumber VARCHAR(100) NULL);
 CREATE TABLE tCheckMethod (CheckMethodKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, CheckMethod VARCHAR(100) NULL);
-CREATE TABLE tStandardText (StandardTextKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TextName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tCurrency (CurrencyID VARCHAR(10) NOT NULL PRIMARY KEY, Description VARCHAR(100) NULL);
 -- Charge-back codes: the ones an outside system lists as valid, and the ones taken into the company's list.
 CREATE TABLE tCBCodeExternal (CompanyKey INT NOT NULL, CBCode VARCHAR(100) NOT NULL, PRIMARY KEY (CompanyKey, CBCode));
 CREATE TABLE tCBCode (CBCodeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, CBCode VARCHAR(100) NOT NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tPurchaseOrder (PurchaseOrderKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, PurchaseOrderNumber VARCHAR(100) NULL, POKind SMALLINT NOT NULL DEFAULT 0);
-CREATE TABLE tPurchaseOrderDetail (PurchaseOrderDetailKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, PurchaseOrderKey INT NOT NULL, ProjectKey INT NULL, TaskKey INT NULL, ItemKey INT NULL, TotalCost DECIMAL(24,4) NULL);
-CREATE TABLE tPurchaseOrderType (PurchaseOrderTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, PurchaseOrderTypeName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 CREATE TABLE tFieldSet (FieldSetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, OwnerEntityKey INT NOT NULL, AssociatedEntity VARCHAR(50) NULL, FieldSetID VARCHAR(50) NULL, FieldSetName VARCHAR(200) NULL);
-CREATE TABLE tMediaMarket (MediaMarketKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, MarketID VARCHAR(50) NULL);
-CREATE TABLE tMediaEstimate (MediaEstimateKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, EstimateID VARCHAR(50) NULL);
-CREATE TABLE tCompanyMedia (CompanyMediaKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, MediaKind SMALLINT NULL, VendorKey INT NULL, StationID VARCHAR(50) NULL);
-CREATE TABLE tTeam (TeamKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TeamName VARCHAR(200) NULL);
 CREATE TABLE tActivityType (ActivityTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TypeName VARCHAR(200) NULL);
-CREATE TABLE tRequest (RequestKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClientKey INT NULL, RequestID VARCHAR(50) NULL, Status SMALLINT NULL);
-CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RequestPrefix VARCHAR(50) NULL, RequestName VARCHAR(200) NULL);
-CREATE TABLE tTimelineSegment (TimelineSegmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SegmentName VARCHAR(500) NULL);
-CREATE TABLE tProjectType (ProjectTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectTypeName VARCHAR(100) NULL);
-CREATE TABLE tProjectStatus (ProjectStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectStatusID VARCHAR(30) NULL, ProjectStatus VARCHAR(200) NULL);
 CREATE TABLE tProjectBillingStatus (ProjectBillingStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectBillingStatusID VARCHAR(30) NULL);
 CREATE TABLE tReportGroup (ReportGroupKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, GroupName VARCHAR(100) NULL);
-CREATE TABLE tService (ServiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ServiceCode VARCHAR(50) NULL, Description VARCHAR(200) NULL);
 CREATE TABLE tTitle (TitleKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TitleID VARCHAR(50) NULL, TitleName VARCHAR(200) NULL);
 CREATE TABLE tSkill (SkillKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SkillName VARCHAR(300) NULL);
 CREATE TABLE tSource (SourceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SourceName VARCHAR(200) NULL);
 CREATE TABLE tCompanyType (CompanyTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, CompanyTypeName VARCHAR(50) NULL);
-CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, AddressName VARCHAR(100) NULL);
-CREATE TABLE tClientDivision (ClientDivisionKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClientKey INT NULL, DivisionName VARCHAR(200) NULL);
-CREATE TABLE tClientProduct (ClientProductKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ClientKey INT NULL, ClientDivisionKey INT NULL, ProductName VARCHAR(200) NULL);
-CREATE TABLE tLead (LeadKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ContactCompanyKey INT NULL, Subject VARCHAR(200) NULL);
-CREATE TABLE tLeadStatus (LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, LeadStatusName VARCHAR(100) NULL);
-CREATE TABLE tLeadStage (LeadStageKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, LeadStageName VARCHAR(100) NULL);
 CREATE TABLE tLeadOutcome (LeadOutcomeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, Outcome VARCHAR(100) NULL);
-CREATE TABLE tUserLead (UserLeadKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, FirstName VARCHAR(100) NULL, LastName VARCHAR(100) NULL, Email VARCHAR(200) NULL);
 CREATE TABLE tSecurityGroup (SecurityGroupKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, GroupName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 CREATE TABLE tMarketingList (MarketingListKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ListName VARCHAR(500) NULL);
 -- A folder is a user's own (UserKey) or the company's (no UserKey).
@@ -183,11 +80,6 @@ CREATE FUNCTION fnGLCompanyAllowed(CompanyKey INT, RowGLCompanyKey INT, GLCompan
             OR EXISTS (SELECT 1 FROM tUserGLCompanyAccess ua WHERE ua.UserKey = UserKey AND ua.GLCompanyKey = RowGLCompanyKey)))//
 
 -- Companies, clients, vendors, people, leads and folders (J92)
-
-CREATE PROCEDURE sptCompanyGet(IN CompanyKey INT)
-BEGIN
-    SELECT c.* FROM tCompany c WHERE c.CompanyKey = CompanyKey;
-END//
 
 CREATE PROCEDURE sptCompanyValidClient(IN CompanyKey INT, IN CustomerID VARCHAR(50), IN ActiveOnly SMALLINT, OUT ReturnValue INT)
     SET ReturnValue = IFNULL((SELECT c.CompanyKey FROM tCompany c WHERE c.OwnerCompanyKey = CompanyKey AND c.BillableClient = 1
@@ -240,13 +132,8 @@ END//
 
 CREATE PROCEDURE sptClientProductGetByName(IN CompanyKey INT, IN ClientKey INT, IN ClientDivisionKey INT, IN ProductName VARCHAR(200))
 BEGIN
-    SELECT p.* FROM tClientProduct p WHERE p.CompanyKey = CompanyKey AND p.ClientKey = ClientKey
+    SELECT p.* FROM tClientProduct p WHERE p.ClientKey = ClientKey
         AND (ClientDivisionKey IS NULL OR p.ClientDivisionKey = ClientDivisionKey) AND p.ProductName = ProductName LIMIT 1;
-END//
-
-CREATE PROCEDURE sptUserGet(IN UserKey INT)
-BEGIN
-    SELECT u.* FROM tUser u WHERE u.UserKey = UserKey;
 END//
 
 -- People of the company or its contacts, by "First Last" or e-mail address.

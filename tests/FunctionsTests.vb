@@ -58,7 +58,7 @@ Public Class FunctionsTests
 
     <Fact>
     Public Sub PurchaseOrderValidatorKeepsToItsKind()
-        Sql("INSERT INTO tPurchaseOrder (PurchaseOrderKey, CompanyKey, PurchaseOrderNumber, POKind) VALUES (17300, 17001, 'PO-1001', 0), (17301, 17001, 'IO-1001', 1)")
+        Sql("INSERT INTO tPurchaseOrder (PurchaseOrderKey, CompanyKey, VendorKey, PurchaseOrderNumber, POKind) VALUES (17300, 17001, 17302, 'PO-1001', 0), (17301, 17001, 17302, 'IO-1001', 1)")
         Dim f As New Functions
         Assert.Equal(17300L, f.validPurchaseOrder(17001, "PO-1001"))
         Assert.Equal(0L, f.validPurchaseOrder(17001, "IO-1001"))
@@ -121,7 +121,7 @@ Public Class FunctionsTests
     Public Sub TaskProgressConstraintAndBudgetRules()
         Sql("INSERT INTO tProject (ProjectKey, CompanyKey, ProjectNumber, BudgetExpenses) VALUES (17500, 17001, '5001', 1000)",
             "INSERT INTO tTask (TaskKey, ProjectKey, TaskID, PercComp, BudgetExpenses, TaskConstraint, ConstraintDate) VALUES (17510, 17500, 'OPEN', 50, 100, 0, NULL), (17511, 17500, 'DONE', 100, 900, 2, NULL), (17512, 17500, 'DATED', 0, 0, 2, '2024-03-01')",
-            "INSERT INTO tPurchaseOrder (PurchaseOrderKey, CompanyKey, PurchaseOrderNumber) VALUES (17520, 17001, 'PO-5001')",
+            "INSERT INTO tPurchaseOrder (PurchaseOrderKey, CompanyKey, VendorKey, PurchaseOrderNumber) VALUES (17520, 17001, 17521, 'PO-5001')",
             "INSERT INTO tPurchaseOrderDetail (PurchaseOrderDetailKey, PurchaseOrderKey, ProjectKey, TaskKey, TotalCost) VALUES (17530, 17520, 17500, 17510, 150), (17531, 17520, 17500, 17511, 50)")
         Dim f As New Functions
         Assert.Equal(1L, f.ValidTaskIDPercentComplete("tTime", 0, "", 17500, "OPEN", 5))
