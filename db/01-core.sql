@@ -64,7 +64,8 @@ CREATE TABLE tUser (
     Contractor TINYINT NOT NULL DEFAULT 0,
     OwnerKey INT NULL,
     CMFolderKey INT NULL,
-    DefaultServiceKey INT NULL
+    DefaultServiceKey INT NULL,
+    OfficeKey INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -87,6 +88,9 @@ CREATE TABLE tPreference (
     PwdMinLength INT NULL, PwdRequireNumbers TINYINT NULL, PwdRequireLetters TINYINT NULL,
     PwdRequireSpecialChars TINYINT NULL, PwdRequireCapital TINYINT NULL, PwdRequireLowerCase TINYINT NULL,
     PwdNotSimilarToUserID TINYINT NULL,
+    SMTPServer VARCHAR(200) NULL, SMTPUserID VARCHAR(200) NULL, SMTPPassword VARCHAR(500) NULL,
+    SMTPAuthMethod VARCHAR(50) NULL, SMTPPort INT NULL, SMTPSSL SMALLINT NULL, EmailFooter TEXT NULL,
+    SSOURLPrefix VARCHAR(100) NULL,
     AdvBillAccountNumber VARCHAR(100) NULL, DefaultAPAccountNumber VARCHAR(100) NULL,
     DefaultARAccountNumber VARCHAR(100) NULL, DefaultCashAccountNumber VARCHAR(100) NULL,
     DiscountAccountNumber VARCHAR(100) NULL, UnappliedCashAccountNumber VARCHAR(100) NULL,

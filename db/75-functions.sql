@@ -47,22 +47,6 @@ CREATE TABLE tCalendar (
     Deleted TINYINT NOT NULL DEFAULT 0
 );
 
-CREATE TABLE tActionLog (
-    ActionLogKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    Entity VARCHAR(50) NULL,
-    EntityKey INT NULL,
-    CompanyKey INT NULL,
-    ProjectKey INT NULL,
-    Action VARCHAR(200) NULL,
-    ActionDate DATETIME NULL,
-    ActionBy VARCHAR(200) NULL,
-    Comments TEXT NULL,
-    Reference VARCHAR(200) NULL,
-    SourceCompanyID VARCHAR(100) NULL,
-    UserKey INT NULL,
-    CampaignKey INT NULL
-);
-
 DELIMITER //
 
 -- 1 when the entity may be used: it belongs to the given GL company (if any), and, where the company
@@ -261,11 +245,6 @@ BEGIN
         SELECT p.ProjectKey, p.ProjectNumber, p.ProjectName, t.TaskKey, t.TaskID, t.TaskName
         FROM tProject p LEFT JOIN tTask t ON t.TaskKey = tk WHERE p.ProjectKey = pk;
     END IF;
-END//
-
-CREATE PROCEDURE sptTaskGet(IN TaskKey INT)
-BEGIN
-    SELECT t.*, p.ProjectNumber, p.ProjectName FROM tTask t INNER JOIN tProject p ON p.ProjectKey = t.ProjectKey WHERE t.TaskKey = TaskKey;
 END//
 
 CREATE PROCEDURE sptTaskGetbyTaskID(IN ProjectKey INT, IN TaskID VARCHAR(50))
@@ -652,15 +631,5 @@ CREATE PROCEDURE sptUserGetRight(IN UserKey INT, IN RightID VARCHAR(100), OUT Re
 -- 1 for an active user who can sign in (has a user ID).
 CREATE PROCEDURE sptUserRegistered(IN UserKey INT, OUT ReturnValue INT)
     SET ReturnValue = EXISTS (SELECT 1 FROM tUser u WHERE u.UserKey = UserKey AND u.Active = 1 AND IFNULL(u.UserID, '') <> '')//
-
--- The action log (J102)
-CREATE PROCEDURE sptActionLogInsert(IN Entity VARCHAR(50), IN EntityKey INT, IN CompanyKey INT, IN ProjectKey INT, IN Action VARCHAR(200),
-    IN ActionDate DATETIME, IN ActionBy VARCHAR(200), IN Comments TEXT, IN Reference VARCHAR(200), IN SourceCompanyID VARCHAR(100),
-    IN UserKey INT, IN CampaignKey INT)
-BEGIN
-    INSERT INTO tActionLog (Entity, EntityKey, CompanyKey, ProjectKey, Action, ActionDate, ActionBy, Comments, Reference, SourceCompanyID, UserKey, CampaignKey)
-    VALUES (Entity, EntityKey, CompanyKey, NULLIF(ProjectKey, 0), Action, IFNULL(ActionDate, UTC_TIMESTAMP()), ActionBy, Comments, Reference,
-        SourceCompanyID, UserKey, NULLIF(CampaignKey, 0));
-END//
 
 DELIMITER ;
