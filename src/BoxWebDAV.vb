@@ -12,9 +12,9 @@ Public Class BoxWebDav
     Inherits ThirdPartyWebDAV
     Implements IReview
 
-    Public Const TOKEN_URL As String = "https://app.box.com/api/oauth2/token"
-    Public Const URL As String = "https://api.box.com/2.0/"
-    Public Const UPLOAD_URL As String = "https://upload.box.com/api/2.0/files/content"
+    Public Shared ReadOnly TOKEN_URL As String = setting("BoxTokenURL", "https://app.box.com/api/oauth2/token")
+    Public Shared ReadOnly URL As String = setting("BoxAPIURL", "https://api.box.com/2.0/")
+    Public Shared ReadOnly UPLOAD_URL As String = setting("BoxUploadURL", "https://upload.box.com/api/2.0/files/content")
     Public Const CLIENT_ID As String = "<BOX_CLIENT_ID>"
     Public Const CLIENT_SECRET As String = "<BOX_CLIENT_SECRET>"
 
@@ -441,7 +441,7 @@ Or System.Net.SecurityProtocolType.Tls12)
     End Function
 
     Public Overrides Function setPath(ByVal path As String) As String
-        Return u.EndsWith(serverOptions.rootPath, "/") & MyBase.setPath(path)
+        Return pathEndsWith(serverOptions.rootPath, False) & MyBase.setPath(path)
     End Function
 
     Public Overrides Function getRelativePath(ByVal path As String) As String
@@ -474,7 +474,7 @@ Or System.Net.SecurityProtocolType.Tls12)
     Private Function getSharedLink(ByVal fileID As String) As String
         If Not userSessionLoaded Then loadSession()
         If bIsForDeliverable And boxSSO Then
-            Return "https://api.box.com/2.0//files/" & fileID.ToString & "/content|Authorization: Bearer " & token.accessToken 'new link for each download; download via URL
+            Return URL & "/files/" & fileID.ToString & "/content|Authorization: Bearer " & token.accessToken 'new link for each download; download via URL
         Else
             Dim o As New ASObject
             o("shared_link") = New ASObject
@@ -567,7 +567,11 @@ Or System.Net.SecurityProtocolType.Tls12)
 
     Public Overrides Function newFolder(ByVal path As String, ByVal folderName As String, Optional ByVal relativePath As Boolean = True, Optional ByVal ignoreError As Boolean = False) As String
         Dim bPath As New BoxPath(path)
-        Return newFolderOnBox(bPath.id, folderName)
+        If bPath.id < 0 Then
+            Dim parent As WebDAVListItem = getFolderByPath(bPath.path, relativePath)
+            If Not parent Is Nothing Then bPath.id = parent.id
+        End If
+        Return newFolderOnBox(bPath.id, folderName.TrimEnd("/"))
     End Function
 
     Private Function newFolderOnBox(ByVal parentFolderID As Long, ByVal folderName As String) As String
@@ -1439,7 +1443,7 @@ Or System.Net.SecurityProtocolType.Tls12)
                 'Download to local folder.
                 Dim file = New System.Net.WebClient()
                 file.Headers.Add(authHeader)
-                file.DownloadFile("https://api.box.com/2.0//files/" & fileID.ToString & "/content", localFilePath)
+                file.DownloadFile(URL & "/files/" & fileID.ToString & "/content", localFilePath)
 
                 Return getLocalDownloadURL(localFilePath)
             Catch ex As Exception
