@@ -17,6 +17,8 @@ CREATE TABLE tProject (
     WebDavProjectNumber VARCHAR(50) NULL,
     WebDavProjectName VARCHAR(200) NULL,
     Description TEXT NULL, BillingContact INT NULL, RecalcRequired TINYINT NOT NULL DEFAULT 0,
+    GetMarkupFrom SMALLINT NULL, ItemMarkup DECIMAL(24,4) NULL, IOCommission DECIMAL(24,4) NULL, BCCommission DECIMAL(24,4) NULL,
+    ItemRateSheetKey INT NULL, BudgetExpenses DECIMAL(24,4) NULL,
     StartDate DATETIME NULL,
     WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
     WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL
@@ -24,13 +26,14 @@ CREATE TABLE tProject (
 
 CREATE TABLE tProjectStatus (
     ProjectStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ProjectStatusID VARCHAR(50) NULL,
+    CompanyKey INT NULL,
+    ProjectStatusID VARCHAR(30) NULL,
     ProjectStatus VARCHAR(200) NULL,
     TimeActive TINYINT NOT NULL DEFAULT 1,
     ExpenseActive TINYINT NOT NULL DEFAULT 1
 );
 
-CREATE TABLE tProjectType (ProjectTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ProjectTypeName VARCHAR(200) NULL);
+CREATE TABLE tProjectType (ProjectTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, ProjectTypeName VARCHAR(200) NULL);
 
 CREATE TABLE tProjectTemplateGLCompanyAccess (CompanyKey INT NOT NULL, ProjectKey INT NOT NULL, GLCompanyKey INT NOT NULL);
 
@@ -49,10 +52,12 @@ CREATE TABLE tTask (
     PlanStart DATETIME NULL, PlanComplete DATETIME NULL, DueBy VARCHAR(50) NULL,
     ActStart DATETIME NULL, ActComplete DATETIME NULL, PercComp INT NULL, Comments TEXT NULL,
     SummaryTaskKey INT NULL, PlanDuration INT NOT NULL DEFAULT 1,
-    TaskConstraint SMALLINT NOT NULL DEFAULT 0, ConstraintDate DATETIME NULL, ConstraintDayOfTheWeek SMALLINT NOT NULL DEFAULT 0,
+    TaskConstraint INT NOT NULL DEFAULT 0, ConstraintDate DATETIME NULL, ConstraintDayOfTheWeek SMALLINT NOT NULL DEFAULT 0,
     WorkAnyDay TINYINT NOT NULL DEFAULT 0, ScheduleTask TINYINT NOT NULL DEFAULT 1, PredecessorsComplete TINYINT NOT NULL DEFAULT 0,
-    TrackBudget TINYINT NOT NULL DEFAULT 0, BudgetTaskKey INT NULL, ProjectOrder INT NOT NULL DEFAULT 0,
+    TrackBudget TINYINT NOT NULL DEFAULT 1, BudgetTaskKey INT NULL, ProjectOrder INT NOT NULL DEFAULT 0,
     TimelineSegmentKey INT NULL, TimelineSegmentDisplayName VARCHAR(200) NULL,
+    Markup DECIMAL(24,4) NULL, IOCommission DECIMAL(24,4) NULL, BCCommission DECIMAL(24,4) NULL,
+    BudgetExpenses DECIMAL(24,4) NULL,
     KEY (ProjectKey)
 );
 
@@ -134,7 +139,7 @@ CREATE TABLE tStandardText (
 
 CREATE TABLE tTimelineSegment (TimelineSegmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SegmentName VARCHAR(200) NULL, DisplayName VARCHAR(200) NULL, SegmentColor VARCHAR(50) NULL);
 
-CREATE TABLE tService (ServiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, Description VARCHAR(200) NULL);
+CREATE TABLE tService (ServiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, ServiceCode VARCHAR(50) NULL, Description VARCHAR(200) NULL);
 
 CREATE TABLE tDepartment (DepartmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, DepartmentName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 
@@ -146,7 +151,9 @@ CREATE TABLE tItem (
     ItemType SMALLINT NULL,
     ExpenseAccountKey INT NULL,
     DepartmentKey INT NULL,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    Markup DECIMAL(24,4) NULL,
+    UnitRate DECIMAL(24,4) NULL
 );
 
 -- Clients' divisions and products.
@@ -185,9 +192,9 @@ CREATE TABLE tLead (
     ContactCompanyKey INT NULL, LeadStatusKey INT NULL, LeadStageKey INT NULL, AccountManagerKey INT NULL, CMFolderKey INT NULL
 );
 
-CREATE TABLE tLeadStatus (LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, LeadStatusName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
+CREATE TABLE tLeadStatus (LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, LeadStatusName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 
-CREATE TABLE tLeadStage (LeadStageKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, LeadStageName VARCHAR(200) NULL);
+CREATE TABLE tLeadStage (LeadStageKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, LeadStageName VARCHAR(200) NULL);
 
 -- Billing and purchasing documents.
 CREATE TABLE tBillingGroup (
@@ -264,9 +271,9 @@ CREATE TABLE tPurchaseOrder (
 CREATE TABLE tPurchaseOrderDetail (
     PurchaseOrderDetailKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     PurchaseOrderKey INT NOT NULL,
+    ProjectKey INT NULL, TaskKey INT NULL, ItemKey INT NULL,
     TotalCost DECIMAL(24,4) NULL,
     AppliedCost DECIMAL(24,4) NULL,
-    ProjectKey INT NULL,
     Quantity DECIMAL(24,4) NOT NULL DEFAULT 1,
     InvoiceLineKey INT NULL,
     WriteOff TINYINT NOT NULL DEFAULT 0
@@ -289,7 +296,7 @@ CREATE TABLE tReviewDeliverable (
     FolderID VARCHAR(200) NULL
 );
 
-CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, RequestName VARCHAR(200) NULL);
+CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, RequestPrefix VARCHAR(50) NULL, RequestName VARCHAR(200) NULL);
 
 CREATE TABLE tRequest (
     RequestKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -299,7 +306,8 @@ CREATE TABLE tRequest (
     RequestID VARCHAR(50) NULL,
     Subject VARCHAR(200) NULL,
     RequestedBy VARCHAR(200) NULL,
-    DateAdded DATETIME NULL
+    DateAdded DATETIME NULL,
+    Status SMALLINT NULL
 );
 
 -- Media: outlets (a vendor's station or publication), their contacts and contracts, and the media master lists.

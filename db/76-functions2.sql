@@ -68,14 +68,7 @@ CREATE TABLE tAppFavorite (
 
 -- Lists and names by key.
 CREATE TABLE tGLBudget (GLBudgetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, BudgetName VARCHAR(200) NULL);
-CREATE TABLE tWorkType (WorkTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, WorkTypeID VARCHAR(50) NULL, WorkTypeName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
-CREATE TABLE tTitle (TitleKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TitleID VARCHAR(50) NULL, TitleName VARCHAR(200) NULL);
-CREATE TABLE tSkill (SkillKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SkillName VARCHAR(200) NULL);
 CREATE TABLE tFormDef (FormDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, FormName VARCHAR(200) NULL);
-CREATE TABLE tProjectBillingStatus (ProjectBillingStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, ProjectBillingStatus VARCHAR(200) NULL);
-CREATE TABLE tTimeRateSheet (TimeRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
-CREATE TABLE tItemRateSheet (ItemRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
-CREATE TABLE tTitleRateSheet (TitleRateSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, RateSheetName VARCHAR(200) NULL);
 CREATE TABLE tActivityStatus (ActivityStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, StatusName VARCHAR(200) NULL);
 CREATE TABLE tApprovalStep (ApprovalStepKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ReviewRoundKey INT NULL, DaysToApprove INT NULL, DueDate DATETIME NULL);
 
@@ -122,19 +115,6 @@ END//
 CREATE PROCEDURE sptTaskUserHourInsert(IN TaskUserKey INT, IN UserKey INT, IN WorkDate DATE, IN Hours DECIMAL(9,2))
 BEGIN
     INSERT INTO tTaskUserHour (TaskUserKey, UserKey, WorkDate, Hours) VALUES (TaskUserKey, UserKey, WorkDate, Hours);
-END//
-
--- A project's workdays (Functions.ValidProjectDate) and a company's block-out events (ValidCompanyDate).
-CREATE PROCEDURE sptProjectGet(IN ProjectKey INT)
-BEGIN
-    SELECT p.* FROM tProject p WHERE p.ProjectKey = ProjectKey;
-END//
-
-CREATE PROCEDURE sptCalendarGetBlockOutOnSchedule(IN Entity VARCHAR(50), IN EntityKey INT)
-BEGIN
-    SELECT c.EventStart, c.EventEnd, co.TimeZoneIndex
-    FROM tCalendar c INNER JOIN tCompany co ON co.CompanyKey = c.CompanyKey
-    WHERE Entity = 'Company' AND c.CompanyKey = EntityKey AND c.BlockOutOnSchedule = 1;
 END//
 
 -- Roll-up of one transaction type: each flag set recomputes its totals (base: quantity and amount).
@@ -205,16 +185,6 @@ BEGIN
     SET ReturnValue = (SELECT MIN(c.CompanyKey) FROM tCompany c WHERE c.CompanyName = UserKey);
 END//
 
-CREATE PROCEDURE sptProjectGetBasic(IN ProjectKey INT)
-BEGIN
-    SELECT p.*, cl.ClassID, c.CompanyName AS ClientName, c.CustomerID, g.GLCompanyID, g.GLCompanyName
-    FROM tProject p
-    LEFT JOIN tCompany c ON c.CompanyKey = p.ClientKey
-    LEFT JOIN tClass cl ON cl.ClassKey = p.ClassKey
-    LEFT JOIN tGLCompany g ON g.GLCompanyKey = p.GLCompanyKey
-    WHERE p.ProjectKey = ProjectKey;
-END//
-
 CREATE PROCEDURE sptCampaignGet(IN CampaignKey INT)
 BEGIN
     SELECT ca.* FROM tCampaign ca WHERE ca.CampaignKey = CampaignKey;
@@ -259,7 +229,6 @@ CREATE PROCEDURE sptGLCompanyGet(IN GLCompanyKey INT) BEGIN SELECT x.* FROM tGLC
 CREATE PROCEDURE sptGLBudgetGet(IN GLBudgetKey INT) BEGIN SELECT x.* FROM tGLBudget x WHERE x.GLBudgetKey = GLBudgetKey; END//
 CREATE PROCEDURE sptClassGet(IN ClassKey INT) BEGIN SELECT x.* FROM tClass x WHERE x.ClassKey = ClassKey; END//
 CREATE PROCEDURE sptDepartmentGet(IN DepartmentKey INT) BEGIN SELECT x.* FROM tDepartment x WHERE x.DepartmentKey = DepartmentKey; END//
-CREATE PROCEDURE sptItemGet(IN ItemKey INT) BEGIN SELECT x.* FROM tItem x WHERE x.ItemKey = ItemKey; END//
 CREATE PROCEDURE sptItemDepartmentGet(IN ItemKey INT) BEGIN SELECT d.* FROM tItem x INNER JOIN tDepartment d ON d.DepartmentKey = x.DepartmentKey WHERE x.ItemKey = ItemKey; END//
 CREATE PROCEDURE sptTeamGet(IN TeamKey INT) BEGIN SELECT x.* FROM tTeam x WHERE x.TeamKey = TeamKey; END//
 CREATE PROCEDURE sptServiceGet(IN ServiceKey INT) BEGIN SELECT x.* FROM tService x WHERE x.ServiceKey = ServiceKey; END//
@@ -274,7 +243,6 @@ CREATE PROCEDURE sptItemRateSheetGet(IN ItemRateSheetKey INT) BEGIN SELECT x.* F
 CREATE PROCEDURE sptTitleRateSheetGet(IN TitleRateSheetKey INT) BEGIN SELECT x.* FROM tTitleRateSheet x WHERE x.TitleRateSheetKey = TitleRateSheetKey; END//
 CREATE PROCEDURE sptClientDivisionGet(IN ClientDivisionKey INT) BEGIN SELECT x.* FROM tClientDivision x WHERE x.ClientDivisionKey = ClientDivisionKey; END//
 CREATE PROCEDURE sptClientProductGet(IN ClientProductKey INT) BEGIN SELECT x.* FROM tClientProduct x WHERE x.ClientProductKey = ClientProductKey; END//
-CREATE PROCEDURE sptLeadGet(IN LeadKey INT) BEGIN SELECT x.* FROM tLead x WHERE x.LeadKey = LeadKey; END//
 CREATE PROCEDURE sptLeadStatusGet(IN LeadStatusKey INT) BEGIN SELECT x.* FROM tLeadStatus x WHERE x.LeadStatusKey = LeadStatusKey; END//
 CREATE PROCEDURE sptActivityGet(IN ActivityKey INT) BEGIN SELECT x.* FROM tActivity x WHERE x.ActivityKey = ActivityKey; END//
 CREATE PROCEDURE sptActivityStatusGet(IN ActivityStatusKey INT) BEGIN SELECT x.* FROM tActivityStatus x WHERE x.ActivityStatusKey = ActivityStatusKey; END//
@@ -283,13 +251,6 @@ CREATE PROCEDURE sptEstimateGet(IN EstimateKey INT) BEGIN SELECT x.* FROM tEstim
 CREATE PROCEDURE sptMediaEstimateGet(IN MediaEstimateKey INT) BEGIN SELECT x.* FROM tMediaEstimate x WHERE x.MediaEstimateKey = MediaEstimateKey; END//
 CREATE PROCEDURE sptMediaMarketGet(IN MediaMarketKey INT) BEGIN SELECT x.* FROM tMediaMarket x WHERE x.MediaMarketKey = MediaMarketKey; END//
 CREATE PROCEDURE sptCompanyMediaGet(IN CompanyMediaKey INT) BEGIN SELECT x.* FROM tCompanyMedia x WHERE x.CompanyMediaKey = CompanyMediaKey; END//
-
--- By key, or by ID within a company.
-CREATE PROCEDURE sptSalesTaxGet(IN SalesTaxKey INT, IN CompanyKey INT, IN SalesTaxID VARCHAR(50))
-BEGIN
-    SELECT x.* FROM tSalesTax x
-    WHERE (SalesTaxKey IS NOT NULL AND x.SalesTaxKey = SalesTaxKey) OR (SalesTaxKey IS NULL AND x.CompanyKey = CompanyKey AND x.SalesTaxID = SalesTaxID);
-END//
 
 -- Preferences, labs and favourites.
 CREATE PROCEDURE sptPreferenceGetMobile(IN CompanyKey INT)
@@ -325,11 +286,11 @@ BEGIN
     ORDER BY UserName;
 END//
 
--- Registered users: active sign-ins of the company's own staff.
+-- Registered users (as sptUserRegistered): the company's active users with a sign-in.
 CREATE PROCEDURE sptUserGetRegisteredList(IN CompanyKey INT)
 BEGIN
     SELECT u.UserKey, CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, '')) AS UserName FROM tUser u
-    WHERE IFNULL(u.OwnerCompanyKey, u.CompanyKey) = CompanyKey AND u.Active = 1 AND u.ClientVendorLogin = 0 AND IFNULL(u.UserID, '') <> ''
+    WHERE IFNULL(u.OwnerCompanyKey, u.CompanyKey) = CompanyKey AND u.Active = 1 AND IFNULL(u.UserID, '') <> ''
     ORDER BY UserName;
 END//
 
