@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the library into web/bin, starts MariaDB with db/ loaded, and serves web/ through
+# Builds the library into web/bin, starts MariaDB with db/ loaded, the mail servers, slapd (db/start-slapd.sh), the WebDAV servers and the cloud storage servers, and serves web/ through
 # mono-fastcgi-server4 behind nginx on http://127.0.0.1:8080/ (the remoting gateway is /gateway.aspx).
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -8,6 +8,9 @@ export MONO_IOMAP=all
 dotnet build src/GALTEVIOFramework.vbproj -o web/bin -v q -nologo
 bash db/start-mariadb.sh
 bash mail/start-mail.sh
+bash db/start-slapd.sh
+bash stubs/start-webdav.sh
+bash stubs/start-cloud.sh
 mkdir -p .data/web
 # Only the servers this script started before are stopped, by the process ids it recorded.
 if [ -f .data/web/fastcgi.pid ]; then

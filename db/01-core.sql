@@ -8,6 +8,11 @@ CREATE TABLE tCompany (
     OwnerCompanyKey INT NULL,
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
+    WebDavClientID VARCHAR(50) NULL,
+    WebDavCompanyName VARCHAR(200) NULL,
+    Phone VARCHAR(50) NULL,
+    Fax VARCHAR(50) NULL,
+    AccountManagerKey INT NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1,
     ParentCompany TINYINT NOT NULL DEFAULT 0,
@@ -20,7 +25,11 @@ CREATE TABLE tCompany (
     DefaultAddressKey INT NULL,
     BillingAddressKey INT NULL,
     LayoutKey INT NULL,
-    DefaultExpenseAccountKey INT NULL
+    DefaultExpenseAccountKey INT NULL,
+    ItemMarkup DECIMAL(24,4) NULL,
+    IOCommission DECIMAL(24,4) NULL,
+    BCCommission DECIMAL(24,4) NULL,
+    DefaultSalesAccountKey INT NULL
 );
 
 CREATE TABLE tUser (
@@ -32,6 +41,8 @@ CREATE TABLE tUser (
     FirstName VARCHAR(100) NULL,
     LastName VARCHAR(100) NULL,
     Email VARCHAR(200) NULL,
+    Phone1 VARCHAR(50) NULL,
+    AddressKey INT NULL,
     Active TINYINT NOT NULL DEFAULT 1,
     Administrator TINYINT NOT NULL DEFAULT 0,
     ClientVendorLogin TINYINT NOT NULL DEFAULT 0,
@@ -87,7 +98,23 @@ CREATE TABLE tPreference (
     SMTPServer VARCHAR(200) NULL, SMTPUserID VARCHAR(200) NULL, SMTPPassword VARCHAR(500) NULL,
     SMTPAuthMethod VARCHAR(50) NULL, SMTPPort INT NULL, SMTPSSL SMALLINT NULL, EmailFooter TEXT NULL,
     SSOURLPrefix VARCHAR(100) NULL,
-    Culture INT NULL, WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(500) NULL, DefaultContactSecurityGroupKey INT NULL,
+    LDAPServer VARCHAR(200) NOT NULL DEFAULT '', LDAPPort INT NOT NULL DEFAULT 0, LDAPRootDN VARCHAR(500) NOT NULL DEFAULT '',
+    LDAPTimeout INT NOT NULL DEFAULT 0, LDAPAdminUserID VARCHAR(500) NOT NULL DEFAULT '',
+    LDAPAdminPassword VARCHAR(500) NOT NULL DEFAULT '', LDAPUseAD TINYINT NOT NULL DEFAULT 0,
+    LDAPSearchAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPSSLMode VARCHAR(20) NOT NULL DEFAULT '',
+    LDAPVersion INT NOT NULL DEFAULT 3, LDAPSearchScope SMALLINT NOT NULL DEFAULT 2,
+    LDAPFirstNameAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPLastNameAttr VARCHAR(100) NOT NULL DEFAULT '',
+    LDAPEmailAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPPhoneAttr VARCHAR(100) NOT NULL DEFAULT '',
+    LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT '',
+    WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(1000) NULL,
+    CalendarNotificationsToStaffOnly TINYINT NULL,
+    AdvBillAccountNumber VARCHAR(100) NULL, DefaultAPAccountNumber VARCHAR(100) NULL,
+    DefaultARAccountNumber VARCHAR(100) NULL, DefaultCashAccountNumber VARCHAR(100) NULL,
+    DiscountAccountNumber VARCHAR(100) NULL, UnappliedCashAccountNumber VARCHAR(100) NULL,
+    WriteOffAccountNumber VARCHAR(100) NULL, WIPExpenseAssetAccountNumber VARCHAR(100) NULL,
+    DefaultExpenseAccountNumber VARCHAR(100) NULL, DefaultSalesAccountNumber VARCHAR(100) NULL,
+    EmailLinkExpirationDays INT NULL,
+    Culture INT NULL, DefaultContactSecurityGroupKey INT NULL,
     LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
 );
 

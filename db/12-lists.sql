@@ -1,5 +1,5 @@
 -- Rights, access checks, the call log, start-up counts and standard lists, field sets, time periods and the
--- company calendars whose block-out events the lists show.
+-- company calendars whose block-out events the lists show (tables of 40-lookups, 50-calendar, 75-functions).
 
 CREATE TABLE tDBLog (
     DBLogKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -8,52 +8,6 @@ CREATE TABLE tDBLog (
     Parameters TEXT NULL,
     StartTime DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
     EndTime DATETIME NULL
-);
-
-CREATE TABLE tFieldSet (
-    FieldSetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    OwnerEntityKey INT NOT NULL,
-    AssociatedEntity VARCHAR(50) NOT NULL,
-    FieldSetName VARCHAR(200) NOT NULL
-);
-
-CREATE TABLE tTimeSheet (
-    TimeSheetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    UserKey INT NOT NULL,
-    StartDate DATETIME NOT NULL,
-    EndDate DATETIME NOT NULL,
-    Status SMALLINT NOT NULL DEFAULT 1
-);
-
--- A calendar folder; company calendars have no UserKey.
-CREATE TABLE tCMFolder (
-    CMFolderKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    UserKey INT NULL,
-    FolderName VARCHAR(200) NULL
-);
-
-CREATE TABLE tCalendar (
-    CalendarKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    CompanyKey INT NOT NULL,
-    Subject VARCHAR(500) NULL,
-    EventStart DATETIME NULL,
-    EventEnd DATETIME NULL,
-    AllDayEvent TINYINT NOT NULL DEFAULT 0,
-    BlockOutOnSchedule TINYINT NOT NULL DEFAULT 0,
-    Deleted TINYINT NOT NULL DEFAULT 0,
-    LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
-);
-
--- Who takes part in an event and in which of their folders it stands.
-CREATE TABLE tCalendarAttendee (
-    CalendarKey INT NOT NULL,
-    Entity VARCHAR(50) NOT NULL,
-    EntityKey INT NOT NULL,
-    CMFolderKey INT NULL,
-    Status SMALLINT NULL,
-    PRIMARY KEY (CalendarKey, Entity, EntityKey)
 );
 
 DELIMITER //
@@ -98,11 +52,6 @@ BEGIN
         DEALLOCATE PREPARE st;
         SET ReturnValue = IF(@found > 0, 1, 0);
     END IF;
-END//
-
-CREATE PROCEDURE sptLabUserHasLab(IN CompanyKey INT, IN UserKey INT, IN LabID VARCHAR(100), OUT ReturnValue INT)
-BEGIN
-    SELECT IF(COUNT(*) > 0, 1, 0) INTO ReturnValue FROM tLabCompany l WHERE l.CompanyKey = CompanyKey AND l.LabID = LabID;
 END//
 
 CREATE PROCEDURE sptDBLogInsert(IN UserKey INT, IN Method VARCHAR(200), IN Parameters TEXT, OUT ReturnValue INT)
@@ -169,30 +118,15 @@ BEGIN
         SET i = i + 1;
     END WHILE;
     UPDATE `#TimePeriods` tp SET tp.AlreadyCreated = 'YES'
-    WHERE EXISTS (SELECT 1 FROM tTimeSheet t WHERE t.UserKey = UserKey AND t.CompanyKey = CompanyKey AND DATE(t.StartDate) = DATE(tp.BeginPeriod));
+    WHERE EXISTS (SELECT 1 FROM tTimeSheet t WHERE t.UserKey = UserKey AND DATE(t.StartDate) = DATE(tp.BeginPeriod));
     SELECT tp.BeginPeriod, tp.EndPeriod, tp.AlreadyCreated FROM `#TimePeriods` tp ORDER BY tp.BeginPeriod DESC;
 END//
 
 CREATE PROCEDURE spCalendarManagerGetAllCompanyCalendars(IN CompanyKey INT, IN CompanyOnly TINYINT)
 BEGIN
     SELECT f.CMFolderKey, f.FolderName, f.UserKey, f.CompanyKey FROM tCMFolder f
-    WHERE f.CompanyKey = CompanyKey AND (IFNULL(CompanyOnly, 1) = 0 OR f.UserKey IS NULL)
+    WHERE f.CompanyKey = CompanyKey AND f.Entity = 'tCalendar' AND (IFNULL(CompanyOnly, 1) = 0 OR f.UserKey IS NULL)
     ORDER BY f.FolderName;
-END//
-
--- The block-out events of one folder that touch the date range, latest changed first.
-CREATE PROCEDURE spCalendarManagerGetEventsForBlockout(IN CompanyKey INT, IN CMFolderKey INT, IN StartDate DATETIME, IN EndDate DATETIME)
-BEGIN
-    SELECT c.CalendarKey, c.Subject, c.EventStart, c.EventEnd, c.AllDayEvent, IFNULL(u.TimeZoneIndex, co.TimeZoneIndex) AS TimeZoneIndex,
-        f.CMFolderKey, f.UserKey
-    FROM tCalendar c
-    INNER JOIN tCalendarAttendee a ON a.CalendarKey = c.CalendarKey AND a.CMFolderKey = CMFolderKey
-    INNER JOIN tCMFolder f ON f.CMFolderKey = a.CMFolderKey
-    LEFT JOIN tUser u ON u.UserKey = f.UserKey
-    LEFT JOIN tCompany co ON co.CompanyKey = c.CompanyKey
-    WHERE c.CompanyKey = CompanyKey AND c.BlockOutOnSchedule = 1 AND c.Deleted = 0
-        AND c.EventStart < EndDate AND c.EventEnd >= StartDate
-    ORDER BY c.LastModified DESC;
 END//
 
 DELIMITER ;

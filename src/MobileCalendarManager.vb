@@ -9,13 +9,11 @@ Public Class MobileCalendarManager
     Private u As New Utilities
     Private companyKey As Long
     Private userKey As Long
-    Private timeZoneIndex As Integer
     Private calendars As New Hashtable
 
     Public Sub New(ByVal companyKey As Long, ByVal userKey As Long, ByVal app As HttpApplicationState, ByVal callerName As String, ByVal timeZoneIndex As Integer, ByVal culture As Integer, ByVal flag1 As Boolean, ByVal text1 As String, ByVal text2 As String, ByVal flag2 As Boolean)
         Me.companyKey = companyKey
         Me.userKey = userKey
-        Me.timeZoneIndex = timeZoneIndex
     End Sub
 
     ''' <summary>Puts the calendar (a row of its list) on display, or takes it off.</summary>
@@ -53,10 +51,8 @@ Public Class MobileCalendarManager
 
             Dim events As New ArrayList
             For Each row As DataRow In dt.Rows
-                Dim evt As ASObject = u.getASObjectFromDataRow(row)
-                If u.OverrideNull(evt("TimeZoneIndex"), 0L) = 0 Then evt("TimeZoneIndex") = timeZoneIndex
                 Dim item As New ASObject
-                item("data") = evt
+                item("data") = u.getASObjectFromDataRow(row)
                 events.Add(item)
             Next
             Dim entry As New ASObject

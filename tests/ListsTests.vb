@@ -180,7 +180,7 @@ Public Class ListsTests
     <Fact>
     Public Sub StandardListsAnswerEachListAndLeaveOutOneUnchangedSinceCheckTime()
         Seed()
-        Sql("INSERT INTO tTimeSheet (TimeSheetKey, CompanyKey, UserKey, StartDate, EndDate) VALUES (7001, 7000, 7001, DATE_SUB(CURDATE(), INTERVAL DAYOFWEEK(CURDATE()) - 1 DAY), CURDATE())",
+        Sql("INSERT INTO tTimeSheet (TimeSheetKey, UserKey, StartDate, EndDate) VALUES (7001, 7001, DATE_SUB(CURDATE(), INTERVAL DAYOFWEEK(CURDATE()) - 1 DAY), CURDATE())",
             "INSERT INTO tFieldSet (FieldSetKey, OwnerEntityKey, AssociatedEntity, FieldSetName) VALUES (7001, 7000, 'tProject', 'Print specs')")
         Dim data As ASObject = Lists(7000, 7001).loadStandardLists(Request("lists", "timeZones|preferences|timesheets|offices|cfFieldSets", "CheckTime_offices", ""))("data")
 
@@ -217,7 +217,6 @@ Public Class ListsTests
         Assert.All(days.Rows.Cast(Of DataRow), Sub(r)
                                                    Assert.Equal("Closure", r("Subject"))
                                                    Assert.Equal(-1L, r("UserKey"))
-                                                   Assert.Equal(85L, r("TimeZoneIndex"))
                                                End Sub)
 
         Dim all As DataTable = Lists(7000, 7001).getBlockOutOnScheduleAll(False, False, Nothing, Today, Today.AddDays(30))
