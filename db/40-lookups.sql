@@ -17,18 +17,23 @@ CREATE TABLE tProject (
     WebDavProjectNumber VARCHAR(50) NULL,
     WebDavProjectName VARCHAR(200) NULL,
     Description TEXT NULL, BillingContact INT NULL, RecalcRequired TINYINT NOT NULL DEFAULT 0,
+    GetMarkupFrom SMALLINT NULL, ItemMarkup DECIMAL(24,4) NULL, IOCommission DECIMAL(24,4) NULL, BCCommission DECIMAL(24,4) NULL,
+    ItemRateSheetKey INT NULL, BudgetExpenses DECIMAL(24,4) NULL,
+    StartDate DATETIME NULL,
     WorkSun TINYINT NULL, WorkMon TINYINT NULL, WorkTue TINYINT NULL, WorkWed TINYINT NULL,
     WorkThur TINYINT NULL, WorkFri TINYINT NULL, WorkSat TINYINT NULL
 );
 
 CREATE TABLE tProjectStatus (
     ProjectStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+    CompanyKey INT NULL,
+    ProjectStatusID VARCHAR(30) NULL,
     ProjectStatus VARCHAR(200) NULL,
     TimeActive TINYINT NOT NULL DEFAULT 1,
     ExpenseActive TINYINT NOT NULL DEFAULT 1
 );
 
-CREATE TABLE tProjectType (ProjectTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ProjectTypeName VARCHAR(200) NULL);
+CREATE TABLE tProjectType (ProjectTypeKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, ProjectTypeName VARCHAR(200) NULL);
 
 CREATE TABLE tProjectTemplateGLCompanyAccess (CompanyKey INT NOT NULL, ProjectKey INT NOT NULL, GLCompanyKey INT NOT NULL);
 
@@ -38,19 +43,29 @@ CREATE TABLE tAssignment (
     UserKey INT NOT NULL
 );
 
+-- TaskConstraint: 0 as soon as possible, 1 must start on, 2 start no earlier than, 3 must finish on,
+-- 4 finish no later than ConstraintDate, 5 start on the weekday ConstraintDayOfTheWeek (1 Sunday).
 CREATE TABLE tTask (
     TaskKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     ProjectKey INT NOT NULL,
     TaskID VARCHAR(50) NULL, TaskName VARCHAR(500) NULL, Description TEXT NULL,
     PlanStart DATETIME NULL, PlanComplete DATETIME NULL, DueBy VARCHAR(50) NULL,
-    ActStart DATETIME NULL, ActComplete DATETIME NULL, PercComp INT NULL, Comments TEXT NULL
+    ActStart DATETIME NULL, ActComplete DATETIME NULL, PercComp INT NULL, Comments TEXT NULL,
+    SummaryTaskKey INT NULL, PlanDuration INT NOT NULL DEFAULT 1,
+    TaskConstraint INT NOT NULL DEFAULT 0, ConstraintDate DATETIME NULL, ConstraintDayOfTheWeek SMALLINT NOT NULL DEFAULT 0,
+    WorkAnyDay TINYINT NOT NULL DEFAULT 0, ScheduleTask TINYINT NOT NULL DEFAULT 1, PredecessorsComplete TINYINT NOT NULL DEFAULT 0,
+    TrackBudget TINYINT NOT NULL DEFAULT 1, BudgetTaskKey INT NULL, ProjectOrder INT NOT NULL DEFAULT 0,
+    TimelineSegmentKey INT NULL, TimelineSegmentDisplayName VARCHAR(200) NULL,
+    Markup DECIMAL(24,4) NULL, IOCommission DECIMAL(24,4) NULL, BCCommission DECIMAL(24,4) NULL,
+    BudgetExpenses DECIMAL(24,4) NULL,
+    KEY (ProjectKey)
 );
 
 CREATE TABLE tTaskUser (TaskUserKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, TaskKey INT NOT NULL, UserKey INT NOT NULL, Hours DECIMAL(24,4) NULL);
 
-CREATE TABLE tClass (ClassKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ClassID VARCHAR(50) NULL, ClassName VARCHAR(200) NULL);
+CREATE TABLE tClass (ClassKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, ClassID VARCHAR(50) NULL, ClassName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 
-CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, AddressName VARCHAR(200) NULL,
+CREATE TABLE tAddress (AddressKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, Entity VARCHAR(50) NULL, EntityKey INT NULL, AddressName VARCHAR(200) NULL,
     Address1 VARCHAR(200) NULL, Address2 VARCHAR(200) NULL, Address3 VARCHAR(200) NULL, City VARCHAR(100) NULL,
     State VARCHAR(100) NULL, PostalCode VARCHAR(20) NULL, Country VARCHAR(100) NULL);
 
@@ -59,7 +74,8 @@ CREATE TABLE tGLCompany (
     GLCompanyKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     CompanyKey INT NULL,
     GLCompanyID VARCHAR(50) NULL,
-    GLCompanyName VARCHAR(200) NULL
+    GLCompanyName VARCHAR(200) NULL,
+    Active TINYINT NOT NULL DEFAULT 1
 );
 
 CREATE TABLE tGLCompanyAccess (
@@ -98,7 +114,8 @@ CREATE TABLE tOffice (
     OfficeID VARCHAR(50) NULL,
     OfficeName VARCHAR(200) NULL,
     Active TINYINT NOT NULL DEFAULT 1,
-    WebDavServerKey INT NULL
+    WebDavServerKey INT NULL,
+    LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
 );
 
 CREATE TABLE tTeam (TeamKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, TeamName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
@@ -121,11 +138,11 @@ CREATE TABLE tStandardText (
     Active TINYINT NOT NULL DEFAULT 1
 );
 
-CREATE TABLE tTimelineSegment (TimelineSegmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SegmentName VARCHAR(200) NULL);
+CREATE TABLE tTimelineSegment (TimelineSegmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, SegmentName VARCHAR(200) NULL, DisplayName VARCHAR(200) NULL, SegmentColor VARCHAR(50) NULL);
 
-CREATE TABLE tService (ServiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, Description VARCHAR(200) NULL);
+CREATE TABLE tService (ServiceKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, ServiceCode VARCHAR(50) NULL, Description VARCHAR(200) NULL);
 
-CREATE TABLE tDepartment (DepartmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, DepartmentName VARCHAR(200) NULL);
+CREATE TABLE tDepartment (DepartmentKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, DepartmentName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 
 CREATE TABLE tItem (
     ItemKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -135,7 +152,9 @@ CREATE TABLE tItem (
     ItemType SMALLINT NULL,
     ExpenseAccountKey INT NULL,
     DepartmentKey INT NULL,
-    Active TINYINT NOT NULL DEFAULT 1
+    Active TINYINT NOT NULL DEFAULT 1,
+    Markup DECIMAL(24,4) NULL,
+    UnitRate DECIMAL(24,4) NULL
 );
 
 -- Clients' divisions and products.
@@ -174,9 +193,9 @@ CREATE TABLE tLead (
     ContactCompanyKey INT NULL, LeadStatusKey INT NULL, LeadStageKey INT NULL, AccountManagerKey INT NULL, CMFolderKey INT NULL
 );
 
-CREATE TABLE tLeadStatus (LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, LeadStatusName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
+CREATE TABLE tLeadStatus (LeadStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, LeadStatusName VARCHAR(200) NULL, Active TINYINT NOT NULL DEFAULT 1);
 
-CREATE TABLE tLeadStage (LeadStageKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, LeadStageName VARCHAR(200) NULL);
+CREATE TABLE tLeadStage (LeadStageKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, LeadStageName VARCHAR(200) NULL);
 
 -- Billing and purchasing documents.
 CREATE TABLE tBillingGroup (
@@ -253,8 +272,12 @@ CREATE TABLE tPurchaseOrder (
 CREATE TABLE tPurchaseOrderDetail (
     PurchaseOrderDetailKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     PurchaseOrderKey INT NOT NULL,
+    ProjectKey INT NULL, TaskKey INT NULL, ItemKey INT NULL,
     TotalCost DECIMAL(24,4) NULL,
-    AppliedCost DECIMAL(24,4) NULL
+    AppliedCost DECIMAL(24,4) NULL,
+    Quantity DECIMAL(24,4) NOT NULL DEFAULT 1,
+    InvoiceLineKey INT NULL,
+    WriteOff TINYINT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE tPurchaseOrderType (
@@ -271,10 +294,11 @@ CREATE TABLE tReviewDeliverable (
     ProjectKey INT NOT NULL,
     DeliverableName VARCHAR(200) NULL,
     Completed TINYINT NULL,
+    FolderID VARCHAR(200) NULL,
     OwnerKey INT NULL
 );
 
-CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, RequestName VARCHAR(200) NULL);
+CREATE TABLE tRequestDef (RequestDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NULL, RequestPrefix VARCHAR(50) NULL, RequestName VARCHAR(200) NULL);
 
 CREATE TABLE tRequest (
     RequestKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -284,7 +308,8 @@ CREATE TABLE tRequest (
     RequestID VARCHAR(50) NULL,
     Subject VARCHAR(200) NULL,
     RequestedBy VARCHAR(200) NULL,
-    DateAdded DATETIME NULL
+    DateAdded DATETIME NULL,
+    Status SMALLINT NULL
 );
 
 -- Media: outlets (a vendor's station or publication), their contacts and contracts, and the media master lists.

@@ -153,9 +153,12 @@ CREATE TABLE tActivity (
     LastModified DATETIME NULL
 );
 
+-- Lag in working days, or in weeks when InWeeks is 1.
 CREATE TABLE tTaskPredecessor (
     TaskKey INT NOT NULL,
     PredecessorKey INT NOT NULL,
+    Lag INT NOT NULL DEFAULT 0,
+    InWeeks TINYINT NOT NULL DEFAULT 0,
     PRIMARY KEY (TaskKey, PredecessorKey)
 );
 
@@ -163,6 +166,7 @@ CREATE TABLE tForm (
     FormKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
     CompanyKey INT NULL,
     AssignedTo INT NULL,
+    FormDefKey INT NULL,
     Subject VARCHAR(200) NULL,
     DueDate DATETIME NULL,
     DateClosed DATETIME NULL
@@ -186,7 +190,13 @@ CREATE TABLE tTime (
     EndTime DATETIME NULL,
     ActualHours DECIMAL(24,4) NULL,
     Verified TINYINT NOT NULL DEFAULT 0,
-    Comments VARCHAR(500) NULL
+    Comments VARCHAR(500) NULL,
+    TaskKey INT NULL,
+    ActualRate DECIMAL(24,4) NOT NULL DEFAULT 0,
+    -- Rolled up per project: Status 4 approved, 5 posted; billed once InvoiceLineKey is set.
+    Status SMALLINT NOT NULL DEFAULT 1,
+    InvoiceLineKey INT NULL,
+    WriteOff TINYINT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE tAttachment (

@@ -1,12 +1,6 @@
 -- Approvals (Common.ApprovalProcessV2): the steps of a record's approval process (a review round's), their
--- approvers and the users they notify, and what the routing mails read (the round, its deliverable's owner).
-
--- Platinum marks a round whose approvals run on version 2 (its mails link the _plat pages).
-CREATE TABLE tReviewRound (
-    ReviewRoundKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
-    ReviewDeliverableKey INT NOT NULL,
-    Platinum TINYINT NOT NULL DEFAULT 0
-);
+-- approvers and the users they notify, and what the routing mails read (the deliverable's owner). Rounds
+-- (tReviewRound, whose Platinum marks a round whose approvals run on version 2) are in 61-cloud.sql.
 
 -- One step of an entity's process, run in DisplayOrder: the step in progress has ActiveStep = 1. A step with
 -- Pause holds the move to the next one once (Completed and Paused set, ActiveStep kept) until it is moved again.
@@ -236,23 +230,6 @@ BEGIN
     INNER JOIN tReviewDeliverable rd ON rd.ReviewDeliverableKey = r.ReviewDeliverableKey
     LEFT JOIN tUser u ON u.UserKey = rd.OwnerKey
     WHERE FIND_IN_SET(r.ReviewRoundKey, REPLACE(`keys`, ' ', '')) > 0;
-END//
-
-CREATE PROCEDURE sptReviewRoundGet(IN ReviewRoundKey INT)
-BEGIN
-    SELECT r.*, rd.ProjectKey, rd.CompanyKey FROM tReviewRound r
-    LEFT JOIN tReviewDeliverable rd ON rd.ReviewDeliverableKey = r.ReviewDeliverableKey
-    WHERE r.ReviewRoundKey = ReviewRoundKey;
-END//
-
-CREATE PROCEDURE sptProjectGetBasic(IN ProjectKey INT)
-BEGIN
-    SELECT p.*, cl.ClassID, c.CompanyName AS ClientName, c.CustomerID, g.GLCompanyID, g.GLCompanyName
-    FROM tProject p
-    LEFT JOIN tClass cl ON cl.ClassKey = p.ClassKey
-    LEFT JOIN tCompany c ON c.CompanyKey = p.ClientKey
-    LEFT JOIN tGLCompany g ON g.GLCompanyKey = p.GLCompanyKey
-    WHERE p.ProjectKey = ProjectKey;
 END//
 
 DELIMITER ;
