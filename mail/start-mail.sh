@@ -61,7 +61,7 @@ service imap-login {
   }
 }
 CONF
-    /usr/sbin/dovecot -c "$MAIL/dovecot/dovecot.conf"
+    /usr/sbin/dovecot -c "$MAIL/dovecot/dovecot.conf" </dev/null >/dev/null 2>&1
 fi
 
 for _ in $(seq 40); do
