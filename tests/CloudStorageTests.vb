@@ -240,7 +240,7 @@ Public Class CloudStorageTests
         Dim made As GenerateReviewResponse = wd.generateReviewFile(deliverable, round, "proof.pdf", False, 14901, Nothing)
         Assert.Equal("", made.errorMessage)
         Assert.Equal("14901_proof.pdf", made.fileText)
-        Dim url As String = wd.getReviewRoundFileURL(deliverable, round, made.fileText)
+        Dim url As String = Project(backend, 7).getReviewRoundFileURL(deliverable, round, made.fileText)
         Assert.Equal("proof", Http("GET", url))
         wd.clearReviewFolder(deliverable, round)
         Assert.NotEqual("proof", Http("GET", url))
