@@ -76,7 +76,7 @@ END//
 
 CREATE PROCEDURE sptTaskGet(IN TaskKey INT)
 BEGIN
-    SELECT t.*, p.ProjectNumber, p.ProjectName
+    SELECT t.*, p.ProjectNumber, p.ProjectName, t.PlanStart AS EventStart, t.PlanComplete AS EventEnd
     FROM tTask t INNER JOIN tProject p ON p.ProjectKey = t.ProjectKey
     WHERE t.TaskKey = TaskKey;
 END//

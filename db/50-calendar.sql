@@ -150,7 +150,12 @@ CREATE TABLE tActivity (
     EndTime DATETIME NULL,
     Completed TINYINT NOT NULL DEFAULT 0,
     UID VARCHAR(500) NULL,
-    LastModified DATETIME NULL
+    LastModified DATETIME NULL,
+    Notes TEXT NULL,
+    ReminderMinutes INT NULL,
+    OriginatorUserKey INT NULL,
+    Sequence INT NOT NULL DEFAULT 0,
+    DateAdded DATETIME NULL
 );
 
 CREATE TABLE tTaskPredecessor (
@@ -293,9 +298,10 @@ END//
 
 -- ---------------------------------------------------------------- calendar view
 
--- The events of one calendar folder (or, with Resources, of the resource CMFolderKey) over a date range.
+-- The events of one calendar folder (or, with Resources, of the resource CMFolderKey) over a date range; with LastModified
+-- only those changed after it.
 CREATE PROCEDURE spCalendarManagerGetEvents(IN UserKey INT, IN CompanyKey INT, IN CMFolderKey INT, IN StartDate DATETIME, IN EndDate DATETIME,
-    IN IncludeAddresses INT, IN CheckTime DATETIME, IN BlockOutOnly INT, IN AllowPartialDayBlockouts INT, IN Resources INT)
+    IN IncludeAddresses INT, IN CheckTime DATETIME, IN BlockOutOnly INT, IN AllowPartialDayBlockouts INT, IN Resources INT, IN LastModified DATETIME)
 BEGIN
     SELECT c.*, o.EntityKey AS OrganizerKey, ou.TimeZoneIndex, t.TypeColor, IF(IFNULL(ua.Status, 3) = 3, 0, 1) AS IsAttendee,
         ua.Status AS AttendeeStatus, ad.Address1, ad.City, ad.State, ad.PostalCode
@@ -310,7 +316,7 @@ BEGIN
                   AND IF(Resources = 1, f.Entity = 'Resource' AND f.EntityKey = CMFolderKey, f.Entity IN ('Organizer', 'Attendee') AND f.CMFolderKey = CMFolderKey))
         AND c.EventStart < DATE_ADD(DATE(EndDate), INTERVAL 1 DAY)
         AND (c.EventEnd >= StartDate OR (c.Recurring = 1 AND (c.RecurringEndDate IS NULL OR c.RecurringEndDate >= StartDate)))
-        AND (CheckTime IS NULL OR c.LastModified > CheckTime)
+        AND (CheckTime IS NULL OR c.LastModified > CheckTime) AND (LastModified IS NULL OR c.LastModified > LastModified)
         AND (IFNULL(BlockOutOnly, 0) = 0 OR (c.BlockOutOnSchedule = 1 AND (c.AllDayEvent = 1 OR AllowPartialDayBlockouts = 1)))
     ORDER BY c.EventStart;
 END//

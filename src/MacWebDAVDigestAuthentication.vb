@@ -39,7 +39,7 @@ Public Class MacWebDAVDigestAuthentication
     Dim ps As String() = u.OverrideBlank(digestAuthorizationHeader).Substring(ix).Split(",")
     Dim uri, realm, nonce, cNonce, nc, qop, response, method, userID, algorithm As String
     For ix = 0 To ps.Length - 1
-      Dim p As String() = ps(ix).Split("=")
+      Dim p As String() = ps(ix).Split({"="c}, 2)
       If p.Length = 2 Then
         Dim value As String = p(1)
         If value.StartsWith("""") Then
