@@ -25,7 +25,11 @@ CREATE TABLE tCompany (
     DefaultAddressKey INT NULL,
     BillingAddressKey INT NULL,
     LayoutKey INT NULL,
-    DefaultExpenseAccountKey INT NULL
+    DefaultExpenseAccountKey INT NULL,
+    ItemMarkup DECIMAL(24,4) NULL,
+    IOCommission DECIMAL(24,4) NULL,
+    BCCommission DECIMAL(24,4) NULL,
+    DefaultSalesAccountKey INT NULL
 );
 
 CREATE TABLE tUser (
@@ -67,7 +71,8 @@ CREATE TABLE tUser (
     OwnerKey INT NULL,
     CMFolderKey INT NULL,
     DefaultServiceKey INT NULL,
-    OfficeKey INT NULL
+    OfficeKey INT NULL,
+    Culture INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -102,7 +107,15 @@ CREATE TABLE tPreference (
     LDAPEmailAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPPhoneAttr VARCHAR(100) NOT NULL DEFAULT '',
     LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT '',
     WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(1000) NULL,
-    CalendarNotificationsToStaffOnly TINYINT NULL
+    CalendarNotificationsToStaffOnly TINYINT NULL,
+    AdvBillAccountNumber VARCHAR(100) NULL, DefaultAPAccountNumber VARCHAR(100) NULL,
+    DefaultARAccountNumber VARCHAR(100) NULL, DefaultCashAccountNumber VARCHAR(100) NULL,
+    DiscountAccountNumber VARCHAR(100) NULL, UnappliedCashAccountNumber VARCHAR(100) NULL,
+    WriteOffAccountNumber VARCHAR(100) NULL, WIPExpenseAssetAccountNumber VARCHAR(100) NULL,
+    DefaultExpenseAccountNumber VARCHAR(100) NULL, DefaultSalesAccountNumber VARCHAR(100) NULL,
+    EmailLinkExpirationDays INT NULL,
+    Culture INT NULL, DefaultContactSecurityGroupKey INT NULL,
+    LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
 );
 
 CREATE TABLE tUserGLCompanyAccess (

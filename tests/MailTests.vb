@@ -15,10 +15,6 @@ Public Class MailTests
         WebContext(registered:=False)
     End Sub
 
-    Private Shared Function Addresses(ByVal list As InternetAddressList) As String
-        Return String.Join(",", list.Mailboxes.Select(Function(m) m.Address))
-    End Function
-
     ''' <summary>Empties the test mailbox and puts one message in it for each subject.</summary>
     Private Shared Sub FillMailbox(ByVal ParamArray subjects() As String)
         Dim box As String = u.GetAppSetting("MailboxUserID")
