@@ -1,5 +1,5 @@
 -- CalDAV and calendar sync: calendars by name with the user's rights on them, sequence numbers of what clients
--- send, users by e-mail, and the activity service with its e-mail recipients.
+-- send, and the activity service with its e-mail recipients (sptActivityGet and sptUserGetByEmail are in 76-functions2.sql).
 
 -- The users an activity is sent to.
 CREATE TABLE tActivityEmail (
@@ -51,18 +51,6 @@ END//
 CREATE PROCEDURE sptActivityUpdateSequence(IN ActivityKey INT, IN Sequence INT)
 BEGIN
     UPDATE tActivity a SET a.Sequence = IFNULL(Sequence, 0) WHERE a.ActivityKey = ActivityKey;
-END//
-
-CREATE PROCEDURE sptUserGetByEmail(IN Email VARCHAR(200), IN CompanyKey INT)
-BEGIN
-    SELECT u.* FROM tUser u WHERE u.Email = Email AND IFNULL(u.OwnerCompanyKey, u.CompanyKey) = CompanyKey;
-END//
-
--- The activity, with its assigned user's time zone (the system's when the user has none).
-CREATE PROCEDURE sptActivityGet(IN ActivityKey INT)
-BEGIN
-    SELECT a.*, a.LastModified AS DateUpdated, IFNULL(u.TimeZoneIndex, 35) AS TimeZoneIndex
-    FROM tActivity a LEFT JOIN tUser u ON u.UserKey = a.AssignedUserKey WHERE a.ActivityKey = ActivityKey;
 END//
 
 -- Inserts (no ActivityKey) or updates an activity; ReturnValue is its key.

@@ -234,7 +234,9 @@ CREATE PROCEDURE sptTitleRateSheetGet(IN TitleRateSheetKey INT) BEGIN SELECT x.*
 CREATE PROCEDURE sptClientDivisionGet(IN ClientDivisionKey INT) BEGIN SELECT x.* FROM tClientDivision x WHERE x.ClientDivisionKey = ClientDivisionKey; END//
 CREATE PROCEDURE sptClientProductGet(IN ClientProductKey INT) BEGIN SELECT x.* FROM tClientProduct x WHERE x.ClientProductKey = ClientProductKey; END//
 CREATE PROCEDURE sptLeadStatusGet(IN LeadStatusKey INT) BEGIN SELECT x.* FROM tLeadStatus x WHERE x.LeadStatusKey = LeadStatusKey; END//
-CREATE PROCEDURE sptActivityGet(IN ActivityKey INT) BEGIN SELECT x.* FROM tActivity x WHERE x.ActivityKey = ActivityKey; END//
+-- An activity, with its assigned user's time zone (the system's when the user has none).
+CREATE PROCEDURE sptActivityGet(IN ActivityKey INT) BEGIN SELECT x.*, x.LastModified AS DateUpdated, IFNULL(u.TimeZoneIndex, 35) AS TimeZoneIndex
+    FROM tActivity x LEFT JOIN tUser u ON u.UserKey = x.AssignedUserKey WHERE x.ActivityKey = ActivityKey; END//
 CREATE PROCEDURE sptActivityStatusGet(IN ActivityStatusKey INT) BEGIN SELECT x.* FROM tActivityStatus x WHERE x.ActivityStatusKey = ActivityStatusKey; END//
 CREATE PROCEDURE sptRequestGet(IN RequestKey INT) BEGIN SELECT x.* FROM tRequest x WHERE x.RequestKey = RequestKey; END//
 CREATE PROCEDURE sptEstimateGet(IN EstimateKey INT) BEGIN SELECT x.* FROM tEstimate x WHERE x.EstimateKey = EstimateKey; END//

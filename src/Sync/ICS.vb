@@ -1077,9 +1077,9 @@ Public Class ICS
                 If mbThursday Then lsDayList &= "TH,"
                 If mbFriday Then lsDayList &= "FR,"
                 If mbSaturday Then lsDayList &= "SA,"
-                ' Dropping the last character removes the trailing comma. With no day flags set
-                ' the list is a single space, and BYDAY is written empty.
-                AddRecurringAttribute("BYDAY", lsDayList.Substring(0, lsDayList.Length - 1))
+                ' Dropping the last character removes the trailing comma, and Trim the blank the
+                ' list starts with. With no day flags set BYDAY is written empty.
+                AddRecurringAttribute("BYDAY", lsDayList.Substring(0, lsDayList.Length - 1).Trim)
 
             Case "MONTHLY"
                 If mbMonthDayPattern Then

@@ -1,0 +1,257 @@
+Imports System.IO
+Imports System.Text
+Imports System.Web
+Imports GALTEVIO.Framework
+Imports GALTEVIO.Framework.Sync
+
+''' <summary>
+''' CalDAV (J46-J55): requests go in process through WJHttpHandler to Sync.CalDAV, as the web application hands
+''' them on, behind the licence check with the time-zone rules that the application loads at start. User 9001
+''' (cal9001) owns calendar 9101 "Work"; user 9002 owns 9102 "Team", which 9001 may only see.
+''' </summary>
+Public Class CalDAVTests
+    Implements IDisposable
+
+    ''' <summary>One request in process: verb, path, headers and body in; status, headers and body out.</summary>
+    Private Class DavRequest
+        Inherits Hosting.SimpleWorkerRequest
+        Private ReadOnly verb, path As String
+        Private ReadOnly body As Byte()
+        Private ReadOnly headers As Dictionary(Of String, String)
+        Private ReadOnly output As New MemoryStream
+        Public Status As Integer = 200
+        Public ReadOnly Sent As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        Public Sub New(ByVal verb As String, ByVal path As String, ByVal headers As Dictionary(Of String, String), ByVal body As String)
+            MyBase.New(path.TrimStart("/"c), "", New StringWriter)
+            Me.verb = verb
+            Me.path = path
+            Me.headers = headers
+            Me.body = Encoding.UTF8.GetBytes(If(body, ""))
+            headers("Content-Length") = Me.body.Length
+        End Sub
+
+        Public ReadOnly Property Text As String
+            Get
+                Return Encoding.UTF8.GetString(output.ToArray)
+            End Get
+        End Property
+
+        Public Overrides Function GetHttpVerbName() As String
+            Return verb
+        End Function
+        Public Overrides Function GetUriPath() As String
+            Return path
+        End Function
+        Public Overrides Function GetRemoteAddress() As String
+            Return "127.0.0.1"
+        End Function
+        Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
+            Return If(headers.ContainsKey(GetKnownRequestHeaderName(index)), headers(GetKnownRequestHeaderName(index)), Nothing)
+        End Function
+        Public Overrides Function GetUnknownRequestHeaders() As String()()
+            Return headers.Where(Function(h) GetKnownRequestHeaderIndex(h.Key) < 0).Select(Function(h) New String() {h.Key, h.Value}).ToArray
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return body
+        End Function
+        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
+            Return True
+        End Function
+        Public Overrides Sub SendStatus(ByVal statusCode As Integer, ByVal statusDescription As String)
+            Status = statusCode
+        End Sub
+        Public Overrides Sub SendKnownResponseHeader(ByVal index As Integer, ByVal value As String)
+            Sent(GetKnownResponseHeaderName(index)) = value
+        End Sub
+        Public Overrides Sub SendUnknownResponseHeader(ByVal name As String, ByVal value As String)
+            Sent(name) = value
+        End Sub
+        Public Overrides Sub SendResponseFromMemory(ByVal data As Byte(), ByVal length As Integer)
+            output.Write(data, 0, length)
+        End Sub
+    End Class
+
+    Public Sub New()
+        Dim password As String = New Utilities().Encrypt("Cal9001!", True)
+        Sql("INSERT IGNORE INTO tUser (UserKey, CompanyKey, UserID, Password, FirstName, LastName, Email, TimeZoneIndex) VALUES " &
+                "(9001, 1, 'cal9001', '" & password & "', 'Carl', 'Client', 'cal9001@cal.example', 35), (9002, 1, 'cal9002', NULL, 'Tess', 'Team', 'cal9002@cal.example', 35)",
+            "INSERT IGNORE INTO tCMFolder (CMFolderKey, CompanyKey, UserKey, FolderName) VALUES (9101, 1, 9001, 'Work'), (9102, 1, 9002, 'Team')",
+            "REPLACE INTO tSession (Entity, EntityKey, Data) VALUES ('user', 9001, '{""CalendarColors"":""9101*#336699""}')")
+        WebContext(registered:=True)
+        HttpContext.Current.Application("xmlTimeZones") = TimeZones.GetXmlTimeZones()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        HttpContext.Current.Application.Remove("xmlTimeZones")
+        WebContext(registered:=False)
+    End Sub
+
+    ''' <summary>The Authorization header a Digest client sends for the nonce CalDAV gives 127.0.0.1.</summary>
+    Private Function Digest(ByVal verb As String, ByVal uri As String, ByVal user As String, ByVal password As String) As String
+        Dim md5 = Function(t As String) New Encryptor().MD5Hash(t, "", True)
+        Dim nonce As String = New MacWebDAVDigestAuthentication("", "127.0.0.1", verb).nonceValue()
+        Dim answer As String = md5(md5(user & ":CalDAV:" & password) & ":" & nonce & ":00000001:Y2Fs=:auth:" & md5(verb & ":" & uri))
+        Return "Digest username=""" & user & """, realm=""CalDAV"", nonce=""" & nonce & """, uri=""" & uri & """, cnonce=""Y2Fs="", nc=00000001, qop=auth, response=""" & answer & """"
+    End Function
+
+    Private Function Dav(ByVal verb As String, ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal depth As String = "1",
+                         Optional ByVal password As String = "Cal9001!") As DavRequest
+        Dim headers As New Dictionary(Of String, String) From {{"Depth", depth}}
+        If password IsNot Nothing Then headers("Authorization") = Digest(verb, path, "cal9001", password)
+        Dim wr As New DavRequest(verb, path, headers, body)
+        Dim context As New HttpContext(wr)
+        HttpContext.Current = context
+        Call New CommonFunctions.WJHttpHandler().ProcessRequest(context)
+        context.Response.Flush()
+        Return wr
+    End Function
+
+    Private Function Vcal(ByVal uid As String, ByVal ParamArray lines() As String) As String
+        Return "BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "BEGIN:VEVENT" & vbCrLf & "UID:" & uid & vbCrLf &
+            String.Join(vbCrLf, lines) & vbCrLf & "END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf
+    End Function
+
+    ' J46, J47: a client signs in with Digest and lists its calendars; without the user's password it is challenged.
+    <Fact>
+    Public Sub ClientSignsInAndListsItsCalendars()
+        Dim anonymous As DavRequest = Dav("PROPFIND", "/caldav/cal9001/", password:=Nothing)
+        Assert.Equal(401, anonymous.Status)
+        Assert.StartsWith("Digest realm=""CalDAV""", anonymous.Sent("WWW-Authenticate"))
+        Assert.Equal(401, Dav("PROPFIND", "/caldav/cal9001/", password:="wrong").Status)
+
+        Dim home As DavRequest = Dav("PROPFIND", "/caldav/cal9001/")
+        Assert.Equal(207, home.Status)
+        Assert.Contains("<d:href>/caldav/cal9001/9101/</d:href>", home.Text)
+        Assert.Contains("<d:href>/caldav/cal9001/9102/</d:href>", home.Text)
+        Assert.Contains("<d:href>/caldav/cal9001/activities/</d:href>", home.Text)
+    End Sub
+
+    ' J47: a calendar by the owner's folder name carries the user's colour and write right; another user's, by key, is read-only.
+    <Fact>
+    Public Sub CalendarByNameOrKeyWithRightsAndColour()
+        Dim own As String = Dav("PROPFIND", "/caldav/cal9001/Work/", depth:="0").Text
+        Assert.Contains("<a:calendar-color>#336699</a:calendar-color>", own)
+        Assert.Contains("<d:write/>", own)
+        Dim other As DavRequest = Dav("PROPFIND", "/caldav/cal9001/9102/", depth:="0")
+        Assert.Equal(207, other.Status)
+        Assert.DoesNotContain("<d:write/>", other.Text)
+        Assert.Equal(404, Dav("PROPFIND", "/caldav/cal9001/Nowhere/").Status)
+    End Sub
+
+    ' J51, J48, J49, J50: a new event PUT shows in the calendar screen, one GET gives it, the calendar's GET holds it
+    ' in one VCALENDAR, and a changed PUT replaces its subject.
+    <Fact>
+    Public Sub PutEventShowsInCalendarScreenAndFeeds()
+        Dim uid As String = "put-" & Guid.NewGuid.ToString & "@cal"
+        Dim created As DavRequest = Dav("PUT", "/caldav/cal9001/Work/x.ics", Vcal(uid, "SUMMARY:Review", "DTSTART;TZID=Europe/Berlin:20240305T140000", "DTEND;TZID=Europe/Berlin:20240305T150000"))
+        Assert.Equal(201, created.Status)
+        Dim key As Long = Scalar("SELECT CalendarKey FROM tCalendar WHERE UID = '" & uid & "'")
+        Assert.Equal(#3/5/2024 1:00:00 PM#, Scalar("SELECT EventStart FROM tCalendar WHERE CalendarKey = " & key))
+
+        Dim cm As CalendarManager = Behind(New CalendarManager)
+        cm.userKey = 9001
+        Dim view As ASObject = cm.getEvents(Request("displayCalendars", {Request("folderKey", 9101, "display", True)("parameters")}, "startDate", "2024-03-01", "endDate", "2024-03-31"))
+        Assert.Contains(CType(view("data")("Cal_9101"), DataTable).Rows.Cast(Of DataRow), Function(r) r("CalendarKey") = key)
+
+        Dim one As String = Dav("GET", "/caldav/cal9001/Work/" & uid & ".ics").Text
+        Assert.Contains("SUMMARY:Review", one)
+        Assert.Contains("DTSTART;TZID=America/New_York:20240305T080000", one)
+        Dim calendar As String = Dav("GET", "/caldav/cal9001/Work/").Text
+        Assert.StartsWith("BEGIN:VCALENDAR", calendar)
+        Assert.Contains("UID:" & uid, calendar)
+        Assert.EndsWith("END:VCALENDAR" & vbCrLf, calendar)
+        Assert.Contains("/caldav/cal9001/Work/" & Uri.EscapeDataString(uid) & ".ics", Dav("PROPFIND", "/caldav/cal9001/Work/").Text)
+
+        Assert.Equal(204, Dav("PUT", "/caldav/cal9001/Work/" & uid & ".ics", Vcal(uid, "SUMMARY:Review moved", "SEQUENCE:3", "DTSTART:20240306T140000Z", "DTEND:20240306T150000Z")).Status)
+        Assert.Equal("Review moved", Scalar("SELECT Subject FROM tCalendar WHERE CalendarKey = " & key))
+        Assert.Equal(3L, CLng(Scalar("SELECT Sequence FROM tCalendar WHERE CalendarKey = " & key)))
+        Assert.Contains("SUMMARY:Review moved", Dav("REPORT", "/caldav/cal9001/Work/", "<c:calendar-query xmlns:c=""urn:ietf:params:xml:ns:caldav""/>").Text)
+    End Sub
+
+    ' J51, J50: a weekly series with an excluded date is stored with a deleted exception, and comes back with its EXDATE.
+    <Fact>
+    Public Sub RecurringEventKeepsItsExcludedDate()
+        Dim uid As String = "rec-" & Guid.NewGuid.ToString & "@cal"
+        Assert.Equal(201, Dav("PUT", "/caldav/cal9001/Work/" & uid & ".ics", Vcal(uid, "SUMMARY:Standup", "DTSTART:20240304T140000Z", "DTEND:20240304T143000Z",
+                                                                                  "RRULE:FREQ=WEEKLY;BYDAY=MO;COUNT=5", "EXDATE:20240311T140000Z")).Status)
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM tCalendar c JOIN tCalendar p ON p.CalendarKey = c.ParentKey WHERE p.UID = '" & uid & "' AND c.Deleted = 1 AND c.OriginalStart = '2024-03-11 14:00'"))
+        Dim text As String = Dav("GET", "/caldav/cal9001/Work/" & uid & ".ics").Text
+        Assert.Contains("RRULE:FREQ=WEEKLY;INTERVAL=1;BYDAY=MO;COUNT=5", text)
+        Assert.Contains("EXDATE;TZID=America/New_York:20240311T100000", text)
+        Dim again As New icsParser(text)
+        Assert.Equal(#3/11/2024 2:00:00 PM#, New icsParserEventProperties(again.events(0), icsParser.PARSER_COMPONENT.DDAY, 35).exDateList(0))
+    End Sub
+
+    ' A calendar the user may only see refuses a PUT; a missing event is 404 to GET and DELETE.
+    <Fact>
+    Public Sub ReadOnlyCalendarAndMissingEvent()
+        Assert.Equal(403, Dav("PUT", "/caldav/cal9002/Team/ro.ics", Vcal("ro@cal", "SUMMARY:No", "DTSTART:20240305T140000Z", "DTEND:20240305T150000Z")).Status)
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE UID = 'ro@cal'"))
+        Assert.Equal(404, Dav("GET", "/caldav/cal9001/Work/missing@cal.ics").Status)
+        Assert.Equal(404, Dav("DELETE", "/caldav/cal9001/Work/missing@cal.ics").Status)
+    End Sub
+
+    ' J53: DELETE removes the event.
+    <Fact>
+    Public Sub DeleteRemovesTheEvent()
+        Dim uid As String = "del-" & Guid.NewGuid.ToString & "@cal"
+        Dav("PUT", "/caldav/cal9001/Work/" & uid & ".ics", Vcal(uid, "SUMMARY:Gone", "DTSTART:20240305T140000Z", "DTEND:20240305T150000Z"))
+        Assert.Equal(204, Dav("DELETE", "/caldav/cal9001/Work/" & uid & ".ics").Status)
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE UID = '" & uid & "'"))
+    End Sub
+
+    ' J52, J53: a to-do PUT into the activities folder becomes an activity sent to the attendee's user, and DELETE removes it.
+    <Fact>
+    Public Sub ActivityFromClient()
+        Dim uid As String = "act-" & Guid.NewGuid.ToString & "@cal"
+        Dim todo As String = Vcal(uid, "SUMMARY:Call ACME", "DTSTART:20240306T140000Z", "DUE:20240306T143000Z", "ATTENDEE:mailto:cal9002@cal.example").Replace("VEVENT", "VTODO")
+        Assert.Equal(201, Dav("PUT", "/caldav/cal9001/activities/" & uid & ".ics", todo).Status)
+        Dim key As Long = Scalar("SELECT ActivityKey FROM tActivity WHERE UID = '" & uid & "'")
+        Assert.Equal(9001L, CLng(Scalar("SELECT AssignedUserKey FROM tActivity WHERE ActivityKey = " & key)))
+        Assert.Equal(9002L, CLng(Scalar("SELECT UserKey FROM tActivityEmail WHERE ActivityKey = " & key)))
+        Assert.Equal(204, Dav("DELETE", "/caldav/cal9001/activities/" & key & ".ics").Status)
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tActivity WHERE ActivityKey = " & key))
+    End Sub
+
+    ' J48, J49: the activities, tasks and forms folders are feeds of the user's items; tasks and forms are read-only.
+    <Fact>
+    Public Sub ActivityTaskAndFormFeeds()
+        Sql("INSERT IGNORE INTO tActivity (ActivityKey, AssignedUserKey, Subject, ActivityDate, StartTime, EndTime, LastModified) VALUES (9201, 9001, 'Call Brand', '2024-03-06', '2024-03-06 09:00', '2024-03-06 09:30', '2024-03-01')",
+            "INSERT IGNORE INTO tProject (ProjectKey, CompanyKey, ProjectNumber, ProjectName) VALUES (9301, 1, 'P-9301', 'Launch')",
+            "INSERT IGNORE INTO tTask (TaskKey, ProjectKey, TaskName, PlanStart, PlanComplete) VALUES (9311, 9301, 'Layout', '2024-03-04', '2024-03-08')",
+            "INSERT IGNORE INTO tTaskUser (TaskUserKey, TaskKey, UserKey) VALUES (9311, 9311, 9001)",
+            "INSERT IGNORE INTO tForm (FormKey, AssignedTo, Subject, DueDate) VALUES (9321, 9001, 'Change request', '2024-03-07')")
+        Assert.Contains("SUMMARY:Call Brand", Dav("GET", "/caldav/cal9001/activities/").Text)
+        Assert.Contains("SUMMARY:Layout", Dav("GET", "/caldav/cal9001/tasks/").Text)
+        Assert.Contains("SUMMARY:Change request", Dav("GET", "/caldav/cal9001/forms/9321.ics").Text)
+        Assert.Equal(403, Dav("PUT", "/caldav/cal9001/tasks/t.ics", Vcal("t@cal", "SUMMARY:No", "DTSTART:20240305T140000Z")).Status)
+    End Sub
+
+    ' J54: the .ics attachment of a stored event, with the organizer's zone written from the time-zone rules.
+    <Fact>
+    Public Sub IcsAttachmentOfStoredEvent()
+        Dim uid As String = "att-" & Guid.NewGuid.ToString & "@cal"
+        Dav("PUT", "/caldav/cal9001/Work/" & uid & ".ics", Vcal(uid, "SUMMARY:Lunch", "DTSTART:20240705T160000Z", "DTEND:20240705T170000Z", "ATTENDEE:mailto:cal9002@cal.example"))
+        Dim attachment As New ICS(New DAL, "cal@example.com")
+        attachment.BuildICS(Scalar("SELECT CalendarKey FROM tCalendar WHERE UID = '" & uid & "'"), "Attendee", 9002, True, True, 35)
+        Assert.True(attachment.FileBuilt)
+        Dim text As String = Encoding.UTF8.GetString(attachment.ICSData)
+        Assert.Contains("TZID:America/New_York", text)
+        Assert.Contains("DTSTART;TZID=America/New_York:20240705T120000", text)
+        Assert.Contains("ORGANIZER:CN=Carl Client:MAILTO:cal9001@cal.example", text)
+        Assert.Contains("MAILTO:cal9002@cal.example", text)
+    End Sub
+
+    ' J55: the Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule.
+    <Fact>
+    Public Sub FunambolEventFromProperties()
+        Dim props As New icsParserEventProperties(New icsParser(Vcal("f@cal", "SUMMARY:Lunch", "DTSTART;VALUE=DATE:20240305", "DTEND;VALUE=DATE:20240306",
+                                                                     "RRULE:FREQ=WEEKLY;BYDAY=TU;COUNT=4", "BEGIN:VALARM", "TRIGGER:-PT15M", "END:VALARM")).events(0), icsParser.PARSER_COMPONENT.DDAY, 35)
+        Dim text As String = New ICS(New DAL, "cal@example.com").BuildICS(props, 35)
+        Assert.Contains("X-FUNAMBOL-ALLDAY:1", text)
+        Assert.Contains("AALARM:", text)
+        Assert.Contains("RRULE:W1 TU #4", text)
+    End Sub
+
+End Class
