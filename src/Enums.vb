@@ -72,3 +72,10 @@ Public Enum taskStatus
     Alert
     [Stop]
 End Enum
+
+' The card processor codes that ChargeMgr.CCProcessor takes.
+Public Enum enumCCProcessors
+    _AuthorizeDotNet = 1
+    _VeriSign_PayFlow = 2
+    _iATS = 3
+End Enum

@@ -206,7 +206,7 @@ Partial Public Class Functions
 			If localHost Then
 				url = "http://localhost/vPayment/default.aspx"
 			Else
-				url = "https://vpayment.evrebex.com/default.aspx"
+				url = u.OverrideBlank(u.GetAppSetting("vPaymentAddress"), "https://vpayment.evrebex.com/default.aspx")
 			End If
 			url &= "?QS=" & encodedQS
 			d.RemoveParameters(False)

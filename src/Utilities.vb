@@ -41,6 +41,7 @@ Public Class Utilities
     ''' <summary>The value as text; "" for Nothing or DBNull.</summary>
     Public Function OverrideBlank(ByVal value As Object) As String
         If IsNull(value) Then Return ""
+        If TypeOf value Is Guid Then Return value.ToString()
         Return CStr(value)
     End Function
 
