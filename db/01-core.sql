@@ -8,6 +8,11 @@ CREATE TABLE tCompany (
     OwnerCompanyKey INT NULL,
     TimeZoneIndex INT NULL,
     WebSite VARCHAR(200) NULL,
+    WebDavClientID VARCHAR(50) NULL,
+    WebDavCompanyName VARCHAR(200) NULL,
+    Phone VARCHAR(50) NULL,
+    Fax VARCHAR(50) NULL,
+    AccountManagerKey INT NULL,
     Locked TINYINT NOT NULL DEFAULT 0,
     Active TINYINT NOT NULL DEFAULT 1,
     ParentCompany TINYINT NOT NULL DEFAULT 0,
@@ -20,7 +25,11 @@ CREATE TABLE tCompany (
     DefaultAddressKey INT NULL,
     BillingAddressKey INT NULL,
     LayoutKey INT NULL,
-    DefaultExpenseAccountKey INT NULL
+    DefaultExpenseAccountKey INT NULL,
+    ItemMarkup DECIMAL(24,4) NULL,
+    IOCommission DECIMAL(24,4) NULL,
+    BCCommission DECIMAL(24,4) NULL,
+    DefaultSalesAccountKey INT NULL
 );
 
 CREATE TABLE tUser (
@@ -33,6 +42,7 @@ CREATE TABLE tUser (
     LastName VARCHAR(100) NULL,
     Email VARCHAR(200) NULL,
     Phone1 VARCHAR(50) NULL,
+    AddressKey INT NULL,
     Active TINYINT NOT NULL DEFAULT 1,
     Administrator TINYINT NOT NULL DEFAULT 0,
     ClientVendorLogin TINYINT NOT NULL DEFAULT 0,
@@ -61,7 +71,8 @@ CREATE TABLE tUser (
     OwnerKey INT NULL,
     CMFolderKey INT NULL,
     DefaultServiceKey INT NULL,
-    OfficeKey INT NULL
+    OfficeKey INT NULL,
+    Culture INT NULL
 );
 
 CREATE TABLE tPreference (
@@ -94,7 +105,15 @@ CREATE TABLE tPreference (
     LDAPVersion INT NOT NULL DEFAULT 3, LDAPSearchScope SMALLINT NOT NULL DEFAULT 2,
     LDAPFirstNameAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPLastNameAttr VARCHAR(100) NOT NULL DEFAULT '',
     LDAPEmailAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPPhoneAttr VARCHAR(100) NOT NULL DEFAULT '',
-    LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT ''
+    LDAPSecurityGroupAttr VARCHAR(100) NOT NULL DEFAULT '', LDAPClientAttr VARCHAR(100) NOT NULL DEFAULT '',
+    WebDavServerKey INT NULL, WebDavAlternatePath VARCHAR(1000) NULL,
+    CalendarNotificationsToStaffOnly TINYINT NULL,
+    AdvBillAccountNumber VARCHAR(100) NULL, DefaultAPAccountNumber VARCHAR(100) NULL,
+    DefaultARAccountNumber VARCHAR(100) NULL, DefaultCashAccountNumber VARCHAR(100) NULL,
+    DiscountAccountNumber VARCHAR(100) NULL, UnappliedCashAccountNumber VARCHAR(100) NULL,
+    WriteOffAccountNumber VARCHAR(100) NULL, WIPExpenseAssetAccountNumber VARCHAR(100) NULL,
+    DefaultExpenseAccountNumber VARCHAR(100) NULL, DefaultSalesAccountNumber VARCHAR(100) NULL,
+    EmailLinkExpirationDays INT NULL
 );
 
 CREATE TABLE tUserGLCompanyAccess (
