@@ -113,7 +113,9 @@ CREATE TABLE tPreference (
     DiscountAccountNumber VARCHAR(100) NULL, UnappliedCashAccountNumber VARCHAR(100) NULL,
     WriteOffAccountNumber VARCHAR(100) NULL, WIPExpenseAssetAccountNumber VARCHAR(100) NULL,
     DefaultExpenseAccountNumber VARCHAR(100) NULL, DefaultSalesAccountNumber VARCHAR(100) NULL,
-    EmailLinkExpirationDays INT NULL
+    EmailLinkExpirationDays INT NULL,
+    Culture INT NULL, DefaultContactSecurityGroupKey INT NULL,
+    LastModified TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP
 );
 
 CREATE TABLE tUserGLCompanyAccess (

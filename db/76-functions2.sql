@@ -70,7 +70,6 @@ CREATE TABLE tAppFavorite (
 CREATE TABLE tGLBudget (GLBudgetKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, BudgetName VARCHAR(200) NULL);
 CREATE TABLE tFormDef (FormDefKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, FormName VARCHAR(200) NULL);
 CREATE TABLE tActivityStatus (ActivityStatusKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CompanyKey INT NOT NULL, StatusName VARCHAR(200) NULL);
-CREATE TABLE tApprovalStep (ApprovalStepKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ReviewRoundKey INT NULL, DaysToApprove INT NULL, DueDate DATETIME NULL);
 
 DELIMITER //
 
@@ -215,15 +214,6 @@ BEGIN
         WHERE u.UserKey = UserKey AND s.DefaultPercentComp = DefaultPercentComp);
 END//
 
-CREATE PROCEDURE sptApprovalStepGetDelAllDetails(IN ApprovalStepKey INT)
-BEGIN
-    SELECT s.*, rd.ProjectKey, p.CompanyKey FROM tApprovalStep s
-    INNER JOIN tReviewRound r ON r.ReviewRoundKey = s.ReviewRoundKey
-    INNER JOIN tReviewDeliverable rd ON rd.ReviewDeliverableKey = r.ReviewDeliverableKey
-    INNER JOIN tProject p ON p.ProjectKey = rd.ProjectKey
-    WHERE s.ApprovalStepKey = ApprovalStepKey;
-END//
-
 CREATE PROCEDURE sptGLAccountGet(IN GLAccountKey INT) BEGIN SELECT x.* FROM tGLAccount x WHERE x.GLAccountKey = GLAccountKey; END//
 CREATE PROCEDURE sptGLCompanyGet(IN GLCompanyKey INT) BEGIN SELECT x.* FROM tGLCompany x WHERE x.GLCompanyKey = GLCompanyKey; END//
 CREATE PROCEDURE sptGLBudgetGet(IN GLBudgetKey INT) BEGIN SELECT x.* FROM tGLBudget x WHERE x.GLBudgetKey = GLBudgetKey; END//
@@ -244,7 +234,9 @@ CREATE PROCEDURE sptTitleRateSheetGet(IN TitleRateSheetKey INT) BEGIN SELECT x.*
 CREATE PROCEDURE sptClientDivisionGet(IN ClientDivisionKey INT) BEGIN SELECT x.* FROM tClientDivision x WHERE x.ClientDivisionKey = ClientDivisionKey; END//
 CREATE PROCEDURE sptClientProductGet(IN ClientProductKey INT) BEGIN SELECT x.* FROM tClientProduct x WHERE x.ClientProductKey = ClientProductKey; END//
 CREATE PROCEDURE sptLeadStatusGet(IN LeadStatusKey INT) BEGIN SELECT x.* FROM tLeadStatus x WHERE x.LeadStatusKey = LeadStatusKey; END//
-CREATE PROCEDURE sptActivityGet(IN ActivityKey INT) BEGIN SELECT x.* FROM tActivity x WHERE x.ActivityKey = ActivityKey; END//
+-- An activity, with its assigned user's time zone (the system's when the user has none).
+CREATE PROCEDURE sptActivityGet(IN ActivityKey INT) BEGIN SELECT x.*, x.LastModified AS DateUpdated, IFNULL(u.TimeZoneIndex, 35) AS TimeZoneIndex
+    FROM tActivity x LEFT JOIN tUser u ON u.UserKey = x.AssignedUserKey WHERE x.ActivityKey = ActivityKey; END//
 CREATE PROCEDURE sptActivityStatusGet(IN ActivityStatusKey INT) BEGIN SELECT x.* FROM tActivityStatus x WHERE x.ActivityStatusKey = ActivityStatusKey; END//
 CREATE PROCEDURE sptRequestGet(IN RequestKey INT) BEGIN SELECT x.* FROM tRequest x WHERE x.RequestKey = RequestKey; END//
 CREATE PROCEDURE sptEstimateGet(IN EstimateKey INT) BEGIN SELECT x.* FROM tEstimate x WHERE x.EstimateKey = EstimateKey; END//

@@ -81,4 +81,8 @@ Public Module Support
         HttpContext.Current.Application("AppRegistrationKey") = If(registered, "REGISTERED", "")
     End Sub
 
+    Public Function Addresses(ByVal list As InternetAddressList) As String
+        Return String.Join(",", list.Mailboxes.Select(Function(m) m.Address))
+    End Function
+
 End Module
