@@ -21,6 +21,10 @@ if [ ! -f "$DIR/cert.pem" ]; then
     openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=127.0.0.1 \
         -keyout "$DIR/key.pem" -out "$DIR/cert.pem" 2>/dev/null
 fi
+# Certificates of 127.0.0.1 that earlier checkouts' slapd left in the store would stand beside this one.
+for f in "${XDG_CONFIG_HOME:-$HOME/.config}"/.mono/certs/Trust/*.cer; do
+    [ -f "$f" ] && openssl x509 -inform DER -noout -subject -in "$f" 2>/dev/null | grep -q 'CN *= *127\.0\.0\.1$' && rm -f "$f"
+done
 cert-sync --quiet --user "$DIR/cert.pem"
 cat > "$DIR/slapd.conf" <<CONF
 include /etc/ldap/schema/core.schema
