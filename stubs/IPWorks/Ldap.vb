@@ -31,8 +31,13 @@ Namespace nsoftware.IPWorks
         Public Event OnSearchResult(ByVal sender As Object, ByVal e As LdapSearchResultEventArgs)
         Public Event OnError(ByVal sender As Object, ByVal e As LdapErrorEventArgs)
 
+        ''' <summary>
+        ''' Novell's finalizer would close a dropped connection as its Disconnect does (see Unbind), so a
+        ''' connection never unbound stays open.
+        ''' </summary>
         Protected Overridable Sub Connect()
             Conn = New LdapConnection
+            GC.SuppressFinalize(Conn)
             Conn.Connect(ServerName, ServerPort)
         End Sub
 
@@ -97,8 +102,14 @@ Namespace nsoftware.IPWorks
             End Get
         End Property
 
+        ''' <summary>
+        ''' Sends the unbind request, upon which the server closes the connection and the connection's
+        ''' reader thread shuts it down itself. Novell's Disconnect closes the socket under that running
+        ''' thread and then Thread.Aborts it: a race that now and then ends the Mono 6.8 process (a runtime
+        ''' assertion, or an exception on the reader thread) or throws NullReferenceException.
+        ''' </summary>
         Public Sub Unbind()
-            If Conn IsNot Nothing AndAlso Conn.Connected Then Conn.Disconnect()
+            If Conn IsNot Nothing AndAlso Conn.Connected Then Conn.SendRequest(New LdapUnbindRequest(Nothing), Nothing)
             Conn = Nothing
         End Sub
     End Class

@@ -23,6 +23,7 @@ Namespace nsoftware.IPWorksSSL
         Protected Overrides Sub Connect()
             Dim implicit As Boolean = SSLStartMode = LdapsSSLStartModes.sslImplicit OrElse (SSLStartMode = LdapsSSLStartModes.sslAutomatic AndAlso ServerPort = 636)
             Conn = New LdapConnection With {.SecureSocketLayer = implicit}
+            GC.SuppressFinalize(Conn)
             Conn.Connect(ServerName, ServerPort)
             If Not implicit AndAlso SSLStartMode <> LdapsSSLStartModes.sslNone Then Conn.startTLS()
         End Sub
