@@ -72,7 +72,13 @@ CREATE TABLE tUser (
     CMFolderKey INT NULL,
     DefaultServiceKey INT NULL,
     OfficeKey INT NULL,
-    Culture INT NULL
+    Culture INT NULL,
+    -- a contact's details (contacts sync, 56-sync.sql)
+    MiddleName VARCHAR(100) NULL, Salutation VARCHAR(50) NULL, Phone2 VARCHAR(50) NULL, Cell VARCHAR(50) NULL,
+    Fax VARCHAR(50) NULL, Pager VARCHAR(50) NULL, Department VARCHAR(300) NULL, Assistant VARCHAR(300) NULL,
+    AssistantPhone VARCHAR(50) NULL, Birthday DATETIME NULL, SpouseName VARCHAR(300) NULL, Children VARCHAR(500) NULL,
+    Anniversary DATETIME NULL, Hobbies VARCHAR(500) NULL, UserCompanyName VARCHAR(200) NULL, Comments TEXT NULL,
+    OriginalVCard TEXT NULL, HomeAddressKey INT NULL, OtherAddressKey INT NULL, LastModified DATETIME NULL
 );
 
 CREATE TABLE tPreference (

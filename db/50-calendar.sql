@@ -314,7 +314,8 @@ CREATE PROCEDURE spCalendarManagerGetEvents(IN UserKey INT, IN CompanyKey INT, I
     IN IncludeAddresses INT, IN CheckTime DATETIME, IN BlockOutOnly INT, IN AllowPartialDayBlockouts INT, IN Resources INT, IN LastModified DATETIME)
 BEGIN
     SELECT c.*, o.EntityKey AS OrganizerKey, ou.TimeZoneIndex, t.TypeColor, IF(IFNULL(ua.Status, 3) = 3, 0, 1) AS IsAttendee,
-        ua.Status AS AttendeeStatus, ad.Address1, ad.City, ad.State, ad.PostalCode
+        ua.Status AS AttendeeStatus, ad.Address1, ad.City, ad.State, ad.PostalCode,
+        (SELECT MAX(s.UID) FROM tSyncItem s WHERE s.ApplicationItemKey = c.CalendarKey AND s.ApplicationFolderKey = CMFolderKey) AS tSyncItemUID
     FROM tCalendar c
     LEFT JOIN tCalendarAttendee o ON o.CalendarKey = c.CalendarKey AND o.Entity = 'Organizer'
     LEFT JOIN tUser ou ON ou.UserKey = o.EntityKey

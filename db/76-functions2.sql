@@ -57,7 +57,9 @@ CREATE TABLE tLink (
 CREATE TABLE tUserPreference (
     UserKey INT NOT NULL PRIMARY KEY,
     PrivateUserToken VARCHAR(500) NULL,
-    PublicUserToken VARCHAR(100) NULL
+    PublicUserToken VARCHAR(100) NULL,
+    SyncDeletesContacts TINYINT NOT NULL DEFAULT 0,
+    SyncDeleteEvents TINYINT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE tAppFavorite (

@@ -4,7 +4,8 @@ Namespace Sync
     ''' <summary>
     ''' One event, activity, task or form as loaded for sync and CalDAV: its row (eventData), and for an event
     ''' the user's rights on it and its attendees, as CalendarManager.getEvent answers. The row is data.table
-    ''' for events and activities, data.task and data.form for the others; eventLoaded is False without one.
+    ''' for events and activities, data.task and data.form for the others; eventLoaded is False without one
+    ''' (and eventData empty).
     ''' </summary>
     Public Class CalendarSyncEvent
         Public Enum enEventType
@@ -16,7 +17,7 @@ Namespace Sync
 
         Public Property eventType As enEventType
         Public Property eventLoaded As Boolean
-        Public Property eventData As ASObject
+        Public Property eventData As New ASObject
         Public Property calendarKey As Long
         Public Property UID As String = ""
         Public Property editLevel As Integer
@@ -48,7 +49,7 @@ Namespace Sync
         End Sub
 
         Public Function getEventData(ByVal name As String, ByVal defaultValue As Object) As Object
-            If eventData Is Nothing OrElse Not eventData.ContainsKey(name) Then Return defaultValue
+            If Not eventData.ContainsKey(name) Then Return defaultValue
             Return eventData(name)
         End Function
 

@@ -76,6 +76,7 @@ Partial Public Class Core
         Me.userTimeZoneIndex = userTZIndx
 
         Me.con = con
+        Me.add = add
         Me.initialized = True
 
     End Sub
@@ -2022,7 +2023,6 @@ Partial Public Class Core
                                ByVal country As String, _
                                ByVal active As Integer, _
                                ByVal mode As Integer, _
-                               ByVal add As Object, _
                                Optional ByVal addressName As String = "Default")
 
         add.entityKey = entityKey
@@ -2066,7 +2066,6 @@ Partial Public Class Core
                             ByVal country As String, _
                             ByVal active As Integer, _
                             ByVal mode As Integer, _
-                            ByVal add As Object, _
                             Optional ByVal addressName As String = "Default")
 
         add.entityKey = entityKey

@@ -203,7 +203,7 @@ Public Class ICS
         mrowCalendar("AllDayEvent") = u.OverrideNull(data.allDay, 0)
         mrowCalendar("Sequence") = data.sequence
         mrowCalendar("ShowTimeAs") = data.showTimeAs
-        mrowCalendar("LastModified") = data.lastModified
+        mrowCalendar("LastModified") = data.lastSync
         mrowCalendar("Recurring") = data.recurring
         mrowCalendar("RecurringEndType") = data.recurringEndType
         mrowCalendar("RecurringCount") = data.recurringCount

@@ -4,22 +4,31 @@ Imports System.Text.RegularExpressions
 Namespace Sync
     ''' <summary>
     ''' One calendar event as a sync item. Properties rather than fields, since the sync engine copies
-    ''' items by reflection. Times are UTC, as tCalendar keeps them; originalStart is set (as text) only on
-    ''' an exception of a series.
+    ''' items by reflection (the attendee lists and exception dates, which it cannot copy, are fields). Times are
+    ''' UTC, as tCalendar keeps them; originalStart is set (as text) only on an exception of a series.
+    ''' lastSync is the LAST-MODIFIED time.
     ''' </summary>
     Public Class icsParserEventProperties
-        Public Property applicationItemKey As Long
+        Implements ISyncItem
+
+        Public Property applicationItemKey As Long Implements ISyncItem.applicationItemKey
+        Public Property dataStoreItemID As String = "" Implements ISyncItem.dataStoreItemID
+        Public Property exchangeInstanceType As Integer Implements ISyncItem.exchangeInstanceType
+        Public Property lastSync As Date Implements ISyncItem.lastSync
+        Public Property itemAction As String = "" Implements ISyncItem.itemAction
         Public Property parentApplicationItemKey As Long
         Public Property userCMFolderKey As Long
-        Public Property UID As String = ""
+        Public Property UID As String = "" Implements ISyncItem.UID
+        Public Property GoogleUID As String = ""
         Public Property subject As String = ""
         Public Property description As String = ""
         Public Property location As String = ""
         Public Property eventStart As Date
         Public Property eventEnd As Date
         Public Property originalStart As String
+        Public Property originalEnd As String = ""
         Public Property recurringEndDate As Object = ""
-        Public Property lastModified As Date
+        Public Property exDate As String = ""
         Public Property allDay As Integer
         Public Property isPrivate As Integer
         Public Property showTimeAs As Integer
@@ -29,6 +38,11 @@ Namespace Sync
         Public Property deleted As Integer
         Public Property sequence As Integer
         Public Property attendeeStatus As Integer
+        Public Property isAttendee As Integer
+        Public Property organizerKey As Long
+        Public Property organizerTimeZoneIndex As Integer
+        Public Property modifiedOccurrences As Integer
+        Public Property deletedOccurrences As Integer
         Public Property recurring As Integer
         Public Property freq As String = ""
         Public Property recurringEndType As String = ""
@@ -44,9 +58,9 @@ Namespace Sync
         Public Property th As Integer
         Public Property fr As Integer
         Public Property sa As Integer
-        Public Property exDateList As Array = New Date() {}
+        Public exDateList As Array = New Date() {}
         Public Property attendees As Array = New String() {}
-        Public Property existingAttendees As Array
+        Public existingAttendees As Array
 
         Private u As New Utilities
 
@@ -83,7 +97,7 @@ Namespace Sync
             attendeeStatus = If(icsParser.value(c, "STATUS").ToUpper = "TENTATIVE", 1, If(icsParser.value(c, "STATUS").ToUpper = "CANCELLED", 3, 2))
             sequence = Val(icsParser.value(c, "SEQUENCE"))
             For Each line As String() In icsParser.lines(c, "LAST-MODIFIED")
-                lastModified = toUTC(line, line(2), timeZoneIndex)
+                lastSync = toUTC(line, line(2), timeZoneIndex)
             Next
             ' A trigger before the start, such as -PT1H30M, is the reminder in minutes.
             For Each m As Match In Regex.Matches(icsParser.value(c, "TRIGGER"), "(\d+)([WDHM])")
