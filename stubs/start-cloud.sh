@@ -2,7 +2,7 @@
 # Starts the cloud storage servers at the addresses that web/web.config gives, or reuses them when they already
 # answer:
 # - BoxAPIURL (and the Box and Dropbox URLs beside it): the Box and Dropbox stand-in (stubs/CloudServer);
-# - AmazonS3URL (and DORLEMEXAmazonURL): moto_server, a local S3, with the DORLEMEXAmazonBuckets made in it.
+# - AmazonS3URL (and DORLEMEXAmazonURL): moto's S3 server, a local S3, with the DORLEMEXAmazonBuckets made in it.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 setting() { grep -oP "key=\"$1\" value=\"\K[^\"]+" web/web.config; }
@@ -20,7 +20,10 @@ if ! curl -s -o /dev/null "$S3"; then
     export PATH="$HOME/.pyenv/shims:$PATH"
     command -v moto_server >/dev/null || python3 -m pip install -q 'moto[server]' || python3 -m pip install -q --break-system-packages 'moto[server]'
     hostport=${S3#*://}
-    setsid moto_server -H "${hostport%:*}" -p "${hostport##*:}" </dev/null >.data/moto.log 2>&1 &
+    # moto's S3 app alone: moto_server picks each request's service from its Authorization header as if signed
+    # with SigV4, so a SigV2 signature with four "/" in it sent the request to no service (a 500 now and then).
+    setsid python3 -c 'import sys, moto.server as m; m.run_simple(sys.argv[1], int(sys.argv[2]), m.create_backend_app("s3"), threaded=True)' \
+        "${hostport%:*}" "${hostport##*:}" </dev/null >.data/moto.log 2>&1 &
     for _ in $(seq 60); do curl -s -o /dev/null "$S3" && break; sleep 0.5; done
 fi
 for bucket in $(setting DORLEMEXAmazonBuckets | tr ',' ' '); do
