@@ -22,8 +22,11 @@ if [ ! -f "$DIR/cert.pem" ]; then
         -keyout "$DIR/key.pem" -out "$DIR/cert.pem" 2>/dev/null
 fi
 # Certificates of 127.0.0.1 that earlier checkouts' slapd left in the store would stand beside this one.
-for f in "${XDG_CONFIG_HOME:-$HOME/.config}"/.mono/certs/Trust/*.cer; do
-    [ -f "$f" ] && openssl x509 -inform DER -noout -subject -in "$f" 2>/dev/null | grep -q 'CN *= *127\.0\.0\.1$' && rm -f "$f"
+# (certs/ holds them in DER, new-certs/ in PEM under the subject's hash.)
+for f in "${XDG_CONFIG_HOME:-$HOME/.config}"/.mono/{certs,new-certs}/Trust/*; do
+    for form in DER PEM; do
+        [ -f "$f" ] && openssl x509 -inform $form -noout -subject -in "$f" 2>/dev/null | grep -q 'CN *= *127\.0\.0\.1$' && rm -f "$f"
+    done
 done
 cert-sync --quiet --user "$DIR/cert.pem"
 cat > "$DIR/slapd.conf" <<CONF
