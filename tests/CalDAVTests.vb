@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports System.Web
 Imports GALTEVIO.Framework
 Imports GALTEVIO.Framework.Sync
 

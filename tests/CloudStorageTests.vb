@@ -1,7 +1,6 @@
 Imports System.Configuration
 Imports System.IO
 Imports System.Net
-Imports System.Web
 Imports GALTEVIO.Framework
 
 ''' <summary>

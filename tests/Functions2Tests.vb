@@ -1,4 +1,3 @@
-Imports System.Web
 Imports System.Net
 Imports GALTEVIO.Framework
 

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Web
 Imports MimeKit
 Imports GALTEVIO.Framework
 
