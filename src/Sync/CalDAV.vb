@@ -254,12 +254,8 @@ Namespace Sync
         ''' activities folder an activity. 201 when new, 204 when changed.
         ''' </summary>
         Private Sub putItem()
-            Dim folder As CalendarSyncFolder = getFolder()
+            Dim folder As CalendarSyncFolder = getEditableFolder()
             If folder Is Nothing Then Return
-            If parts.Length <> 3 Or Not folder.canEdit Then
-                context.Response.StatusCode = If(parts.Length <> 3, StatusCodes.METHOD_NOT_ALLOWED, StatusCodes.FORBIDDEN)
-                Return
-            End If
             Dim parser As New icsParser(New StreamReader(context.Request.InputStream).ReadToEnd())
             Dim props As icsParserEventProperties = Nothing
             If parser.events.Length > 0 Then props = New icsParserEventProperties(parser.events(0), icsParser.PARSER_COMPONENT.DDAY, s.TimeZoneIndex)
@@ -287,13 +283,20 @@ Namespace Sync
             context.Response.StatusCode = If(Not saved, StatusCodes.INTERNAL_SERVER_ERROR, If(item.eventLoaded, StatusCodes.NO_CONTENT, StatusCodes.CREATED))
         End Sub
 
-        Private Sub deleteItem()
+        ' The calendar of the item a PUT or DELETE names, where the user may change it; else Nothing, the status set.
+        Private Function getEditableFolder() As CalendarSyncFolder
             Dim folder As CalendarSyncFolder = getFolder()
-            If folder Is Nothing Then Return
+            If folder Is Nothing Then Return Nothing
             If parts.Length <> 3 Or Not folder.canEdit Then
                 context.Response.StatusCode = If(parts.Length <> 3, StatusCodes.METHOD_NOT_ALLOWED, StatusCodes.FORBIDDEN)
-                Return
+                Return Nothing
             End If
+            Return folder
+        End Function
+
+        Private Sub deleteItem()
+            Dim folder As CalendarSyncFolder = getEditableFolder()
+            If folder Is Nothing Then Return
             Dim item As CalendarSyncEvent = getItem(folder, itemName())
             If Not item.eventLoaded Then
                 context.Response.StatusCode = StatusCodes.NOT_FOUND
