@@ -41,7 +41,10 @@ BEGIN
     IF NOT EXISTS (SELECT 1 FROM tUser u WHERE u.UserKey = UserKey AND u.ClientVendorLogin = 1) OR IFNULL(ClientVendorLogin, 0) = 1 THEN
         SET @checkKey = EntityKey, @checkCompany = CompanyKey, @found = 0;
         IF EXISTS (SELECT 1 FROM information_schema.COLUMNS c WHERE c.TABLE_SCHEMA = DATABASE() AND c.TABLE_NAME = tbl AND c.COLUMN_NAME = 'CompanyKey') THEN
-            SET @sql = CONCAT('SELECT COUNT(*) INTO @found FROM `', tbl, '` WHERE `', SUBSTRING(tbl, 2), 'Key` = ? AND CompanyKey = ?');
+            -- A client company or contact belongs to its OwnerCompanyKey where the table carries one.
+            SET @sql = CONCAT('SELECT COUNT(*) INTO @found FROM `', tbl, '` WHERE `', SUBSTRING(tbl, 2), 'Key` = ? AND ',
+                IF(EXISTS (SELECT 1 FROM information_schema.COLUMNS c WHERE c.TABLE_SCHEMA = DATABASE() AND c.TABLE_NAME = tbl AND c.COLUMN_NAME = 'OwnerCompanyKey'),
+                    'IFNULL(OwnerCompanyKey, CompanyKey)', 'CompanyKey'), ' = ?');
             PREPARE st FROM @sql;
             EXECUTE st USING @checkKey, @checkCompany;
         ELSE

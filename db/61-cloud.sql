@@ -55,7 +55,7 @@ END//
 
 CREATE PROCEDURE sptReviewRoundGet(IN ReviewRoundKey INT)
 BEGIN
-    SELECT r.*, rd.ProjectKey, rd.CompanyKey, rd.FolderID AS DeliverableFolderID FROM tReviewRound r
+    SELECT r.*, rd.ProjectKey, rd.CompanyKey, rd.FolderID AS DeliverableFolderID, rd.DeliverableName FROM tReviewRound r
     LEFT JOIN tReviewDeliverable rd ON rd.ReviewDeliverableKey = r.ReviewDeliverableKey
     WHERE r.ReviewRoundKey = ReviewRoundKey;
 END//

@@ -233,6 +233,8 @@ CREATE PROCEDURE sptProjectTypeGet(IN ProjectTypeKey INT) BEGIN SELECT x.* FROM 
 CREATE PROCEDURE sptTimeRateSheetGet(IN TimeRateSheetKey INT) BEGIN SELECT x.* FROM tTimeRateSheet x WHERE x.TimeRateSheetKey = TimeRateSheetKey; END//
 CREATE PROCEDURE sptItemRateSheetGet(IN ItemRateSheetKey INT) BEGIN SELECT x.* FROM tItemRateSheet x WHERE x.ItemRateSheetKey = ItemRateSheetKey; END//
 CREATE PROCEDURE sptTitleRateSheetGet(IN TitleRateSheetKey INT) BEGIN SELECT x.* FROM tTitleRateSheet x WHERE x.TitleRateSheetKey = TitleRateSheetKey; END//
+CREATE PROCEDURE sptInvoiceGet(IN InvoiceKey INT) BEGIN SELECT x.* FROM tInvoice x WHERE x.InvoiceKey = InvoiceKey; END//
+CREATE PROCEDURE sptAssignmentGetUser(IN ProjectKey INT, IN UserKey INT) BEGIN SELECT x.* FROM tAssignment x WHERE x.ProjectKey = ProjectKey AND x.UserKey = UserKey; END//
 CREATE PROCEDURE sptClientDivisionGet(IN ClientDivisionKey INT) BEGIN SELECT x.* FROM tClientDivision x WHERE x.ClientDivisionKey = ClientDivisionKey; END//
 CREATE PROCEDURE sptClientProductGet(IN ClientProductKey INT) BEGIN SELECT x.* FROM tClientProduct x WHERE x.ClientProductKey = ClientProductKey; END//
 CREATE PROCEDURE sptLeadStatusGet(IN LeadStatusKey INT) BEGIN SELECT x.* FROM tLeadStatus x WHERE x.LeadStatusKey = LeadStatusKey; END//
@@ -257,11 +259,12 @@ BEGIN
     SET ReturnValue = IFNULL((SELECT p.MultiCurrency FROM tPreference p WHERE p.CompanyKey = CompanyKey), 0);
 END//
 
--- 1 when the lab is on for the company and the user belongs to it.
+-- 1 when the lab is on for the company and the user belongs to it; UserKey 0 asks for the company alone.
 CREATE PROCEDURE sptLabUserHasLab(IN CompanyKey INT, IN UserKey INT, IN LabID VARCHAR(100), OUT ReturnValue INT)
 BEGIN
-    SET ReturnValue = EXISTS (SELECT 1 FROM tLabCompany lc INNER JOIN tUser u ON IFNULL(u.OwnerCompanyKey, u.CompanyKey) = lc.CompanyKey
-        WHERE lc.CompanyKey = CompanyKey AND lc.LabID = LabID AND u.UserKey = UserKey);
+    SET ReturnValue = EXISTS (SELECT 1 FROM tLabCompany lc
+        WHERE lc.CompanyKey = CompanyKey AND lc.LabID = LabID AND (IFNULL(UserKey, 0) = 0
+            OR EXISTS (SELECT 1 FROM tUser u WHERE u.UserKey = UserKey AND IFNULL(u.OwnerCompanyKey, u.CompanyKey) = lc.CompanyKey)));
 END//
 
 CREATE PROCEDURE sptAppFavoriteGet(IN ActionID VARCHAR(100), IN ActionKey INT, OUT ReturnValue INT)

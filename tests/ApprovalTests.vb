@@ -5,7 +5,8 @@ Imports MimeKit
 
 ''' <summary>
 ''' Approval routing over the rounds of deliverable 15000 (company 15000, project 15000 working Monday to Friday, owned
-''' by Ann 15001), with approvers Bob 15002, Cy 15003 and Di 15004. The e-mail pages answer at PublicSiteAddress.
+''' by Ann 15001), with approvers Bob 15002, Cy 15003 and Di 15004. The mail bodies come from the application's
+''' e-mail pages (web/platinum/emails/) at PublicSiteAddress, served as start.sh serves them.
 ''' </summary>
 Public Class ApprovalTests
 
@@ -52,33 +53,6 @@ Public Class ApprovalTests
         Return s
     End Function
 
-    ''' <summary>The product's e-mail pages (PublicSiteAddress platinum/emails/): each page answers with its own address.</summary>
-    Private Class EmailPages
-        Implements IDisposable
-        Private ReadOnly listener As New Net.HttpListener
-
-        Public Sub New()
-            listener.Prefixes.Add(New Utilities().GetAppSetting("PublicSiteAddress") & "platinum/emails/")
-            listener.Start()
-            listener.BeginGetContext(AddressOf Serve, Nothing)
-        End Sub
-
-        Private Sub Serve(ByVal ar As IAsyncResult)
-            Try
-                Dim c As Net.HttpListenerContext = listener.EndGetContext(ar)
-                listener.BeginGetContext(AddressOf Serve, Nothing)
-                Dim page As Byte() = System.Text.Encoding.UTF8.GetBytes("<p>" & c.Request.RawUrl & "</p><p>[MESSAGE]</p>")
-                c.Response.OutputStream.Write(page, 0, page.Length)
-                c.Response.Close()
-            Catch ex As Exception
-            End Try
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            listener.Close()
-        End Sub
-    End Class
-
     <Fact>
     Public Sub GetCurrentStepLoadsTheActiveStepItsApproversAndWatchers()
         Process(15101, 1, 0, {15002, 15003}, {15004})
@@ -96,26 +70,25 @@ Public Class ApprovalTests
     Public Sub AnAllApproveStepMovesOnWhenBothApproveAndEachMoveMailsTheNextApprovers()
         Process(15102, 1, 0, {15002, 15003}, {15004})
         ClearFolder("sink")
-        Using New EmailPages
-            Dim a As New ApprovalProcessV2
-            Assert.NotEqual(MoveStatus.NewStep, a.Approve(15102, ActionType.Approve, "Fine", "Round 1", 15001, 15002))
-            Assert.Equal("15002:011,15003:10-", State(15202))
-            Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15102", MESSAGETYPE_APPROVE, Ann()))
-            Assert.Equal("cy@approvals.example", Addresses(Received().Single().To))
+        Dim a As New ApprovalProcessV2
+        Assert.NotEqual(MoveStatus.NewStep, a.Approve(15102, ActionType.Approve, "Fine", "Round 1", 15001, 15002))
+        Assert.Equal("15002:011,15003:10-", State(15202))
+        Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15102", MESSAGETYPE_APPROVE, Ann()))
+        Assert.Equal("cy@approvals.example", Addresses(Received().Single().To))
 
-            ClearFolder("sink")
-            Assert.Equal(MoveStatus.NewStep, a.Approve(15102, ActionType.Approve, "Fine too", "Round 1", 15001, 15003))
-            Assert.Equal(15302, a.GetApprovalStepKey(15102))
-            Assert.Equal("15004:10-", State(15302))
-            Assert.NotNull(Scalar("SELECT DueDate FROM tApprovalStepUser WHERE ApprovalStepKey = 15302"))
-            Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15102", MESSAGETYPE_NEW_STEP, Ann(), "Your turn"))
-        End Using
+        ClearFolder("sink")
+        Assert.Equal(MoveStatus.NewStep, a.Approve(15102, ActionType.Approve, "Fine too", "Round 1", 15001, 15003))
+        Assert.Equal(15302, a.GetApprovalStepKey(15102))
+        Assert.Equal("15004:10-", State(15302))
+        Assert.NotNull(Scalar("SELECT DueDate FROM tApprovalStepUser WHERE ApprovalStepKey = 15302"))
+        Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15102", MESSAGETYPE_NEW_STEP, Ann(), "Your turn"))
         Dim mail As MimeMessage = Received().Single()
         Assert.Equal("di@approvals.example", Addresses(mail.To))
         Assert.Equal("ann@approvals.example", Addresses(mail.From))
         Assert.Equal("Deliverable Review", mail.Subject)
-        Assert.Contains("/platinum/emails/review_approve.aspx?CompanyKey=15000&UserKey=15004&RoundKeys=15102&MessageType=newStep&ApprovalStepKey=15302&", mail.HtmlBody)
-        Assert.Contains("Your turn", mail.HtmlBody)
+        Assert.Contains("<p>Di Fox,</p><p>Step 2</p><ul><li>Poster</li></ul><p>This link expires ", mail.HtmlBody)
+        Assert.Contains("These deliverables wait for your approval.", mail.HtmlBody)
+        Assert.Contains("<p>Your turn</p>", mail.HtmlBody)
     End Sub
 
     <Fact>
@@ -161,25 +134,34 @@ Public Class ApprovalTests
     Public Sub NotifyApproversSendsEachActiveApproverOneMailForAllTheirRounds()
         Process(15113, 0, 0, {15003})
         Process(15114, 0, 0, {15003, 15004})
-        Sql("UPDATE tApprovalStepUser SET ActiveUser = 0 WHERE ApprovalStepKey = 15214 AND AssignedUserKey = 15004")
+        Sql("INSERT IGNORE INTO tReviewDeliverable (ReviewDeliverableKey, CompanyKey, ProjectKey, DeliverableName, OwnerKey) VALUES (15001, 15000, 15000, 'Flyer', 15001)",
+            "UPDATE tReviewRound SET ReviewDeliverableKey = 15001 WHERE ReviewRoundKey = 15114",
+            "UPDATE tApprovalStepUser SET ActiveUser = 0 WHERE ApprovalStepKey = 15214 AND AssignedUserKey = 15004")
         ClearFolder("sink")
-        Using New EmailPages
-            Dim a As New ApprovalProcessV2
-            Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15113,15114", MESSAGETYPE_SEND, Ann()))
-            Dim mail As MimeMessage = Received().Single()
-            Assert.Equal("cy@approvals.example", Addresses(mail.To))
-            Assert.Contains("review_initial_invite.aspx?CompanyKey=15000&UserKey=15003&RoundKeys=15113,15114&MessageType=send&", mail.HtmlBody)
+        Dim a As New ApprovalProcessV2
+        Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15113,15114", MESSAGETYPE_SEND, Ann()))
+        Dim mail As MimeMessage = Received().Single()
+        Assert.Equal("cy@approvals.example", Addresses(mail.To))
+        Assert.Contains("<p>Cy Lu,</p><p>Step 1</p><ul><li>Poster</li><li>Flyer</li></ul>", mail.HtmlBody)
+        Assert.Contains("You are asked to review these deliverables.", mail.HtmlBody)
 
-            ClearFolder("sink")
-            Dim di As New ASObject
-            di("AssignedUserKey") = 15004
-            di("ApprovalStepKey") = 15214
-            a.NotifyListOfApprovers({di}, "tReviewRound", "15114", MESSAGETYPE_APPROVE, Ann())
-        End Using
+        ClearFolder("sink")
+        Dim di As New ASObject
+        di("AssignedUserKey") = 15004
+        di("ApprovalStepKey") = 15214
+        a.NotifyListOfApprovers({di}, "tReviewRound", "15114", MESSAGETYPE_APPROVE, Ann())
         Assert.Equal("15003:10-,15004:10-", State(15214))
         Dim invite As MimeMessage = Received().Single()
         Assert.Equal("di@approvals.example", Addresses(invite.To))
-        Assert.Contains("review_approve.aspx?CompanyKey=15000&UserKey=15004&RoundKeys=15114&MessageType=approve&", invite.HtmlBody)
+        Assert.Contains("<ul><li>Flyer</li></ul>", invite.HtmlBody)
+
+        ' The page of an approval mail over several rounds is chosen from the recipient's first round.
+        ClearFolder("sink")
+        Assert.Equal(NotifyStatus.NoErrors, a.NotifyApprovers("tReviewRound", "15113,15114", MESSAGETYPE_APPROVE, Ann(), "Both please"))
+        Dim mails As Dictionary(Of String, MimeMessage) = Received().ToDictionary(Function(m) Addresses(m.To))
+        Assert.Contains("<ul><li>Poster</li><li>Flyer</li></ul>", mails("cy@approvals.example").HtmlBody)
+        Assert.Contains("<ul><li>Flyer</li></ul>", mails("di@approvals.example").HtmlBody)
+        Assert.All(mails.Values, Sub(m) Assert.Contains("<p>Both please</p>", m.HtmlBody))
     End Sub
 
     <Fact>
@@ -187,20 +169,19 @@ Public Class ApprovalTests
         Process(15108, 1, 0, {15002})
         Sql("INSERT INTO tApprovalStepNotify (ApprovalStepKey, UserKey) VALUES (15208, 15003), (15208, 15004)")
         ClearFolder("sink")
-        Using New EmailPages
-            Dim a As New ApprovalProcessV2
-            a.GetCurrentStep(15108)
-            a.NotifyNotifyUsers("tReviewRound", 15108, MESSAGETYPE_COMMENT, Ann(), "New comment")
-        End Using
+        Dim a As New ApprovalProcessV2
+        a.GetCurrentStep(15108)
+        a.NotifyNotifyUsers("tReviewRound", 15108, MESSAGETYPE_COMMENT, Ann(), "New comment")
         Dim mails As List(Of MimeMessage) = Received()
         Assert.Equal({"cy@approvals.example", "di@approvals.example"}, mails.Select(Function(m) Addresses(m.To)).OrderBy(Function(x) x).ToArray())
         Assert.All(mails, Sub(m)
                               Assert.Equal("Deliverable Update", m.Subject)
                               Assert.Equal("ann@approvals.example", Addresses(m.From))
-                              Assert.Contains("/platinum/emails/review_each_comment.aspx?NotifyUserKey=", m.HtmlBody)
-                              Assert.Contains("&CompanyKey=15000&UserKey=15001&RoundKeys=15108&UpdateNotifyUsers=1&MessageType=comment&ApprovalStepKey=15208&", m.HtmlBody)
-                              Assert.Contains("New comment", m.HtmlBody)
+                              Assert.Contains("<p>Step 1</p><ul><li>Poster</li></ul>", m.HtmlBody)
+                              Assert.Contains("A comment was added on these deliverables.", m.HtmlBody)
+                              Assert.Contains("<p>New comment</p>", m.HtmlBody)
                           End Sub)
+        Assert.Contains("<p>Cy Lu,</p>", mails.Single(Function(m) Addresses(m.To) = "cy@approvals.example").HtmlBody)
     End Sub
 
     <Fact>

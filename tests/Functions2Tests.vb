@@ -95,6 +95,11 @@ Public Class Functions2Tests
         Assert.Equal(18000L, f.GetParentCompanyKey(18003))
         Assert.Equal(18000L, f.GetParentCompanyKey(18000, True))
         Assert.Equal("Expense Report", f.ItemTypeName(3))
+        Sql("INSERT INTO tInvoice (InvoiceKey, CompanyKey, ClientKey, InvoiceNumber) VALUES (18071, 18000, 18000, 'INV-18071')",
+            "INSERT INTO tAssignment (ProjectKey, UserKey) VALUES (18001, 18002)")
+        Assert.Equal("INV-18071", f.GetInvoiceRow(18071)("InvoiceNumber"))
+        Assert.Equal(18002, CInt(f.GetAssignedProjectUser(18001, 18002)("UserKey")))
+        Assert.Null(f.GetAssignedProjectUser(18001, 1))
     End Sub
 
     <Fact>
@@ -108,6 +113,10 @@ Public Class Functions2Tests
         Assert.False(f.restrictToGLCompany(18002))
         Assert.True(f.hasLab(18000, 18002, "Lab18000"))
         Assert.False(f.hasLab(18000, 1, "Lab18000"))
+        ' Without a user the lab is the company's: the new layout's table 4 reads "Billing Item and Item" as 9, table 1 as 8.
+        Sql("INSERT INTO tLabCompany (CompanyKey, LabID) VALUES (18000, 'NewLayoutDesign')")
+        Assert.Equal(9, f.validOneLinePer(0, "Billing Item and Item", 18000))
+        Assert.Equal(8, f.validOneLinePer(0, "Billing Item and Item", 18003))
         Assert.Equal(1, f.IsFavorite("projects.edit", 18001))
         Assert.Equal(25000L, f.getReportApiLimit(4))
     End Sub

@@ -100,6 +100,11 @@ Public Class ListsTests
         Assert.False(r.checkAccess(1, "tOffice", 7001))
         Assert.False(New Rights(7002, 7000).checkAccess(7000, "tOffice", 7001))
         Assert.True(New Rights(7002, 7000).checkAccess(7000, "tOffice", 7001, allowClient:=True))
+        ' The company's own client company and its contact belong to it through OwnerCompanyKey.
+        Sql("INSERT IGNORE INTO tCompany (CompanyKey, OwnerCompanyKey, CompanyName) VALUES (7006, 7000, 'Own Client')")
+        Assert.True(r.checkAccess(7000, "tCompany", 7006, "lst_view"))
+        Assert.True(r.checkAccess(7000, "tUser", 7002, "lst_view"))
+        Assert.False(r.checkAccess(7005, "tUser", 7002, "lst_view"))
 
         Sql("INSERT IGNORE INTO tLabCompany (CompanyKey, LabID) VALUES (7000, 'lstLab')")
         Dim svc As New Service With {.companyKey = 7000, .userKey = 7001}

@@ -43,6 +43,7 @@ Public Class MailTests
         Assert.Equal("jdoe@demo.example", Addresses(mail.To))
         Assert.Equal("Missing Password", mail.Subject)
         Assert.Contains("Your password is Secret1!", mail.TextBody)
+        Assert.Contains("default.aspx?CK=1 to log in", mail.TextBody)
         Assert.Equal("Email successfully sent", Scalar("SELECT Status FROM tEmailLog WHERE ToAddress = 'jdoe@demo.example' ORDER BY EmailLogKey DESC LIMIT 1"))
         Assert.Equal("The User ID was not found on file", New Login().sendPassword(Request("UserID", "nobody"))("data")("ErrorString"))
     End Sub
@@ -248,6 +249,25 @@ Public Class MailTests
         Assert.Equal("worker@demo.example", Addresses(mail.To))
         Assert.Equal("A new client has been added", mail.Subject)
         Assert.Contains("Name         : ACME &amp; Co<br />", mail.HtmlBody)
+    End Sub
+
+    <Fact>
+    Public Sub ProjectStatusMailTellsTheSubscribersTheOldAndNewStatusFromTheApplicationsPage()
+        ClearFolder("sink")
+        Sql("INSERT INTO tUser (UserKey, CompanyKey, UserID, FirstName, LastName, Email) VALUES (11021, 1, 'u11021', 'Sue', 'Park', 'status@demo.example')",
+            "INSERT INTO tUserNotification (UserKey, NotificationID, Value) VALUES (11021, 'UPDATESTATUS', 4)",
+            "INSERT INTO tProjectStatus (ProjectStatusKey, CompanyKey, ProjectStatus) VALUES (11021, 1, 'On Hold')",
+            "INSERT INTO tProject (ProjectKey, CompanyKey, ProjectNumber, ProjectName, ProjectStatusKey) VALUES (11021, 1, 'P-11021', 'Relaunch', 11021)")
+        Dim proj As New DataTable
+        proj.Columns.AddRange({New DataColumn("ProjectKey"), New DataColumn("ProjectNumber"), New DataColumn("ProjectStatus"), New DataColumn("StatusNotes"),
+                               New DataColumn("AccountManager"), New DataColumn("OfficeKey")})
+        proj.Rows.Add(11021, "P-11021", "On Hold", "", DBNull.Value, DBNull.Value)
+        Call New Functions().NotifyProjectStatusUsers(proj.Rows(0), "Active", 11020, 1, 11021, 11021, "pm@demo.example")
+
+        Dim mail As MimeMessage = Received().Single()
+        Assert.Equal("status@demo.example", Addresses(mail.To))
+        Assert.Equal("Updated Project Status", mail.Subject)
+        Assert.Contains("<p>P-11021 \ Relaunch</p><p>Prior Status: Active<br />Current Status: On Hold</p><p>Changed by Sue Park</p>", mail.HtmlBody)
     End Sub
 
 End Class

@@ -1000,7 +1000,7 @@ Public Class ApprovalProcessV2
 
                     Select Case entity
                         Case "tReviewRound"
-                            Dim drRound As DataRow = f.GetRound(entityKeys)
+                            Dim drRound As DataRow = f.GetRound(CStr(sendUser.Value).Split(","c)(0))
                             msEmailDirectory = "emails"
                             Select Case messageType
                                 Case ApprovalProcessV2.MESSAGETYPE_INVITE

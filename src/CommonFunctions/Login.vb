@@ -534,6 +534,7 @@ Namespace CommonFunctions
             drUser = d.ExecuteDataRow("sptUserGetByID")
             If d.Populated Then
                 drComp = oFunctions.GetCompanyRow(OverrideNull(drUser("OwnerCompanyKey"), drUser("CompanyKey")))
+                mlRequestCompanyKey = OverrideNull(drComp("CompanyKey"), 0)
 
                 Dim sLocation As String
                 sLocation = "http://" & currentContext.Request.Url.Host & currentContext.Request.ApplicationPath
