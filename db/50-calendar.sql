@@ -252,9 +252,9 @@ BEGIN
     LEFT JOIN vUserName v ON v.UserKey = f.UserKey
     LEFT JOIN tCMFolderUser fu ON fu.CMFolderKey = f.CMFolderKey AND fu.UserKey = UserKey
     WHERE me.UserKey = UserKey
-        AND ((f.UserKey = UserKey AND IFNULL(IncludePersonalCalendars, 1) = 1)
-          OR (f.UserKey <> UserKey AND IFNULL(IncludeOtherUserCalendars, 1) = 1)
-          OR (f.UserKey IS NULL AND (IFNULL(IncludePublicCalendars, 1) = 1 OR (f.BlockoutAttendees = 1 AND IFNULL(IncludePublicBlockoutAttendeeCalendars, 1) = 1))));
+        AND ((f.UserKey = UserKey AND IFNULL(IncludePersonalCalendars, 1) <> 0)
+          OR (f.UserKey <> UserKey AND IFNULL(IncludeOtherUserCalendars, 1) <> 0)
+          OR (f.UserKey IS NULL AND (IFNULL(IncludePublicCalendars, 1) <> 0 OR (f.BlockoutAttendees = 1 AND IFNULL(IncludePublicBlockoutAttendeeCalendars, 1) <> 0))));
     SELECT * FROM `#tAvailableCalendars` ORDER BY Section, UserName, FolderName;
 END//
 
@@ -644,8 +644,9 @@ BEGIN
         DELETE FROM tCalendar WHERE tCalendar.CalendarKey = CalendarKey;
         SET ReturnValue = 0;
     ELSEIF attendee THEN
+        -- The attendee only leaves: the event stays (not 0, so its attachments stay; not -1, so no error).
         DELETE FROM tCalendarAttendee WHERE tCalendarAttendee.CalendarKey = CalendarKey AND tCalendarAttendee.EntityKey = UserKey AND tCalendarAttendee.Entity = 'Attendee';
-        SET ReturnValue = 0;
+        SET ReturnValue = -2;
     ELSE
         SET ReturnValue = -1;
     END IF;
@@ -735,7 +736,7 @@ END//
 
 -- ReturnValue: the key of the event in the folder (or of the user) with that subject and those times, else 0.
 CREATE PROCEDURE spCalendarManagerGetEventBySubjectDate(IN CompanyKey INT, IN UserKey INT, IN CMFolderKey INT, IN Subject VARCHAR(200),
-    IN EventStart VARCHAR(30), IN EventEnd VARCHAR(30), OUT ReturnValue INT)
+    IN EventStart DATETIME, IN EventEnd DATETIME, OUT ReturnValue INT)
 BEGIN
     SELECT IFNULL(MIN(c.CalendarKey), 0) INTO ReturnValue
     FROM tCalendar c

@@ -136,6 +136,10 @@ Public Class CalDAVTests
         Assert.Equal(207, other.Status)
         Assert.DoesNotContain("<d:write/>", other.Text)
         Assert.Equal(404, Dav("PROPFIND", "/caldav/cal9001/Nowhere/").Status)
+        ' By key, as the calendar home gives its href: the folder's name and the user's colour.
+        Dim byKey As String = Dav("PROPFIND", "/caldav/cal9001/9101/", depth:="0").Text
+        Assert.Contains("<d:displayname>Work</d:displayname>", byKey)
+        Assert.Contains("<a:calendar-color>#336699</a:calendar-color>", byKey)
     End Sub
 
     ' J51, J48, J49, J50: a new event PUT shows in the calendar screen, one GET gives it, the calendar's GET holds it
@@ -166,6 +170,22 @@ Public Class CalDAVTests
         Assert.Equal("Review moved", Scalar("SELECT Subject FROM tCalendar WHERE CalendarKey = " & key))
         Assert.Equal(3L, CLng(Scalar("SELECT Sequence FROM tCalendar WHERE CalendarKey = " & key)))
         Assert.Contains("SUMMARY:Review moved", Dav("REPORT", "/caldav/cal9001/Work/", "<c:calendar-query xmlns:c=""urn:ietf:params:xml:ns:caldav""/>").Text)
+    End Sub
+
+    ' J50: a calendar's GET writes every event, one organized in Berlin too, in the user's zone, the one VTIMEZONE it carries.
+    <Fact>
+    Public Sub CalendarGetWritesEveryEventInTheUsersZone()
+        Sql("INSERT IGNORE INTO tUser (UserKey, CompanyKey, UserID, FirstName, LastName, Email, TimeZoneIndex) VALUES (9003, 1, 'cal9003', 'Bea', 'Berlin', 'cal9003@cal.example', 110)",
+            "INSERT IGNORE INTO tCMFolder (CMFolderKey, CompanyKey, UserKey, FolderName) VALUES (9103, 1, 9003, 'Bea')",
+            "INSERT IGNORE INTO tCalendar (CalendarKey, CompanyKey, Subject, EventStart, EventEnd, UID, DateCreated, LastModified) VALUES (9401, 1, 'From Berlin', '2024-03-12 09:00', '2024-03-12 10:00', 'berlin9401@cal', '2024-03-01', '2024-03-01')",
+            "INSERT IGNORE INTO tCalendarAttendee (CalendarAttendeeKey, CalendarKey, Entity, EntityKey, CMFolderKey, Status) VALUES (9401, 9401, 'Organizer', 9003, 9103, 2), (9402, 9401, 'Attendee', 9001, 9101, 2)")
+        Dim uid As String = "own-" & Guid.NewGuid.ToString & "@cal"
+        Dav("PUT", "/caldav/cal9001/Work/" & uid & ".ics", Vcal(uid, "SUMMARY:At home", "DTSTART:20240313T140000Z", "DTEND:20240313T150000Z"))
+        Dim calendar As String = Dav("GET", "/caldav/cal9001/Work/").Text
+        Assert.Contains("DTSTART;TZID=America/New_York:20240312T050000", calendar)
+        For Each m As RegularExpressions.Match In RegularExpressions.Regex.Matches(calendar, ";TZID=([^:;]+)")
+            Assert.Contains(vbLf & "TZID:" & m.Groups(1).Value, calendar)
+        Next
     End Sub
 
     ' J51, J50: a weekly series with an excluded date is stored with a deleted exception, and comes back with its EXDATE.
@@ -209,6 +229,9 @@ Public Class CalDAVTests
         Dim key As Long = Scalar("SELECT ActivityKey FROM tActivity WHERE UID = '" & uid & "'")
         Assert.Equal(9001L, CLng(Scalar("SELECT AssignedUserKey FROM tActivity WHERE ActivityKey = " & key)))
         Assert.Equal(9002L, CLng(Scalar("SELECT UserKey FROM tActivityEmail WHERE ActivityKey = " & key)))
+        ' Stored and read back in the user's time (New York), as a changed to-do is.
+        Assert.Equal(#3/6/2024 9:00:00 AM#, Scalar("SELECT StartTime FROM tActivity WHERE ActivityKey = " & key))
+        Assert.Contains("TZID=America/New_York:20240306T090000", Dav("GET", "/caldav/cal9001/activities/" & key & ".ics").Text)
         Assert.Equal(204, Dav("DELETE", "/caldav/cal9001/activities/" & key & ".ics").Status)
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tActivity WHERE ActivityKey = " & key))
     End Sub

@@ -95,6 +95,9 @@ Public Class CalendarTests
         Dim calendars = Rows(list).Rows.Cast(Of DataRow)
         Assert.Contains(calendars, Function(r) r("CMFolderKey") = 8102 AndAlso r("Section") = "My Calendars" AndAlso r("IsDefault") = 1)
         Assert.Contains(calendars, Function(r) r("CMFolderKey") = 8110 AndAlso r("Section") = "Public Calendars")
+        ' The Flash client sends its include flags as booleans.
+        Dim flagged As DataTable = Rows(Cal(8002).getAvailableCalendarList(Request("entity", "user", "includeOtherUserCalendars", True, "includePublicCalendars", True)))
+        Assert.Equal({"My Calendars", "Other Calendars", "Public Calendars"}, flagged.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Section"))).Distinct().OrderBy(Function(x) x).ToArray())
 
         Sql("INSERT IGNORE INTO tCMFolder (CMFolderKey, CompanyKey, UserKey, FolderName) VALUES (8104, 1, 8002, 'Adam 2')")
         Cal(8002).updateDefaultCalendar(Request("CMFolderKey", 8104))
@@ -180,6 +183,32 @@ Public Class CalendarTests
 
         Cal().deleteEvent(Request("application", "wmjcalendarmanager", "calendarKey", child, "deleteRecurring", True, "noEmail", True))
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE CalendarKey IN (" & series & "," & child & ")"))
+    End Sub
+
+    ' J38: an attendee who may not edit only leaves the event, which keeps its attachment (on company 8900's DORLEMEX
+    ' server); the organizer's delete takes it.
+    <Fact>
+    Public Sub AnAttendeeWhoMayNotEditOnlyLeavesTheEvent()
+        Dim key As Long = SaveEvent("Review", "2024-07-08 10:00", "2024-07-08 11:00", {8002, 8003})
+        Sql("INSERT IGNORE INTO tCompany (CompanyKey, CompanyName) VALUES (8900, 'Calendar Files')",
+            "INSERT IGNORE INTO tWebDavServer (WebDavServerKey, CompanyKey, URL, ClientFolder, ProjectFolder, Type) VALUES (8900, 8900, '" & New Utilities().GetAppSetting("WebDAVServerURL") & "', '1', '1', 0)",
+            "INSERT IGNORE INTO tPreference (CompanyKey, WebDavServerKey) VALUES (8900, 8900)",
+            $"INSERT INTO tAttachment (CompanyKey, AssociatedEntity, EntityKey, FileName, Path) VALUES (8900, 'Calendar', {key}, 'agenda.pdf', 'Calendar_{key}')")
+        Dim storage As New WebDAV(8001, 8900, HttpContext.Current.Server, New ASObject, "")
+        storage.newFolder("", WebDAV.ATTACHMENT_FOLDER, ignoreError:=True)
+        storage.newFolder(WebDAV.ATTACHMENT_FOLDER, "Calendar_" & key)
+        Dim attachments = Function() Scalar("SELECT COUNT(*) FROM tAttachment WHERE AssociatedEntity = 'Calendar' AND EntityKey = " & key)
+
+        Dim attendee As CalendarManager = Cal(8002)
+        attendee.companyKey = 8900
+        Assert.Null(attendee.deleteEvent(Request("application", "wmjcalendarmanager", "calendarKey", key, "noEmail", True))("errors"))
+        Assert.Equal("8001,8003", Scalar("SELECT GROUP_CONCAT(EntityKey ORDER BY EntityKey) FROM tCalendarAttendee WHERE CalendarKey = " & key))
+        Assert.Equal(1L, attachments())
+
+        Dim organizer As CalendarManager = Cal()
+        organizer.companyKey = 8900
+        organizer.deleteEvent(Request("application", "wmjcalendarmanager", "calendarKey", key, "noEmail", True))
+        Assert.Equal(0L, attachments())
     End Sub
 
     ' J39: each attendee gets the invitation with the event's .ics, and the attendees are marked as notified.
@@ -295,6 +324,9 @@ Public Class CalendarTests
         Assert.Equal(child, CLng(cm.getCalendarByParentOriginalStart(series, #11/5/2024 9:00:00 AM#)("CalendarKey")))
         Assert.Equal(series, cm.getCalendarKeyFromSubjectDate(Request("companyKey", 1, "userKey", 8001, "eventSubject", "Sync me",
                                                                       "eventStart", "2024-11-04 09:00:00", "eventEnd", "2024-11-04 10:00:00")))
+        ' CalendarSync sends the times as dates.
+        Assert.Equal(series, cm.getCalendarKeyFromSubjectDate(Request("companyKey", 1, "userKey", 8001, "eventSubject", "Sync me",
+                                                                      "eventStart", #11/4/2024 9:00:00 AM#, "eventEnd", #11/4/2024 10:00:00 AM#)))
     End Sub
 
 End Class

@@ -102,7 +102,7 @@ Namespace Sync
                         .canView = (ownerKey = userKey), .folderLoaded = True}
                 Case Else
                     If u.ValidateNumber(parts(1)) Then
-                        folder = cs.getFolder(CLng(parts(1)))
+                        folder = cs.getFolder(CLng(parts(1)), s)
                     Else
                         folder = cs.getFolder(parts(1), ownerKey, s)
                     End If

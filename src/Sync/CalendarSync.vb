@@ -355,7 +355,7 @@ Namespace Sync
             Dim includeParent As Boolean = False
 
             If (parentEvent.attendeeStatus > 0 Or parentEvent.isPublic Or (Not parentEvent.actualFolderKey = parentEvent.userCMFolderKey And parentEvent.editLevel >= EVENT_EDIT_LEVEL_VIEW And parentEvent.actualFolderKey = CMFolderKey)) And Not parentEvent.attendeeStatus = 3 Then
-                icsText = icsText & parentEvent.icsText(d, systemEmail, beginTag, False, True, False, CMFolderKey, Nothing, RequestSource)
+                icsText = icsText & parentEvent.icsText(d, systemEmail, beginTag, False, True, False, CMFolderKey, Nothing, RequestSource, Me.timeZoneIndex)
                 includeParent = True    'parent status and category will be sent when we process child events
             Else
                 ' Even when the parent is skipped, the opening tag is still written so the child
@@ -381,7 +381,7 @@ Namespace Sync
                         If calendarKey > 0 Then
                             e = getEvent(calendarKey)
                             If e.eventLoaded Then
-                                icsText = icsText & e.icsText(d, systemEmail, False, False, includeParent, Not includeParent, -1, parentEvent, RequestSource)
+                                icsText = icsText & e.icsText(d, systemEmail, False, False, includeParent, Not includeParent, -1, parentEvent, RequestSource, Me.timeZoneIndex)
                             End If
                         End If
                     Next
@@ -434,9 +434,9 @@ Namespace Sync
         End Function
 
         ''' <summary>
-        ''' Unlike the lookup by name, this one sets no folder color.
+        ''' The folder's name, and with a session its color as the lookup by name gives it.
         ''' </summary>
-        Public Function getFolder(ByVal folderKey As Long) As CalendarSyncFolder
+        Public Function getFolder(ByVal folderKey As Long, Optional ByRef s As DBSession = Nothing) As CalendarSyncFolder
             Dim dr As DataRow
             Dim folder As New CalendarSyncFolder
 
@@ -449,6 +449,8 @@ Namespace Sync
                 If .Populated Then
                     folder.CMFolderKey = u.OverrideNull(dr("CMFolderKey"), 0)
                     getFolderRights(folder)
+                    folder.folderName = u.OverrideNull(dr("FolderName"), "")
+                    If s IsNot Nothing Then folder.folderColor = getFolderColor(folder.CMFolderKey, s)
                     folder.folderLoaded = True
                 End If
             End With
@@ -967,7 +969,7 @@ Namespace Sync
         End Function
 
         ''' <summary>
-        ''' Unlike updateActivity, start and end are stored without local-time conversion. The UID
+        ''' As in updateActivity, start and end are stored in local time (the user's zone). The UID
         ''' is written by a direct UPDATE after the save, keyed by the ActivityKey the save
         ''' returned.
         ''' </summary>
@@ -982,8 +984,8 @@ Namespace Sync
 
                 Else
                     data("ActivityDate") = .eventStart
-                    data("StartTime") = .eventStart
-                    data("EndTime") = .eventEnd
+                    data("StartTime") = u.ToLocalTime(.eventStart, Me.timeZoneIndex)
+                    data("EndTime") = u.ToLocalTime(.eventEnd, Me.timeZoneIndex)
                 End If
 
                 data("Subject") = .subject

@@ -55,9 +55,10 @@ Namespace Sync
 
         ''' <summary>
         ''' The VEVENT text of this item through Sync.ICS, by its type; an exception of a series is written
-        ''' with the series' start, so that its RECURRENCE-ID keeps the series' offset. "" when not loaded.
+        ''' with the series' start, so that its RECURRENCE-ID keeps the series' offset. An event's times are
+        ''' written in timeZoneIndex (-1: its organizer's zone). "" when not loaded.
         ''' </summary>
-        Public Function icsText(ByVal d As DAL, ByVal systemEmail As String, ByVal beginTag As Boolean, ByVal endTag As Boolean, ByVal includeRecurrenceID As Boolean, ByVal appendKeyToUID As Boolean, ByVal CMFolderKey As Long, ByVal parentEvent As CalendarSyncEvent, ByVal requestSource As String) As String
+        Public Function icsText(ByVal d As DAL, ByVal systemEmail As String, ByVal beginTag As Boolean, ByVal endTag As Boolean, ByVal includeRecurrenceID As Boolean, ByVal appendKeyToUID As Boolean, ByVal CMFolderKey As Long, ByVal parentEvent As CalendarSyncEvent, ByVal requestSource As String, Optional ByVal timeZoneIndex As Integer = -1) As String
             If Not eventLoaded Then Return ""
             Dim ics As New ICS(d, systemEmail)
             ics.includeRecurrenceID = includeRecurrenceID
@@ -69,7 +70,7 @@ Namespace Sync
             End Select
             Dim seriesStart As Date = #1/1/1900#
             If parentEvent IsNot Nothing Then seriesStart = parentEvent.getEventData("EventStart", seriesStart)
-            Return ics.BuildICS(row, beginTag, endTag, -1, CMFolderKey, seriesStart, requestSource)
+            Return ics.BuildICS(row, beginTag, endTag, timeZoneIndex, CMFolderKey, seriesStart, requestSource)
         End Function
     End Class
 End Namespace
