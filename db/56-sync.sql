@@ -1,7 +1,7 @@
 -- Exchange and Google sync (Sync.Core): the truth table that pairs each application item (a contact's UserKey or an
 -- event's CalendarKey, in a CMFolder) with the data store item (the client's Exchange or Google item) it was synced
 -- with, the user's delete preferences, contacts (tUser rows; their details are in 01-core.sql) and their addresses,
--- and the hand-over of queued calendar changes. Times are UTC.
+-- the hand-over of queued calendar changes, and the folders the client pairs. Times are UTC.
 
 CREATE TABLE tSyncItem (
     SyncItemKey INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
@@ -16,6 +16,15 @@ CREATE TABLE tSyncItem (
     UID VARCHAR(500) NULL,
     Active TINYINT NOT NULL DEFAULT 0,
     KEY (ApplicationFolderKey, ApplicationItemKey)
+);
+
+-- The folders the sync client pairs (Core.getLocalList lists those with a data store folder).
+CREATE TABLE tFolder (
+    ApplicationCMFolderKey INT NOT NULL,
+    DataStoreFolderID VARCHAR(500) NULL,
+    FolderType SMALLINT NULL,
+    LastSync DATETIME NULL,
+    SyncDirection SMALLINT NULL
 );
 
 DELIMITER //

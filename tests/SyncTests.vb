@@ -60,7 +60,11 @@ Public Class SyncTests
         Assert.Equal("There was an error retrieving application configuration", unknown.startSync()("errors")(0))
 
         Dim c As Core = Session()
-        Assert.Empty(c.getLocalList()("folders"))
+        Sql("DELETE FROM tFolder", "INSERT INTO tFolder (ApplicationCMFolderKey, DataStoreFolderID, FolderType, LastSync, SyncDirection) VALUES " &
+            "(10101, 'contacts', 1, '2024-02-01', 1), (10102, NULL, 2, NULL, 1)")
+        Dim local As Folder = DirectCast(c.getLocalList()("folders"), ArrayList).Cast(Of Folder).Single()
+        Assert.Equal({10101L, Core.FOLDER_TYPE_CONTACTS}, {local.applicationCMFolderKey, local.folderType})
+        Assert.Equal("contacts", local.dataStoreFolderID)
         Assert.Equal(2, c.getFolders()("folderList").Count)
         Assert.True(c.getServerList()("serverList").Contains(Core.MODE_GOOGLE))
         Run(c, Contacts(10101), Core.MODE_EXCHANGE, StoreContact("s1", "Sue"))
@@ -76,13 +80,14 @@ Public Class SyncTests
     Public Sub ContactsSyncBothWays()
         Dim folder As Folder = Contacts(10201)
         AppContact(10211, 10201, "Carl", "555", "2024-01-01")
-        Dim first As Hashtable = Run(Session(), folder, Core.MODE_EXCHANGE, StoreContact("c1", "Ann"), StoreContact("c2", "Bob"))
+        Dim c As Core = Session()
+        Dim first As Hashtable = Run(c, folder, Core.MODE_EXCHANGE, StoreContact("c1", "Ann"), StoreContact("c2", "Bob"))
         Assert.Equal(10211L, DirectCast(first("add")(0), Contact).applicationItemKey)
         Assert.Empty(first("update"))
         Assert.Equal(3L, Scalar("SELECT COUNT(*) FROM tUser WHERE CMFolderKey = 10201"))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM tSyncItem s JOIN tUser u ON u.UserKey = s.ApplicationItemKey WHERE s.ApplicationFolderKey = 10201 AND s.DataStoreItemID IN ('c1', 'c2')"))
 
-        Dim commit As Hashtable = Session().syncFolderClientCommit(New Hashtable From {{1, New TruthItem With {.updateAction = Core.UPDATE_DS_ITEM_ADD,
+        Dim commit As Hashtable = c.syncFolderClientCommit(New Hashtable From {{1, New TruthItem With {.updateAction = Core.UPDATE_DS_ITEM_ADD,
             .applicationItemKey = 10211, .applicationFolderKey = 10201, .dataStoreItemID = "c3", .dataStoreFolderID = "contacts"}}})
         Assert.Null(commit("errors"))
         Assert.Equal(3L, Scalar("SELECT COUNT(*) FROM tSyncItem WHERE ApplicationFolderKey = 10201"))
@@ -182,6 +187,40 @@ Public Class SyncTests
         Assert.Null(commit("errors"))
         Assert.Equal("g2@google", Scalar("SELECT GoogleUID FROM tCalendar WHERE CalendarKey = 10311"))
         Assert.Equal("g2", Scalar("SELECT DataStoreItemID FROM tSyncItem WHERE ApplicationFolderKey = 10301 AND ApplicationItemKey = 10311"))
+    End Sub
+
+    ' J57: on a first sync an event of the calendar pairs with the store's event of its UID, and the store's other new
+    ' events go in as well.
+    <Fact>
+    Public Sub FirstCalendarSyncPairsAnEventAndAddsTheStoresNewOnes()
+        Dim folder As Folder = Calendar(10321)
+        folder.firstSync = True
+        AppEvent(10331, 10321, "Review", 10001)
+        Sql("UPDATE tCalendar SET UID = 'p1@google' WHERE CalendarKey = 10331")
+        Dim store = Function(id As String, subject As String, day As Integer) New icsParserEventProperties With {.dataStoreItemID = id, .UID = id & "@google", .subject = subject,
+            .eventStart = New Date(2030, 1, day, 9, 0, 0), .eventEnd = New Date(2030, 1, day, 10, 0, 0), .lastSync = #6/1/2024#}
+        Dim result As Hashtable = Run(Session(application:=Core.MODE_GOOGLE), folder, Core.MODE_GOOGLE, store("n1", "Lunch", 12), store("n2", "Retro", 12), store("p1", "Review", 10))
+        Assert.Null(result("errors"))
+        Assert.Equal("Lunch,Retro,Review", Scalar("SELECT GROUP_CONCAT(c.Subject ORDER BY c.Subject) FROM tCalendar c JOIN tCalendarAttendee a ON a.CalendarKey = c.CalendarKey WHERE a.CMFolderKey = 10321"))
+    End Sub
+
+    ' J57, J58: one Exchange session syncs a contacts folder, commits a contact (whose key is also an event's: the event
+    ' keeps its UID), then a calendar folder whose event goes to the client.
+    <Fact>
+    Public Sub OneSessionSyncsContactsThenACalendar()
+        Dim contactsFolder As Folder = Contacts(10271)
+        Dim calendarFolder As Folder = Calendar(10371)
+        AppContact(10281, 10271, "Eve", "", "2024-01-01")
+        AppEvent(10281, 10371, "Shared key", 10001)
+        Dim c As Core = Session(application:=Core.MODE_EXCHANGE2010)
+        Assert.Null(Run(c, contactsFolder, Core.MODE_EXCHANGE, StoreContact("k1", "Kai"))("errors"))
+        Assert.Null(c.syncFolderClientCommit(New Hashtable From {{1, New TruthItem With {.updateAction = Core.UPDATE_DS_ITEM_ADD,
+            .applicationItemKey = 10281, .applicationFolderKey = 10271, .dataStoreItemID = "k2", .dataStoreFolderID = "contacts", .uid = "k2@exchange"}}})("errors"))
+        Assert.IsType(Of DBNull)(Scalar("SELECT Exchange2010UID FROM tCalendar WHERE CalendarKey = 10281"))
+
+        Dim events As Hashtable = Run(c, calendarFolder, Core.MODE_EXCHANGE2010)
+        Assert.Null(events("errors"))
+        Assert.Equal(10281L, DirectCast(events("add")(0), icsParserEventProperties).applicationItemKey)
     End Sub
 
     ' SyncManager (through J40's answer to an invitation): the queued answer on an event of a linked calendar is handed

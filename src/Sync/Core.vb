@@ -118,6 +118,7 @@ Partial Public Class Core
         If syncDSAdd IsNot Nothing Then syncDSAdd.Clear()
         If syncDSUpdate IsNot Nothing Then syncDSUpdate.Clear()
         If syncDSDelete IsNot Nothing Then syncDSDelete.Clear()
+        If syncCommit IsNot Nothing Then syncCommit.Clear()
 
 
         syncHasFatalErrors = False
@@ -281,12 +282,14 @@ Partial Public Class Core
                     If truth.applicationItemKey = 0 Then
                         u.logError("ERROR (syncFolderClientCommit): trying to insert an ApplicationItemKey of 0 (zero) [[parms --> CompanyKey: " & companyKey & " ApplicationItemKey: " & truth.applicationItemKey.ToString & " ApplicationFolderKey: " & truth.applicationFolderKey.ToString & " DataStoreItemID: " & truth.dataStoreItemID & " " & truth.dataStoreFolderID & " DataStoreDeletion: " & truth.dataStoreDeletion.ToString & " ApplicationDeletion: " & truth.applicationDeletion.ToString & " ]]")
                     Else
+                        If syncCurrentFolder.folderType = FOLDER_TYPE_EVENTS Then
                         Select Case Me.application
                             Case MODE_GOOGLE
                                 execUserData("update tCalendar set GoogleUID = '" & sqlText(truth.uid.ToString) & "' where CompanyKey = " & companyKey.ToString & " and CalendarKey = " & truth.applicationItemKey.ToString)
                             Case MODE_EXCHANGE2010, MODE_EXCHANGE2013, MODE_EXCHANGE2016
                                 execUserData("update tCalendar set Exchange2010UID = '" & sqlText(truth.uid.ToString) & "' where CompanyKey = " & companyKey.ToString & " and CalendarKey = " & truth.applicationItemKey.ToString)
                         End Select
+                        End If
                         updateSyncItem(companyKey, truth.applicationItemKey, truth.applicationFolderKey, truth.dataStoreItemID, truth.dataStoreFolderID, truth.dataStoreDeletion, truth.applicationDeletion, truth.uid.ToString)
                     End If
 
@@ -2463,6 +2466,13 @@ Partial Public Class Core
     End Sub
 
     Private Function getUserData(ByVal sql As String) As DataView
+
+        Try
+            d.RemoveParameters()
+            Return d.ExecuteDataView(CommandType.Text, sql)
+        Catch ex As Exception
+            addError("User database error executing '" & sql & "'. Details: " & ex.Message)
+        End Try
 
     End Function
 

@@ -4,8 +4,9 @@ Imports System.Text.RegularExpressions
 Namespace Sync
     ''' <summary>
     ''' One calendar event as a sync item. Properties rather than fields, since the sync engine copies
-    ''' items by reflection (the attendee lists and exception dates, which it cannot copy, are fields). Times are
-    ''' UTC, as tCalendar keeps them; originalStart is set (as text) only on an exception of a series.
+    ''' items by reflection (the attendee lists, exception dates and original start, which it cannot copy, are
+    ''' fields). Times are UTC, as tCalendar keeps them; originalStart is set (as text) only on an exception of a
+    ''' series, and Nothing otherwise, as CalendarSync reads it.
     ''' lastSync is the LAST-MODIFIED time.
     ''' </summary>
     Public Class icsParserEventProperties
@@ -25,7 +26,7 @@ Namespace Sync
         Public Property location As String = ""
         Public Property eventStart As Date
         Public Property eventEnd As Date
-        Public Property originalStart As String
+        Public originalStart As String
         Public Property originalEnd As String = ""
         Public Property recurringEndDate As Object = ""
         Public Property exDate As String = ""
