@@ -985,8 +985,8 @@ Public Class AmazonWebDAV
     ''' keeps a base of "...\12" from accepting "...\123\x". The comparison ignores case.
     ''' </summary>
     Private Function isInsideFolder(ByVal baseFolder As String, ByVal candidatePath As String) As Boolean
-        Dim basePath As String = IO.Path.GetFullPath(u.EndsWith(baseFolder, "\"))
-        Dim fullPath As String = IO.Path.GetFullPath(candidatePath)
+        Dim basePath As String = IO.Path.GetFullPath(u.EndsWith(baseFolder, "\").Replace("\"c, IO.Path.DirectorySeparatorChar))
+        Dim fullPath As String = IO.Path.GetFullPath(candidatePath.Replace("\"c, IO.Path.DirectorySeparatorChar))
 
         Return fullPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
     End Function

@@ -1393,9 +1393,9 @@ Or System.Net.SecurityProtocolType.Tls12)
     End Function
 
     Private Shared Function isInsideFolder(ByVal baseFolder As String, ByVal targetPath As String) As Boolean
-        Dim basePath As String = System.IO.Path.GetFullPath(baseFolder)
+        Dim basePath As String = System.IO.Path.GetFullPath(baseFolder.Replace("\"c, System.IO.Path.DirectorySeparatorChar))
         If Not basePath.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then basePath &= System.IO.Path.DirectorySeparatorChar
-        Return System.IO.Path.GetFullPath(targetPath).StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
+        Return System.IO.Path.GetFullPath(targetPath.Replace("\"c, System.IO.Path.DirectorySeparatorChar)).StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Function getLocalDownloadURL(ByVal downloadPath As String) As String

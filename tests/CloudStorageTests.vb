@@ -245,6 +245,27 @@ Public Class CloudStorageTests
         Assert.NotEqual("proof", Http("GET", url))
     End Sub
 
+    <Theory, InlineData("box"), InlineData("s3")>
+    Public Sub ARoundsSourceFileIsFetchedOntoOurServerAndLinkedThere(ByVal backend As String)
+        Dim wd As WebDAV = Project(backend, 9)
+        wd.getFolderItems("")
+        Upload(backend, wd, "", "banner.pdf", "banner")
+        Dim deliverable As Long = Key(backend, 9), round As Long = Key(backend, 9) + 50
+        Sql("INSERT INTO tReviewDeliverable (ReviewDeliverableKey, CompanyKey, ProjectKey) VALUES (" & deliverable & ", " & companies(backend) & ", " & deliverable & ")",
+            "INSERT INTO tReviewRound (ReviewRoundKey, ReviewDeliverableKey) VALUES (" & round & ", " & deliverable & ")",
+            "INSERT INTO tReviewRoundFile (ReviewRoundFileKey, ReviewRoundKey, FilePath) VALUES (" & round & ", " & round & ", 'banner.pdf')")
+        Assert.Equal("", wd.generateReviewFile(deliverable, round, "banner.pdf", False, round, Nothing).errorMessage)
+
+        HttpContext.Current = New HttpContext(New Hosting.SimpleWorkerRequest("platinum/review.aspx", "", New StringWriter))
+        Dim box As New BoxWebDav(14001, 14001, HttpContext.Current.Server, wd.serverOptions)
+        Dim link As String = If(backend = "box", box.downloadFileToOurServer(deliverable, round, "banner.pdf", True),
+            AmazonWebDAV.getAmazonWD(14001, 14002, HttpContext.Current.Server, wd.serverOptions).downloadFileToOurServer(deliverable, round, "banner.pdf", True))
+        Assert.Contains("downloadDeliverableFile.aspx?", link)
+        Dim local As String = u.Decrypt(link.Substring(link.IndexOf("?") + 1), True).Split("|"c)(2)
+        Assert.Equal("banner", File.ReadAllText(local))
+        If backend = "box" Then Assert.Equal(link, box.getReviewRoundFileURL(deliverable, round, "banner.pdf", True, True))
+    End Sub
+
     <Theory, InlineData("box"), InlineData("dropbox")>
     Public Sub SearchFindsFilesAcrossProjectsWithTheirProjectNumber(ByVal backend As String)
         Dim wd As WebDAV = Project(backend, 8, 14002)
