@@ -652,13 +652,19 @@ BEGIN
     END IF;
 END//
 
--- Deletes a whole series (from any of its events) with its exceptions.
+-- Deletes a whole series (from any of its events) with its exceptions. An attendee who only leaves the series
+-- leaves its exceptions too; a refused user changes nothing.
 CREATE PROCEDURE sptCalendarDeleteOccurence(IN CalendarKey INT, IN UserKey INT, IN Application VARCHAR(100), OUT ReturnValue INT)
 BEGIN
     DECLARE series INT;
     SELECT IFNULL(c.ParentKey, c.CalendarKey) INTO series FROM tCalendar c WHERE c.CalendarKey = CalendarKey;
-    CALL sptCalendarDeleteExceptions(series, UserKey, Application, ReturnValue);
     CALL sptCalendarDelete(series, UserKey, Application, ReturnValue);
+    IF ReturnValue = 0 THEN
+        CALL sptCalendarDeleteExceptions(series, UserKey, Application, @deleted);
+    ELSEIF ReturnValue = -2 THEN
+        DELETE a FROM tCalendarAttendee a JOIN tCalendar c ON c.CalendarKey = a.CalendarKey
+        WHERE c.ParentKey = series AND a.EntityKey = UserKey AND a.Entity = 'Attendee';
+    END IF;
 END//
 
 -- Deletes the exceptions of a series; ReturnValue 1.

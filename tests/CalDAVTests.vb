@@ -95,9 +95,9 @@ Public Class CalDAVTests
     End Function
 
     Private Function Dav(ByVal verb As String, ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal depth As String = "1",
-                         Optional ByVal password As String = "Cal9001!") As DavRequest
+                         Optional ByVal password As String = "Cal9001!", Optional ByVal user As String = "cal9001") As DavRequest
         Dim headers As New Dictionary(Of String, String) From {{"Depth", depth}}
-        If password IsNot Nothing Then headers("Authorization") = Digest(verb, path, "cal9001", password)
+        If password IsNot Nothing Then headers("Authorization") = Digest(verb, path, user, password)
         Dim wr As New DavRequest(verb, path, headers, body)
         Dim context As New HttpContext(wr)
         HttpContext.Current = context
@@ -111,7 +111,8 @@ Public Class CalDAVTests
             String.Join(vbCrLf, lines) & vbCrLf & "END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf
     End Function
 
-    ' J46, J47: a client signs in with Digest and lists its calendars; without the user's password it is challenged.
+    ' J46, J47: a client signs in with Digest and lists its calendars, each in the user's colour for it; without the
+    ' user's password it is challenged.
     <Fact>
     Public Sub ClientSignsInAndListsItsCalendars()
         Dim anonymous As DavRequest = Dav("PROPFIND", "/caldav/cal9001/", password:=Nothing)
@@ -122,6 +123,7 @@ Public Class CalDAVTests
         Dim home As DavRequest = Dav("PROPFIND", "/caldav/cal9001/")
         Assert.Equal(207, home.Status)
         Assert.Contains("<d:href>/caldav/cal9001/9101/</d:href>", home.Text)
+        Assert.Contains("<a:calendar-color>#336699</a:calendar-color>", home.Text)
         Assert.Contains("<d:href>/caldav/cal9001/9102/</d:href>", home.Text)
         Assert.Contains("<d:href>/caldav/cal9001/activities/</d:href>", home.Text)
     End Sub
@@ -172,19 +174,23 @@ Public Class CalDAVTests
         Assert.Contains("SUMMARY:Review moved", Dav("REPORT", "/caldav/cal9001/Work/", "<c:calendar-query xmlns:c=""urn:ietf:params:xml:ns:caldav""/>").Text)
     End Sub
 
-    ' J50: a calendar's GET writes every event, one organized in Berlin too, in the user's zone, the one VTIMEZONE it carries.
+    ' J50: a calendar's GET writes every event, one organized in Berlin too, in the user's zone, the one VTIMEZONE it carries,
+    ' whose TZID line names that zone alone; an all-day event keeps the date it has in its organizer's zone.
     <Fact>
     Public Sub CalendarGetWritesEveryEventInTheUsersZone()
         Sql("INSERT IGNORE INTO tUser (UserKey, CompanyKey, UserID, FirstName, LastName, Email, TimeZoneIndex) VALUES (9003, 1, 'cal9003', 'Bea', 'Berlin', 'cal9003@cal.example', 110)",
             "INSERT IGNORE INTO tCMFolder (CMFolderKey, CompanyKey, UserKey, FolderName) VALUES (9103, 1, 9003, 'Bea')",
             "INSERT IGNORE INTO tCalendar (CalendarKey, CompanyKey, Subject, EventStart, EventEnd, UID, DateCreated, LastModified) VALUES (9401, 1, 'From Berlin', '2024-03-12 09:00', '2024-03-12 10:00', 'berlin9401@cal', '2024-03-01', '2024-03-01')",
-            "INSERT IGNORE INTO tCalendarAttendee (CalendarAttendeeKey, CalendarKey, Entity, EntityKey, CMFolderKey, Status) VALUES (9401, 9401, 'Organizer', 9003, 9103, 2), (9402, 9401, 'Attendee', 9001, 9101, 2)")
+            "INSERT IGNORE INTO tCalendar (CalendarKey, CompanyKey, Subject, EventStart, EventEnd, AllDayEvent, UID, DateCreated, LastModified) VALUES (9402, 1, 'Fair', '2027-07-08 22:00', '2027-07-08 22:00', 1, 'berlin9402@cal', '2024-03-01', '2024-03-01')",
+            "INSERT IGNORE INTO tCalendarAttendee (CalendarAttendeeKey, CalendarKey, Entity, EntityKey, CMFolderKey, Status) VALUES (9401, 9401, 'Organizer', 9003, 9103, 2), (9402, 9401, 'Attendee', 9001, 9101, 2), " &
+                "(9403, 9402, 'Organizer', 9003, 9103, 2), (9404, 9402, 'Attendee', 9001, 9101, 2)")
         Dim uid As String = "own-" & Guid.NewGuid.ToString & "@cal"
         Dav("PUT", "/caldav/cal9001/Work/" & uid & ".ics", Vcal(uid, "SUMMARY:At home", "DTSTART:20240313T140000Z", "DTEND:20240313T150000Z"))
         Dim calendar As String = Dav("GET", "/caldav/cal9001/Work/").Text
         Assert.Contains("DTSTART;TZID=America/New_York:20240312T050000", calendar)
+        Assert.Contains("DTSTART;TZID=America/New_York:20270709" & vbCrLf, calendar)
         For Each m As RegularExpressions.Match In RegularExpressions.Regex.Matches(calendar, ";TZID=([^:;]+)")
-            Assert.Contains(vbLf & "TZID:" & m.Groups(1).Value, calendar)
+            Assert.Contains(vbLf & "TZID:" & m.Groups(1).Value & vbCrLf, calendar)
         Next
     End Sub
 
@@ -221,18 +227,20 @@ Public Class CalDAVTests
     End Sub
 
     ' J52, J53: a to-do PUT into the activities folder becomes an activity sent to the attendee's user, and DELETE removes it.
+    ' The user (in Sydney) has no web session: the to-do is stored and read back in the user's own time.
     <Fact>
     Public Sub ActivityFromClient()
+        Sql("INSERT IGNORE INTO tUser (UserKey, CompanyKey, UserID, Password, FirstName, LastName, Email, TimeZoneIndex) VALUES " &
+            "(9004, 1, 'cal9004', '" & New Utilities().Encrypt("Cal9001!", True) & "', 'Syd', 'Ney', 'cal9004@cal.example', 255)")
         Dim uid As String = "act-" & Guid.NewGuid.ToString & "@cal"
         Dim todo As String = Vcal(uid, "SUMMARY:Call ACME", "DTSTART:20240306T140000Z", "DUE:20240306T143000Z", "ATTENDEE:mailto:cal9002@cal.example").Replace("VEVENT", "VTODO")
-        Assert.Equal(201, Dav("PUT", "/caldav/cal9001/activities/" & uid & ".ics", todo).Status)
+        Assert.Equal(201, Dav("PUT", "/caldav/cal9004/activities/" & uid & ".ics", todo, user:="cal9004").Status)
         Dim key As Long = Scalar("SELECT ActivityKey FROM tActivity WHERE UID = '" & uid & "'")
-        Assert.Equal(9001L, CLng(Scalar("SELECT AssignedUserKey FROM tActivity WHERE ActivityKey = " & key)))
+        Assert.Equal(9004L, CLng(Scalar("SELECT AssignedUserKey FROM tActivity WHERE ActivityKey = " & key)))
         Assert.Equal(9002L, CLng(Scalar("SELECT UserKey FROM tActivityEmail WHERE ActivityKey = " & key)))
-        ' Stored and read back in the user's time (New York), as a changed to-do is.
-        Assert.Equal(#3/6/2024 9:00:00 AM#, Scalar("SELECT StartTime FROM tActivity WHERE ActivityKey = " & key))
-        Assert.Contains("TZID=America/New_York:20240306T090000", Dav("GET", "/caldav/cal9001/activities/" & key & ".ics").Text)
-        Assert.Equal(204, Dav("DELETE", "/caldav/cal9001/activities/" & key & ".ics").Status)
+        Assert.Equal(#3/7/2024 1:00:00 AM#, Scalar("SELECT StartTime FROM tActivity WHERE ActivityKey = " & key))
+        Assert.Contains("TZID=Australia/Sydney:20240307T010000", Dav("GET", "/caldav/cal9004/activities/" & key & ".ics", user:="cal9004").Text)
+        Assert.Equal(204, Dav("DELETE", "/caldav/cal9004/activities/" & key & ".ics", user:="cal9004").Status)
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tActivity WHERE ActivityKey = " & key))
     End Sub
 
@@ -259,7 +267,7 @@ Public Class CalDAVTests
         attachment.BuildICS(Scalar("SELECT CalendarKey FROM tCalendar WHERE UID = '" & uid & "'"), "Attendee", 9002, True, True, 35)
         Assert.True(attachment.FileBuilt)
         Dim text As String = Encoding.UTF8.GetString(attachment.ICSData)
-        Assert.Contains("TZID:America/New_York", text)
+        Assert.Contains(vbLf & "TZID:America/New_York" & vbCrLf, text)
         Assert.Contains("DTSTART;TZID=America/New_York:20240705T120000", text)
         Assert.Contains("ORGANIZER:CN=Carl Client:MAILTO:cal9001@cal.example", text)
         Assert.Contains("MAILTO:cal9002@cal.example", text)

@@ -171,17 +171,23 @@ Public Class CalendarTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendarAttendee WHERE NoticeSent IS NOT NULL AND CalendarKey = " & key))
     End Sub
 
-    ' J38: deleting a series takes its exceptions; a user neither organizer nor attendee cannot delete (-3).
+    ' J38: deleting a series takes its exceptions; a user neither organizer nor attendee cannot delete (-3) and changes
+    ' nothing; an attendee who leaves the series leaves its exceptions too, which stay.
     <Fact>
     Public Sub DeleteSeriesAndRefusedDelete()
         Dim series As Long = SaveEvent("Daily", "2024-07-01 08:00", "2024-07-01 08:30", {8002}, "Recurring", 1, "Freq", "DAILY", "Interval", 1)
-        Dim child As Long = SaveEvent("Daily late", "2024-07-02 09:00", "2024-07-02 09:30", {}, "ParentKey", series, "OriginalStart", "2024-07-02 08:00")
+        Dim child As Long = SaveEvent("Daily late", "2024-07-02 09:00", "2024-07-02 09:30", {8002}, "ParentKey", series, "OriginalStart", "2024-07-02 08:00")
+        Dim whole = Function() Request("application", "wmjcalendarmanager", "calendarKey", child, "deleteRecurring", True, "noEmail", True)
+        Dim attendees = Function() Scalar("SELECT GROUP_CONCAT(EntityKey ORDER BY CalendarKey, EntityKey) FROM tCalendarAttendee WHERE CalendarKey IN (" & series & "," & child & ")")
 
         Dim stranger As CalendarManager = Cal(8003)
         stranger.useErrorCodes = True
-        Assert.Equal("-3", stranger.deleteEvent(Request("application", "wmjcalendarmanager", "calendarKey", series, "noEmail", True))("errors")(0)("message"))
+        Assert.Equal("-3", stranger.deleteEvent(whole())("errors")(0)("message"))
+        Assert.Equal("8001,8002,8001,8002", attendees())
+        Assert.Null(Cal(8002).deleteEvent(whole())("errors"))
+        Assert.Equal("8001,8001", attendees())
 
-        Cal().deleteEvent(Request("application", "wmjcalendarmanager", "calendarKey", child, "deleteRecurring", True, "noEmail", True))
+        Cal().deleteEvent(whole())
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE CalendarKey IN (" & series & "," & child & ")"))
     End Sub
 

@@ -43,6 +43,7 @@ Namespace Sync
         Private basePath As String
         Private parts As String()
         Private requestSource As String = ""
+        Private timeZoneIndex As Integer
 
         Public Sub processRequest(ByVal context As HttpContext)
             Me.context = context
@@ -55,7 +56,9 @@ Namespace Sync
                 Else
                     userKey = auth.userKey
                     s.Load("user", userKey)
-                    cs = New CalendarSync(userKey, auth.companyKey, "CalDAV", s.TimeZoneIndex)
+                    ' The user's own zone, as reads and updates use it; the session's only where the user has none.
+                    timeZoneIndex = u.OverrideNull(userRow("sptUserGet", "@UserKey", userKey)("TimeZoneIndex"), s.TimeZoneIndex)
+                    cs = New CalendarSync(userKey, auth.companyKey, "CalDAV", timeZoneIndex)
                     Dim ix As Integer = request.Path.ToLower.IndexOf("/caldav")
                     basePath = request.Path.Substring(0, ix) & "/caldav/"
                     parts = request.Path.Substring(ix + 7).Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -162,7 +165,7 @@ Namespace Sync
                 If depth1 And parts.Length = 1 Then
                     Dim calendars As DataTable = If(cs.getAvailableFolders(), New DataTable)
                     For Each row As DataRow In calendars.Rows
-                        xml.Append(responseXml(home & row("CMFolderKey") & "/", folderProps(u.OverrideNull(row("FolderName")), u.OverrideNull(row("Color")), u.OverrideNull(row("CanAdd"), 0) = 1, "")))
+                        xml.Append(responseXml(home & row("CMFolderKey") & "/", folderProps(u.OverrideNull(row("FolderName")), cs.getFolder(CLng(row("CMFolderKey")), s).folderColor, u.OverrideNull(row("CanAdd"), 0) = 1, "")))
                     Next
                     ReDim Preserve parts(1)
                     For Each name As String In {"activities", "tasks", "forms"}
@@ -258,7 +261,7 @@ Namespace Sync
             If folder Is Nothing Then Return
             Dim parser As New icsParser(New StreamReader(context.Request.InputStream).ReadToEnd())
             Dim props As icsParserEventProperties = Nothing
-            If parser.events.Length > 0 Then props = New icsParserEventProperties(parser.events(0), icsParser.PARSER_COMPONENT.DDAY, s.TimeZoneIndex)
+            If parser.events.Length > 0 Then props = New icsParserEventProperties(parser.events(0), icsParser.PARSER_COMPONENT.DDAY, timeZoneIndex)
             If props Is Nothing OrElse props.UID.Length = 0 Then
                 context.Response.StatusCode = StatusCodes.BAD_REQUEST
                 Return

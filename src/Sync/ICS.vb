@@ -429,6 +429,10 @@ Public Class ICS
             ' sets it whenever it is passed, because IsDate is always True for a Date.
             Dim aalarm As Date
 
+            ' An all-day event keeps the date it has in its own zone (the row's TimeZoneIndex, the
+            ' organizer's), whoever reads it; a row without one uses the zone the lines are written in.
+            Dim allDayZone As Integer = If(mrowCalendar.Table.Columns.Contains("TimeZoneIndex"), u.OverrideNull(mrowCalendar("TimeZoneIndex"), timeZoneIndex), timeZoneIndex)
+
             If u.OverrideNull(mrowCalendar("AllDayEvent"), 0) = 1 Then
                 If ver10 Then
                     ' For ver10, a start day after ByMonthDay, or a ByMonth later than the start
@@ -477,12 +481,12 @@ Public Class ICS
                             monthOffset = True
                         End If
 
-                        addDateLine("DTSTART", tzID, timeZoneIndex, startDate, False, aalarm)
+                        addDateLine("DTSTART", tzID, allDayZone, startDate, False, aalarm)
                     Else
-                        addDateLine("DTSTART", tzID, timeZoneIndex, (u.OverrideNull(mrowCalendar("EventStart"), CDate("1/1/1900"))), False, aalarm)
+                        addDateLine("DTSTART", tzID, allDayZone, (u.OverrideNull(mrowCalendar("EventStart"), CDate("1/1/1900"))), False, aalarm)
                     End If
                 Else
-                    addDateLine("DTSTART", tzID, timeZoneIndex, (u.OverrideNull(mrowCalendar("EventStart"), CDate("1/1/1900"))), False, aalarm, , True)
+                    addDateLine("DTSTART", tzID, allDayZone, (u.OverrideNull(mrowCalendar("EventStart"), CDate("1/1/1900"))), False, aalarm, , True)
                 End If
             Else
                 If ver10 Then
@@ -573,15 +577,15 @@ Public Class ICS
                         If monthOffset Then
                             endDate = endDate.AddMonths(1)
                         End If
-                        addDateLine("DTEND", tzID, timeZoneIndex, endDate, False)
+                        addDateLine("DTEND", tzID, allDayZone, endDate, False)
                     Else
-                        addDateLine("DTEND", tzID, timeZoneIndex, u.OverrideNull(mrowCalendar("EventEnd"), CDate("1/1/1900")), False)
+                        addDateLine("DTEND", tzID, allDayZone, u.OverrideNull(mrowCalendar("EventEnd"), CDate("1/1/1900")), False)
                     End If
                 Else
                     ' iCalendar's DTEND is exclusive, so for a named zone one day is added to the
                     ' stored end. With tzID GMT the end is written as stored. useValueDate only
                     ' takes effect in addDateLine's GMT branch.
-                    addDateLine("DTEND", tzID, timeZoneIndex, IIf(tzID = "GMT", u.OverrideNull(mrowCalendar("EventEnd"), CDate("1/1/1900")), u.OverrideNull(mrowCalendar("EventEnd"), CDate("1/1/1900")).AddDays(1)), False, , , True)
+                    addDateLine("DTEND", tzID, allDayZone, IIf(tzID = "GMT", u.OverrideNull(mrowCalendar("EventEnd"), CDate("1/1/1900")), u.OverrideNull(mrowCalendar("EventEnd"), CDate("1/1/1900")).AddDays(1)), False, , , True)
                 End If
             Else
                 If ver10 Then
@@ -881,7 +885,8 @@ Public Class ICS
                 Dim timeZone As XmlNode = getTimeZone(timeZoneIndex)
                 tzID = getTZID(timeZone)
 
-                AddLine("TZID:" & tzID & " X-LIC-LOCATION:" & tzID)
+                AddLine("TZID:" & tzID)
+                AddLine("X-LIC-LOCATION:" & tzID)
 
                 ' Each standard or daylight node's InnerText is written verbatim between the BEGIN
                 ' and END lines, so it must already hold iCalendar property lines.
