@@ -975,7 +975,7 @@ Or System.Net.SecurityProtocolType.Tls12)
             If u.OverrideBlank(aFile("IsURL"), 0, "") = 0 Then
                 roundFolderID = u.OverrideBlank(aFile("RoundFolderID"))
                 If roundFolderID.Length > 0 Then
-                    roundFolder = getFolderFromBox(roundFolderID, False)
+                    roundFolder = getFolderFromBox(roundFolderID, True)
                     If Not roundFolder Is Nothing Then
                         If fromReviewSourceFolder Then
                             If roundFolder.hasChildren Then

@@ -266,6 +266,28 @@ Public Class CloudStorageTests
         If backend = "box" Then Assert.Equal(link, box.getReviewRoundFileURL(deliverable, round, "banner.pdf", True, True))
     End Sub
 
+    <Fact>
+    Public Sub FilesPassedWithTheirRoundFolderGetTheIDsOfTheRoundsSourceFiles()
+        Dim wd As WebDAV = Project("box", 8)
+        wd.getFolderItems("")
+        Call New BoxWebDav(14001, 14001, HttpContext.Current.Server, wd.serverOptions).newFolder("", "reviews", False)
+        Dim deliverable As Long = Key("box", 8), round As Long = Key("box", 8) + 50
+        Sql("INSERT INTO tReviewDeliverable (ReviewDeliverableKey, CompanyKey, ProjectKey) VALUES (" & deliverable & ", 14001, " & deliverable & ")",
+            "INSERT INTO tReviewRound (ReviewRoundKey, ReviewDeliverableKey) VALUES (" & round & ", " & deliverable & ")")
+        Dim sources As String() = {"proof.pdf", "photo.jpg"}
+        For i As Integer = 0 To 1
+            Upload("box", wd, "", sources(i), sources(i))
+            Sql("INSERT INTO tReviewRoundFile (ReviewRoundFileKey, ReviewRoundKey, FilePath) VALUES (" & (round * 10 + i) & ", " & round & ", '" & sources(i) & "')")
+            Assert.Equal("", wd.generateReviewFile(deliverable, round, sources(i), False, round * 10 + i, Nothing).errorMessage)
+        Next
+
+        Dim roundFolderID As String = Scalar("SELECT FolderID FROM tReviewRound WHERE ReviewRoundKey = " & round)
+        Dim files As ASObject() = sources.Concat({"none.pdf"}).Select(Function(n) New ASObject From {{"FilePath", n}, {"IsURL", 0}, {"RoundFolderID", roundFolderID}}).ToArray()
+        wd.getReviewThumbnailIDs(deliverable, round, files, True)
+        Assert.Equal({Scalar("SELECT FileID FROM tReviewRoundFile WHERE ReviewRoundFileKey = " & round * 10), Scalar("SELECT FileID FROM tReviewRoundFile WHERE ReviewRoundFileKey = " & (round * 10 + 1)), Nothing},
+                     files.Select(Function(f) f("ID")))
+    End Sub
+
     <Theory, InlineData("box"), InlineData("dropbox")>
     Public Sub SearchFindsFilesAcrossProjectsWithTheirProjectNumber(ByVal backend As String)
         Dim wd As WebDAV = Project(backend, 8, 14002)
