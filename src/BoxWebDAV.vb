@@ -1169,6 +1169,10 @@ Or System.Net.SecurityProtocolType.Tls12)
                 d.RemoveParameters(False)
                 d.ExecNonQuery(CommandType.Text, "UPDATE tReviewDeliverable SET FolderID = '" & Replace(deliverableFolderID, "'", "''") & "' WHERE ReviewDeliverableKey = " & reviewDeliverableKey, False)
                 roundFolderID = newFolder(formatPath("", deliverableFolderID), reviewRoundKey.ToString, True)
+                If roundFolderID = "-1" Then
+                    roundFolderID = getFolderID(getFolderFromBox(deliverableFolderID), reviewRoundKey.ToString)
+                    If roundFolderID.Length = 0 Then Return Nothing
+                End If
                 getRoundFolder = getFolder(New BoxPath(formatPath("", roundFolderID)))
                 If getRoundFolder IsNot Nothing Then
                     d.RemoveParameters(False)

@@ -288,6 +288,29 @@ Public Class CloudStorageTests
                      files.Select(Function(f) f("ID")))
     End Sub
 
+    <Fact>
+    Public Sub AnAccountsFirstReviewKeepsBothFilesOfTheRoundInItsFolders()
+        Dim options As WebDAVServerOptions = Company("box").serverOptions
+        options.rootPath = "first" & run
+        Dim wd As New WebDAV(14001, 14001, HttpContext.Current.Server, response, Key("box", 5), options.optionsString)
+        wd.getFolderItems("")
+        Dim deliverable As Long = Key("box", 5), round As Long = Key("box", 5) + 50
+        Sql("INSERT INTO tReviewDeliverable (ReviewDeliverableKey, CompanyKey, ProjectKey) VALUES (" & deliverable & ", 14001, " & deliverable & ")",
+            "INSERT INTO tReviewRound (ReviewRoundKey, ReviewDeliverableKey) VALUES (" & round & ", " & deliverable & ")")
+        Dim sources As String() = {"brochure.pdf", "cover.jpg"}
+        For i As Integer = 0 To 1
+            Upload("box", wd, "", sources(i), sources(i))
+            Assert.Equal("", wd.generateReviewFile(deliverable, round, sources(i), False, round * 10 + i, Nothing).errorMessage)
+        Next
+
+        Dim box As New BoxWebDav(14001, 14001, HttpContext.Current.Server, options)
+        Dim roundFolder As WebDAVListItem = box.getFolderByPath(options.rootPath & "/reviews/" & deliverable & "/" & round, False)
+        Assert.Equal(roundFolder.id, Scalar("SELECT FolderID FROM tReviewRound WHERE ReviewRoundKey = " & round))
+        Assert.Equal({round * 10 & "_brochure.pdf", (round * 10 + 1) & "_cover.jpg", "source"}, roundFolder.children.Cast(Of WebDAVListItem).Select(Function(f) f.name).OrderBy(Function(n) n))
+        Assert.Equal(sources, box.getFolderByPath(options.rootPath & "/reviews/" & deliverable & "/" & round & "/source", False).children.Cast(Of WebDAVListItem).Select(Function(f) f.name).OrderBy(Function(n) n))
+        Assert.Equal(sources, Names(New WebDAV(14001, 14001, HttpContext.Current.Server, response, Key("box", 5), options.optionsString).getFolderItems("")))
+    End Sub
+
     <Theory, InlineData("box"), InlineData("dropbox")>
     Public Sub SearchFindsFilesAcrossProjectsWithTheirProjectNumber(ByVal backend As String)
         Dim wd As WebDAV = Project(backend, 8, 14002)
