@@ -228,7 +228,7 @@ Public Class AmazonWebDAV
 
         Try
             If objectExists(fullPath) Then
-                appendError("Folder already exists", "", 0, "")
+                If Not ignoreError Then appendError("Folder already exists", "", 0, "")
 
                 Return ""
             End If
@@ -284,13 +284,13 @@ Public Class AmazonWebDAV
             If rename Then
                 ' Rename example: src "active/c1/p1" and new "active/c1/p2" map
                 ' "active/c1/p1/f.txt" to "active/c1/p2/f.txt".
-                modPath = oldPath.Replace(pathEndsWith(srcPath, False), pathEndsWith(newPath, False))
+                modPath = pathEndsWith(newPath, False) & oldPath.Substring(pathEndsWith(srcPath, False).Length)
             Else
                 If relativePath Then
                     If parPath.Length > 0 Then
                         ' Example: src "a/b" (parent "a") with new "x" maps "a/b/f.txt" to
                         ' "x/b/f.txt". The leading-slash strip keeps the key relative.
-                        modPath = oldPath.Replace(pathEndsWith(parPath, False), pathEndsWith(newPath, False))
+                        modPath = pathEndsWith(newPath, False) & oldPath.Substring(pathEndsWith(parPath, False).Length)
 
                         If modPath.StartsWith("/") Then modPath = modPath.Substring(1)
                     Else
@@ -299,7 +299,7 @@ Public Class AmazonWebDAV
                         modPath = pathEndsWith(newPath, False) & oldPath
                     End If
                 Else
-                    modPath = oldPath.Replace(srcPath, newPath)
+                    modPath = newPath & oldPath.Substring(srcPath.Length)
                 End If
             End If
 
@@ -441,6 +441,12 @@ Public Class AmazonWebDAV
 
                 loopCount += 1
             End While
+
+            If Not keepGoing Then
+                appendError("The item " & duplicateFile & " already exists at that location", "", 0, "")
+
+                Return New InternalMoveCopyResponse(False, duplicateFile)
+            End If
 
             ' The name is taken from the final key, so it includes any " (n)" suffix added above.
             Dim p() As String = newPath.Split("/")
