@@ -280,7 +280,7 @@ Or System.Net.SecurityProtocolType.Tls12)
         Dim fPath As String = getFullPath(bPath.path, relativePath)
         If fPath.Length = 0 Then Return startFolderID
 
-        Dim folderID As String = "0"
+        Dim folderID As String = startFolderID
         Dim newFolderID As String
         Dim currentOffset As Long
         Dim counter As Integer
@@ -618,15 +618,7 @@ Or System.Net.SecurityProtocolType.Tls12)
                 newFolderOnBox(destFolderID, itemName)
 
                 'if it has children like files or folder recurse through copy function
-                If srcBoxFolder.hasChildren Then
-                    For Each c In srcBoxFolder.children
-                        With c
-                            If .type = WebDAVListItem.ListItemType.FOLDER Then
-                                copyFilesInFolders(srcPath & c.name, destPath & c.name)
-                            End If
-                        End With
-                    Next
-                End If
+                copyFilesInFolders(u.EndsWith(srcPath, "/") & itemName, u.EndsWith(destPath, "/") & itemName)
 
                 writeToLog("copyProjectFolderDialogNextItem: after copyFolder")
             Else
@@ -792,7 +784,7 @@ Or System.Net.SecurityProtocolType.Tls12)
                             Else
                                 nameNoExt = fi.name
                             End If
-                            nameUsed = nameNoExt & " (" & loopCounter.ToString() & ")." & fi.name.Substring(dotLoc + 1)
+                            nameUsed = nameNoExt & " (" & loopCounter.ToString() & ")" & If(dotLoc >= 0, fi.name.Substring(dotLoc), "")
                         End If
 
                         If updateBoxProperties(srcID, "resource", nameUsed, "name", HTTPService.HTTPMethod.HTTP_PUT) Then
@@ -825,6 +817,11 @@ Or System.Net.SecurityProtocolType.Tls12)
                 End If
                 loopCounter += 1
             Loop
+
+            If Not moveCopyComplete Then
+                appendError("Unable to move item", "", 0, "")
+                Return New WebDAVBase.InternalMoveCopyResponse(False, "")
+            End If
 
             raiseMoveCopyComplete(WebDAVListItem.ListItemType.FILE, mode, pathEndsWith(bSrcPath.path, False) & itemName, pathEndsWith(bNewPath.path, False) & nameUsed)
             Return New WebDAVBase.InternalMoveCopyResponse(True, nameUsed)
@@ -1463,7 +1460,7 @@ Or System.Net.SecurityProtocolType.Tls12)
     End Function
 
     Public Overrides Function search(ByVal searchText As String, Optional ByVal searchAllProjects As Boolean = False) As System.Array
-        Dim rObj As BoxResponse = callServer(URL & "search?query=" & searchText,,, authHeader,,,, "https://dl.boxcloud.com")
+        Dim rObj As BoxResponse = callServer(URL & "search?query=" & Uri.EscapeDataString(searchText),,, authHeader,,,, "https://dl.boxcloud.com")
         addRawResponse(rObj.resp)
         If rObj.unauthorized Then
             If Not getNewAccessCode() Then Return (New System.Collections.ArrayList).ToArray
@@ -1602,7 +1599,7 @@ Or System.Net.SecurityProtocolType.Tls12)
                     Return New BoxResponse(oRedirect, 200)
                 End If
             End If
-            Dim oResponse As BoxResponse = New BoxResponse(j.DeserializeObject(apiSourceCode), 200)
+            Dim oResponse As BoxResponse = New BoxResponse(If(apiSourceCode = "", Nothing, j.DeserializeObject(apiSourceCode)), 200)
             Return oResponse
         Catch ex As Exception
             log("Error in Server Call: " & fullURL & ". Message: " & ex.Message)
@@ -1617,7 +1614,7 @@ Or System.Net.SecurityProtocolType.Tls12)
             End If
         End Try
 
-        Return New BoxResponse(Nothing, 200)
+        Return New BoxResponse(Nothing, 0)
     End Function
 
     Public Shared Function validateAuthCode(ByVal serverKey As Long, ByVal authCode As String) As Boolean
@@ -1661,7 +1658,7 @@ Or System.Net.SecurityProtocolType.Tls12)
                                     If fileList.Length > 0 Then fileList &= ","
                                     fileList &= "'" & Replace(child.name.ToUpper, "'", "''") & "'"
                                 Next
-                                sql = "SELECT * FROM tAttachment (nolock) WHERE UPPER(Path) IN (" & fileList & ") AND FileID IS NULL"
+                                sql = "SELECT * FROM tAttachment (nolock) WHERE UPPER(Path) IN (" & fileList & ") AND FileID IS NULL AND CompanyKey = " & companyKey
                                 dv = d.ExecuteDataView(CommandType.Text, sql)
                                 For Each dr As DataRowView In dv
                                     attachmentKey = u.OverrideNull(dr("AttachmentKey"), 0)
@@ -1708,8 +1705,11 @@ Or System.Net.SecurityProtocolType.Tls12)
                     End If
                 Next
             End If
+            Return True
         Catch ex As Exception
             Dim err As String = ""
+            writeToLog("Error in syncAttachments: " & ex.Message & "; Call Stack: " & ex.StackTrace)
+            Return False
         End Try
     End Function
 End Class
