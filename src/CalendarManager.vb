@@ -674,6 +674,7 @@ Public Class CalendarManager
         For Each rw As DataRowView In dvCalendarKeys
             calendarKey = OverrideNull(rw("CalendarKey"), 0)
             With ro
+                .clearParams()
                 .addParam("application", application)
                 .addParam("calendarKey", calendarKey)
                 .addParam("noEmail", True)
@@ -1310,6 +1311,7 @@ Public Class CalendarManager
 
             If sEntity = "Group" Then
 
+                lStatus = attendees(X)("Status")
                 sGroups = sGroups & "," & lEntityKey
 
                 getData.RemoveParameters()
@@ -1428,7 +1430,9 @@ Public Class CalendarManager
                 getData.ExecNonQuery("sptCalendarLinkUpdate")
                 X += 1
             Loop
-            u = links("deletedItems")
+        End If
+        u = links("deletedItems")
+        If Not u Is Nothing Then
             Dim Y As Long = 0
             Do While Y <= u.Length - 1
                 links2 = u(Y)
