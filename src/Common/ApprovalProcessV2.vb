@@ -902,8 +902,8 @@ Public Class ApprovalProcessV2
     ''' <summary>
     ''' Each item in assignedUserKeys is read by name and may receive an ApprovalStepUserKey entry
     ''' through Add. It needs AssignedUserKey, ApprovalStepKey, ApprovalStepUserKey and
-    ''' DateActivated. Any failure is swallowed, so a caller cannot tell whether users were
-    ''' activated or mailed.
+    ''' DateActivated. Any failure is added to Errors, so a caller can check ErrorCount to tell
+    ''' whether users were activated or mailed.
     ''' </summary>
     Sub NotifyListOfApprovers(ByVal assignedUserKeys As Array, ByVal entity As String, ByVal entityKey As String, ByVal messageType As String, ByVal s As DBSession,
                               Optional ByVal message As String = "", Optional ByVal subject As String = "", Optional ByVal fromRoot As Boolean = False)
@@ -947,7 +947,7 @@ Public Class ApprovalProcessV2
             ' it.
             Me.SendMail(userList, entity, entityKey, messageType, s, message, subject, fromRoot)
         Catch ex As Exception
-
+            u.ErrorAdd(ex.Message)
         End Try
     End Sub
 
@@ -978,7 +978,7 @@ Public Class ApprovalProcessV2
                     drPrefs1 = f.GetPreferenceRow(s.CompanyKey)
                     ' ForceSystemAsFrom = 1 makes the company's SystemEmail the fallback sender in
                     ' place of the session's system address.
-                    If u.OverrideBlank(drPrefs1("ForceSystemAsFrom"), 0, "") = 1 Then
+                    If drPrefs1 IsNot Nothing AndAlso u.OverrideBlank(drPrefs1("ForceSystemAsFrom"), 0, "") = 1 Then
                         msForceSystemAsFrom = u.OverrideBlank(drPrefs1("SystemEmail"))
                     End If
                 End If
@@ -1111,7 +1111,7 @@ Public Class ApprovalProcessV2
 
     ''' <summary>
     ''' Mails everyone in NotifyList, so GetCurrentStep or LoadNotifyUsers must run first. Any
-    ''' failure, including a missing list, is swallowed with no error recorded.
+    ''' failure, including a missing list, stops the remaining mails and is added to Errors.
     ''' </summary>
     Sub NotifyNotifyUsers(ByVal Entity As String, ByVal EntityKey As Long, ByVal messageType As String, ByVal s As DBSession,
                           Optional ByVal message As String = "", Optional ByVal subject As String = "", Optional ByVal fromRoot As Boolean = False,
@@ -1128,7 +1128,7 @@ Public Class ApprovalProcessV2
             Dim msForceSystemAsFrom As String = ""
             Dim f As New Functions
             drPrefs = f.GetPreferenceRow(s.CompanyKey)
-            If u.OverrideBlank(drPrefs("ForceSystemAsFrom"), 0, "") = 1 Then
+            If drPrefs IsNot Nothing AndAlso u.OverrideBlank(drPrefs("ForceSystemAsFrom"), 0, "") = 1 Then
                 msForceSystemAsFrom = u.OverrideBlank(drPrefs("SystemEmail"))
             End If
 
@@ -1220,7 +1220,7 @@ Public Class ApprovalProcessV2
             Next
 
         Catch ex As Exception
-
+            u.ErrorAdd(ex.Message)
         End Try
     End Sub
 
