@@ -255,8 +255,8 @@ Public Class ListManager
                         evtEventName = evt("Subject")
                         evtLength = DateDiff(DateInterval.Minute, evtStartDate, evtEndDate)
                         ' Length in whole days from the minute span, always at least 1. For
-                        ' example, 3000 minutes gives Floor(2.08) + 1 = 3 days and therefore 3
-                        ' rows. An end before the start gives zero or less, which is clamped to 1
+                        ' example, 3000 minutes gives Floor(2.08) + 1 = 3 days. An end before the
+                        ' start gives zero or less, which is clamped to 1
                         ' below.
                         evtLength = Math.Floor(evtLength / 1440) + 1
                         If evtLength <= 0 Then
@@ -279,9 +279,12 @@ Public Class ListManager
 
                         'identify days to populate
                         evtStartDate = evtStartDate.ToShortDateString
-                        ' The last day is counted forward from the truncated start by evtLength,
-                        ' so each event yields evtLength consecutive daily rows.
-                        evtEndDate = DateAdd(DateInterval.Day, evtLength - 1, evtStartDate)
+                        ' The last day is the truncated end, never before the truncated start,
+                        ' so each event yields one row for each calendar day it touches.
+                        evtEndDate = evtEndDate.Date
+                        If evtEndDate < evtStartDate Then
+                            evtEndDate = evtStartDate
+                        End If
 
                         'loop through each day and add record to table
                         CalendarDate = evtStartDate
