@@ -73,13 +73,14 @@ Public Class LoginTests
 
     <Fact>
     Public Sub SavePasswordChecksConfirmationFormatAndHistory()
-        Sql("INSERT INTO tUser (UserKey, CompanyKey, UserID, Active) VALUES (62, 1, 'pat', 1)",
+        Sql("INSERT INTO tUser (UserKey, CompanyKey, UserID, Password, Active) VALUES (62, 1, 'pat', '" & New GALTEVIO.Framework.Utilities().Encrypt("old", True, False, False) & "', 1)",
             "UPDATE tPreference SET PwdMinLength = 8 WHERE CompanyKey = 1")
-        Dim save = Function(newPassword As String, confirm As String) Data(New Login().SavePassword(Request("UserID", "pat", "Password", "old", "NewPassword", newPassword, "ConfirmPassword", confirm)))("ErrorCode")
-        Assert.Equal(11, save("N3w!pass", "other"))
-        Assert.Equal(12, save("short", "short"))
-        Assert.Equal(0, save("N3w!pass", "N3w!pass"))
-        Assert.Equal(13, save("N3w!pass", "N3w!pass"))
+        Dim save = Function(password As String, newPassword As String, confirm As String) Data(New Login().SavePassword(Request("UserID", "pat", "Password", password, "NewPassword", newPassword, "ConfirmPassword", confirm)))("ErrorCode")
+        Assert.Equal(11, save("old", "N3w!pass", "other"))
+        Assert.Equal(3, save("guess", "N3w!pass", "N3w!pass"))
+        Assert.Equal(12, save("old", "short", "short"))
+        Assert.Equal(0, save("old", "N3w!pass", "N3w!pass"))
+        Assert.Equal(13, save("N3w!pass", "N3w!pass", "N3w!pass"))
         Sql("UPDATE tPreference SET PwdMinLength = NULL WHERE CompanyKey = 1")
         WebContext(registered:=True)
         Assert.Equal(0, Data(New Login().login(Request("UserID", "pat", "Password", "N3w!pass")))("ErrorCode"))

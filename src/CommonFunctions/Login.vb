@@ -242,6 +242,13 @@ Namespace CommonFunctions
                 mlUserKey = drUser("UserKey")
             End If
 
+            Dim sCurrentPassword As String = OverrideNull(drUser("Password"))
+            If sCurrentPassword.Length = 0 OrElse Decrypt(sCurrentPassword, True, False) <> msPassword Then
+                data("ErrorString") = "Invalid login information  - 001"
+                data("ErrorCode") = 3
+                Return response
+            End If
+
             Dim SCode As String
             If Not oFunctions.ValidatePasswordFormat(msNewPassword, msUserID, mlUserKey, SCode) >= 0 Then
                 data("ErrorString") = "Invalid new password format"
@@ -399,7 +406,7 @@ Namespace CommonFunctions
                 s.SetValue("UseBillingTitles", OverrideNull(drUser("UseBillingTitles"), 0), False)
             End If
 
-            msCustomizations = OverrideNull(drUser("Customizations"))
+            msCustomizations = If(drUser Is Nothing, "", OverrideNull(drUser("Customizations")))
             Dim dt As DataTable = d.ExecuteDataTable("sptStringCompanyGetList")
             Dim sly2 As New DBSession
             sly2.Load("strings", UserKey, False)
@@ -493,7 +500,7 @@ Namespace CommonFunctions
             d.AddParameter("@CompanyKey", parms("CompanyKey"), 0, 0)
             dr = d.ExecuteDataRow("sptPreferenceGetPhotos")
 
-            response("LogoName") = OverrideNull(dr("LargeLogo"))
+            response("LogoName") = If(dr Is Nothing, "", OverrideNull(dr("LargeLogo")))
 
             setEndTime()
 
@@ -588,6 +595,7 @@ Namespace CommonFunctions
             Dim sEntity As String = OverrideBlank(parms("Entity"))
             Dim sEntityKey As String = OverrideBlank(parms("EntityKey"), 0, "")
             Dim saveAll As Boolean = OverrideBlank(parms("saveAll"), False, "")
+            If String.Compare(sEntity, "rights", True) = 0 Then Return setResponse()
 
 
             If saveAll Then
