@@ -115,6 +115,7 @@ Namespace CommonFunctions
 
 			sql = "Select cs.CampaignSegmentKey, cs.SegmentName from tCampaignSegment cs (nolock) "
 			sql &= " Where cs.CampaignKey = " & campaignKey
+			sql &= " AND cs.CampaignKey IN (Select CampaignKey from tCampaign (nolock) Where CompanyKey = " & companyKey & ")"
 			If validateInput Then
 				If value.Trim.Length > 0 Then
 					' Segment lookups never filter on an active flag.
