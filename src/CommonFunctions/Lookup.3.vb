@@ -65,11 +65,19 @@ Namespace CommonFunctions
                     If activeOnly = True Then sql &= " AND c.Active = 1"
                     If parentClientKey > 0 Then sql &= " AND c.ParentCompanyKey = " & parentClientKey
                     If validateInput = True Then
-                        sql &= " AND (UPPER(c.CustomerID) = '" & dbSafeUpperValue & "'" &
+                        If restrictSearchToLabelField = True Then
+                            sql &= " AND UPPER(c." & IIf(setIDField = "ID", "CustomerID", "CompanyName") & ") = '" & dbSafeUpperValue & "'"
+                        Else
+                            sql &= " AND (UPPER(c.CustomerID) = '" & dbSafeUpperValue & "'" &
                                " OR UPPER(c.CompanyName) = '" & dbSafeUpperValue & "')"
+                        End If
                     Else
-                        sql &= " AND (UPPER(c.CustomerID) LIKE '%" & dbSafeUpperValue & "%'" &
+                        If restrictSearchToLabelField = True Then
+                            sql &= " AND UPPER(c." & IIf(setIDField = "ID", "CustomerID", "CompanyName") & ") LIKE '%" & dbSafeUpperValue & "%'"
+                        Else
+                            sql &= " AND (UPPER(c.CustomerID) LIKE '%" & dbSafeUpperValue & "%'" &
                                " OR UPPER(c.CompanyName) LIKE '%" & dbSafeUpperValue & "%')"
+                        End If
                     End If
                     sql &= " ORDER BY c.CustomerID, c.CompanyName"
                 End If
