@@ -134,8 +134,9 @@ Public Class LookupTests
         Assert.Equal({6403L, 6400L, 6401L, 6402L}, Keys(Look().lead(Request("value", "jo", "viewOtherLeadsRight", True)), "UserLeadKey"))
         Assert.Equal({6400L}, Keys(Look().lead(Request("value", "jo brown", "validateInput", True)), "UserLeadKey"))
 
-        Dim opportunities As ASObject = Look().opportunity(Request("value", "website", "requireCompany", True, "restrictCompanyKey", 6420))
+        Dim opportunities As ASObject = Look().opportunity(Request("value", "website", "requireCompany", True, "restrictCompanyKey", 6420, "activeOnly", True))
         Assert.Equal({6410L}, Keys(opportunities))
+        Assert.Equal({6411L, 6410L}, Keys(Look().opportunity(Request("value", "website", "requireCompany", True, "restrictCompanyKey", 6420))))
         Assert.Equal("Proposal", Rows(opportunities)(0)("LeadStageName"))
         Assert.Equal({6410L}, Keys(Look().opportunity(Request("value", "op1", "validateInput", True))))
     End Sub

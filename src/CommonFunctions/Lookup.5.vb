@@ -62,7 +62,7 @@ Namespace CommonFunctions
 			Dim activeOnly As Boolean = u.OverrideBlank(parms("activeOnly"), False, "")
 
 			sql = "Select CASE WHEN ISNULL(FirstName, '') + ISNULL(LastName, '') = '' " & _
-			 "THEN CompanyName ELSE FirstName + ' ' + LastName END as LeadName, " & _
+			 "THEN CompanyName ELSE LTRIM(RTRIM(ISNULL(FirstName, '') + ' ' + ISNULL(LastName, ''))) END as LeadName, " & _
 			 "UserLeadKey, Phone1, Cell, Email, UserRole, Title, OwnerKey, CMFolderKey " & _
 			 "from tUserLead (nolock) Where CompanyKey = " & companyKey
 			If useLeadFolders Then
@@ -76,9 +76,10 @@ Namespace CommonFunctions
 			If Not viewOtherLeadsRight Then sql += " AND OwnerKey = " & userKey
 			If activeOnly Then sql += " AND Active = 1"
 			If validateInput Then
-				sql += " AND UPPER(FirstName) + ' ' + UPPER(LastName) = '" & dbSafeUpperValue & "' " 
+				sql += " AND UPPER(CASE WHEN ISNULL(FirstName, '') + ISNULL(LastName, '') = '' THEN CompanyName " & _
+				 "ELSE LTRIM(RTRIM(ISNULL(FirstName, '') + ' ' + ISNULL(LastName, ''))) END) = '" & dbSafeUpperValue & "' " 
 			Else
-				sql += " AND (UPPER(FirstName) + ' ' + UPPER(LastName) like '%" & dbSafeUpperValue & "%' "
+				sql += " AND (UPPER(ISNULL(FirstName, '') + ' ' + ISNULL(LastName, '')) like '%" & dbSafeUpperValue & "%' "
 				sql += " OR UPPER(CompanyName) like '%" & dbSafeUpperValue & "%' )"
 				sql += " Order By FirstName, LastName, CompanyName"
 			End If
@@ -236,7 +237,7 @@ Namespace CommonFunctions
 			sql += " inner join tLeadStatus ls (nolock) on l.LeadStatusKey = ls.LeadStatusKey "
 			sql += " left outer join tLeadStage lg (nolock) on l.LeadStageKey = lg.LeadStageKey "
 			sql += " inner join tCompany c (nolock) on l.ContactCompanyKey = c.CompanyKey"
-			sql += " Where ls.Active = 1 AND l.CompanyKey = " & companyKey
+			sql += " Where l.CompanyKey = " & companyKey
 			If useOppFolders Then
 				folders = Regex.Replace(folders, "[^0-9,]", "")
 				If folders.Length > 0 Then
