@@ -196,6 +196,7 @@ Partial Public Class Lookup
 
         Select Case searchMode
             Case "reports"
+                sql += " ORDER BY gla.DisplayOrder " & vbCrLf
 
             Case Else
                 sql += " And   (isnull(gla.RestrictToGLCompany, 0) = 0" & vbCrLf _
