@@ -331,7 +331,7 @@ Namespace CommonFunctions
 			If companyMediaKey > 0 Then
 				sql &= " AND CompanyMediaKey = " & companyMediaKey
 			End If
-			If IsDate(dateFilter) Then
+			If IsDate(dateFilter) AndAlso dateFilter <> Date.MinValue Then
 				sql &= " AND '" & u.getSQLDate(dateFilter) & "' BETWEEN StartDate AND EndDate"
 			End If
 			If clientKey > 0 Then
