@@ -272,6 +272,7 @@ Namespace CommonFunctions
                     sql += " AND i.ItemType = " & itemType & vbCrLf
                 End If
 
+                If dbSafeUpperValue.Length > 0 Then
                 If validateInput = True Then
                     sql += " AND (" & vbCrLf
                     sql += "     UPPER(i.ItemName) = '" & dbSafeUpperValue & "' " & vbCrLf
@@ -282,6 +283,7 @@ Namespace CommonFunctions
                     sql += "      UPPER(i.ItemName) like '%" & dbSafeUpperValue & "%' " & vbCrLf
                     sql += " OR   UPPER(i.ItemID) like '%" & dbSafeUpperValue & "%' " & vbCrLf
                     sql += "     )" & vbCrLf
+                End If
                 End If
                 sql += " order by i.ItemType, i.ItemID, i.ItemName" & vbCrLf
 
