@@ -249,6 +249,31 @@ Namespace CommonFunctions
             sql &= " left outer join tProjectType pt (nolock) on p.ProjectTypeKey = pt.ProjectTypeKey" & vbCrLf
             sql &= " WHERE p.CompanyKey=" & companyKey & " AND p.AnyoneChargeTime = 1"
 
+            If u.OverrideNull(f.GetPreference(companyKey, "UseGLCompany"), 0L) Then
+                If headerGLCompanyKey <> -1 Or detailGLCompanyKey <> -1 Then
+                    If headerGLCompanyKey = -1 Then
+                        sql &= " AND isnull(p.GLCompanyKey, 0) = " & detailGLCompanyKey & vbCrLf
+                    ElseIf detailGLCompanyKey = -1 Then
+                        sql &= " AND isnull(p.GLCompanyKey, 0) = " & headerGLCompanyKey & vbCrLf
+                    ElseIf headerGLCompanyKey = detailGLCompanyKey Then
+                        sql &= " AND isnull(p.GLCompanyKey, 0) = " & headerGLCompanyKey & vbCrLf
+                    Else
+                        sql &= " AND isnull(p.GLCompanyKey, 0) in (" & headerGLCompanyKey & "," & detailGLCompanyKey & ")" & vbCrLf
+                    End If
+                End If
+
+                If restrictToGLCompany() Then
+                    If Not restrictToAssigned And searchMode <> "transactions" Then
+                        If u.OverrideBlank(r.Pref("ShowICTSetup"), 0L) = 1 Then
+                            sql &= " AND (isnull(p.GLCompanyKey, 0) in (select GLCompanyKey from tUserGLCompanyAccess (nolock) where UserKey = " & userRowKey & ") " & vbCrLf
+                            sql &= "   Or EXISTS (SELECT GLCompanyKey FROM tUser (NOLOCK) WHERE UserKey = " & userRowKey & " And isnull(GLCompanyKey, 0) IN (SELECT GLCompanyKey FROM tProjectTemplateGLCompanyAccess (nolock) WHERE CompanyKey = p.CompanyKey And ProjectKey = p.ProjectKey))) " & vbCrLf
+                        Else
+                            sql &= " AND isnull(p.GLCompanyKey, 0) in (select GLCompanyKey from tUserGLCompanyAccess (nolock) where UserKey = " & userRowKey & ") " & vbCrLf
+                        End If
+                    End If
+                End If
+            End If
+
             If updateBilling Then
                 sql &= " AND ISNULL(p.NonBillable, 0) = 0" & vbCrLf
             End If
@@ -276,9 +301,9 @@ Namespace CommonFunctions
 
             Select Case activeOption
                 Case 2
-                    sql &= " AND p.Closed = 0" & vbCrLf
+                    sql &= " AND p.Closed = 0 AND ISNULL(p.Template, 0) = 0" & vbCrLf
                 Case 1
-                    sql &= " AND p.Active = 1" & vbCrLf
+                    sql &= " AND p.Active = 1 AND ISNULL(p.Template, 0) = 0" & vbCrLf
                 Case 3
                     sql &= " AND ps.TimeActive = 1 and p.Closed = 0" & vbCrLf
                 Case 4
