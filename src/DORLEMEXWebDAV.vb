@@ -316,7 +316,10 @@ Public Class DORLEMEXWebDAV
             End Try
             i += 1
         End While
-        Return New InternalMoveCopyResponse(True, newName)
+        If Not success Then
+            appendError("Unable to move item", "", 0, "")
+        End If
+        Return New InternalMoveCopyResponse(success, newName)
     End Function
 
     Public Overrides Function newFolder(ByVal path As String, ByVal folderName As String, Optional ByVal relativePath As Boolean = True, Optional ignoreError As Boolean = False) As String
@@ -436,8 +439,11 @@ Public Class DORLEMEXWebDAV
         ' ones. This is done for both active and archive.
         If Not renameFolder(pathEndsWith(path, False), newClientNode, False) Then
             Dim newPath As String = u.EndsWith(webDAVServerURL, "/") & "active/" & newClientNode
-            Dim f As IFolder = getFolder(path, False)
-            Dim items As IHierarchyItem() = f.GetChildren(False)
+            Dim items As IHierarchyItem() = {}
+            Try
+                items = getFolder(path, False).GetChildren(False)
+            Catch ex As NotFoundException
+            End Try
             For Each item As IHierarchyItem In items
                 If item.ItemType = ItemType.Print Then
                     moveFolder(u.EndsWith(path, "/") & item.DisplayName, item.DisplayName, newPath, WebDAV.OverwriteOption.REPLACE, False)
@@ -447,7 +453,12 @@ Public Class DORLEMEXWebDAV
         path = u.EndsWith(webDAVServerURL, "/") & "archive/" & oldClientNode
         If Not renameFolder(pathEndsWith(path, False), newClientNode, False) Then
             Dim newPath As String = u.EndsWith(webDAVServerURL, "/") & "archive/" & newClientNode
-            Dim f As IFolder = getFolder(path, False)
+            Dim f As IFolder
+            Try
+                f = getFolder(path, False)
+            Catch ex As NotFoundException
+                Exit Sub
+            End Try
             Dim items As IHierarchyItem() = f.GetChildren(False)
             For Each item As IHierarchyItem In items
                 If item.ItemType = ItemType.Print Then
@@ -649,7 +660,7 @@ Public Class DORLEMEXWebDAV
                                 ' pathLen 17 and keeps "active\Client\P1".
                                 pathLen = namePath.Length - name.Length
                                 If Not pathLen < 0 Then
-                                    namePath = namePath.Substring(0, pathLen - 1)
+                                    namePath = namePath.Substring(0, Math.Max(pathLen - 1, 0))
                                     If namePath.Length > 0 Then
                                         ' FullPath keeps the active/archive prefix. Path below has
                                         ' that prefix removed, so the example above gives FullPath
@@ -687,6 +698,7 @@ Public Class DORLEMEXWebDAV
             writeToLog("Error in search: " & ex.Message & "; Call Stack: " & ex.StackTrace)
             Return New ArrayList().ToArray
         End Try
+        Return New ArrayList().ToArray
     End Function
 
     Public Overrides Function setPath(path As String) As String
