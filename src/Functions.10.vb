@@ -502,6 +502,7 @@ Partial Public Class Functions
             dr("label") = ff.Name
             dt.Rows.Add(dr)
         Next
+        fonts.Dispose()
         Return dt
     End Function
 
