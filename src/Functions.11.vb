@@ -117,30 +117,33 @@ Partial Public Class Functions
 		' The connection must stay open so the session-scoped #TmpProjKeys table survives across
 		' the create, insert and select calls.
 		d.AutoCloseConnection = False
-		Dim str As String
-		str = "CREATE TABLE #TmpProjKeys (ProjectKey int not null)"
-		d.ExecNonQuery(CommandType.Text, str, False)
-		' projectKeys is a comma-separated list, and every entry must convert to Long. The -1
-		' entry is always inserted along with the given keys.
-		Dim projKeys As Array = keys.Split(","c)
-		For Each projKey As Object In projKeys
-			str = "insert into #TmpProjKeys (ProjectKey) values (" & CType(projKey, Long) & ")"
+		Try
+			Dim str As String
+			str = "CREATE TABLE #TmpProjKeys (ProjectKey int not null)"
 			d.ExecNonQuery(CommandType.Text, str, False)
-		Next
+			' projectKeys is a comma-separated list, and every non-empty entry must convert to
+			' Long. The -1 entry is always inserted along with the given keys.
+			Dim projKeys As Array = keys.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+			For Each projKey As Object In projKeys
+				str = "insert into #TmpProjKeys (ProjectKey) values (" & CType(projKey, Long) & ")"
+				d.ExecNonQuery(CommandType.Text, str, False)
+			Next
 
-		' Every row has TaskType 2. Rows are ordered by project, then planned start, then project
-		' order.
-		str = "Select 2 as TaskType, t.ProjectKey, t.TaskKey, t.TaskID, t.TaskName, t.PlanStart, t.PlanComplete, t.PlanDuration, t.PercComp, " & _
-			"ISNULL(t.TimelineSegmentDisplayName, ts.DisplayName) as DisplayName, " & _
-			"ts.SegmentColor AS TaskColor, t.ProjectOrder " & _
-			"from tTask t (nolock) " & _
-			"inner join tTimelineSegment ts (nolock) ON t.TimelineSegmentKey = ts.TimelineSegmentKey " & _
-			"inner join #TmpProjKeys tmp (nolock) ON t.ProjectKey = tmp.ProjectKey " & _
-			"Order By t.ProjectKey, t.PlanStart, t.ProjectOrder"
+			' Every row has TaskType 2. Rows are ordered by project, then planned start, then project
+			' order.
+			str = "Select 2 as TaskType, t.ProjectKey, t.TaskKey, t.TaskID, t.TaskName, t.PlanStart, t.PlanComplete, t.PlanDuration, t.PercComp, " & _
+				"ISNULL(t.TimelineSegmentDisplayName, ts.DisplayName) as DisplayName, " & _
+				"ts.SegmentColor AS TaskColor, t.ProjectOrder " & _
+				"from tTask t (nolock) " & _
+				"inner join tTimelineSegment ts (nolock) ON t.TimelineSegmentKey = ts.TimelineSegmentKey " & _
+				"inner join #TmpProjKeys tmp (nolock) ON t.ProjectKey = tmp.ProjectKey " & _
+				"Order By t.ProjectKey, t.PlanStart, t.ProjectOrder"
 
-		Dim dt As DataTable = d.ExecuteDataTable(CommandType.Text, str)
-		d.AutoCloseConnection = True
-		Return dt
+			Dim dt As DataTable = d.ExecuteDataTable(CommandType.Text, str)
+			Return dt
+		Finally
+			d.AutoCloseConnection = True
+		End Try
 	End Function
 
 #Region " vPayment "
@@ -326,7 +329,7 @@ Partial Public Class Functions
 		Dim result As DataRow = d.ExecuteDataRow(CommandType.Text, sql)
 		' Zero days returns Nothing, which insertUrl treats as no expiry. For example, 7 gives UTC
 		' now plus 7 days.
-		If result("EmailLinkExpirationDays") > 0 Then
+		If result IsNot Nothing AndAlso result("EmailLinkExpirationDays") > 0 Then
 			Dim dateExpires As Date = DateTime.Now
 			dateExpires = dateExpires.ToUniversalTime
 			Return dateExpires.AddDays(CDbl(result("EmailLinkExpirationDays")))
@@ -465,7 +468,7 @@ Public Class HTTPService
 			Catch ex As Exception
 				Throw ex
 			Finally
-				strm.Close()
+				If strm IsNot Nothing Then strm.Close()
 			End Try
 		End If
 
@@ -481,6 +484,7 @@ Public Class HTTPService
 			End If
 
 		Catch ex As WebException
+			If ex.Response Is Nothing Then Throw
 			reader = New StreamReader(ex.Response.GetResponseStream)
 			Result = reader.ReadToEnd
 			Dim code As String = ""
@@ -491,7 +495,7 @@ Public Class HTTPService
 			' Error responses are rethrown with the body, the message and the numeric status code.
 			Throw New Exception(Result & "   EXCEPTION: " & ex.Message & "; CODE: " & code)
 		Finally
-			reader.Close()
+			If reader IsNot Nothing Then reader.Close()
 		End Try
 
 		Return Result
