@@ -283,12 +283,13 @@ Partial Public Class Functions
 
     Public Function StatusName(ByVal iStatus As Int16) As String
 
-        ' Codes 1 to 4 share their text with StatusList; any other code gives "???".
+        ' Codes 1 to 5 share their text with StatusList; any other code gives "???".
         Select Case iStatus
             Case 1 : StatusName = "Not Sent For Approval"
             Case 2 : StatusName = "Sent for Approval"
             Case 3 : StatusName = "Rejected"
             Case 4 : StatusName = "Approved"
+            Case 5 : StatusName = "Posted"
             Case Else : StatusName = "???"
         End Select
 
