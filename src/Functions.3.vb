@@ -446,7 +446,7 @@ Partial Public Class Functions
 
   Public Function ValidProjectRequestID(ByVal CompanyKey As Long, ByVal ProjectRequestID As String, Optional ByVal OverrideIfBlank As Long = -1)
     If Len(ProjectRequestID) = 0 Then
-      Return 0
+      Return OverrideIfBlank
     Else
       Dim r As DataRow
       d.RemoveParameters(False)
