@@ -167,7 +167,7 @@ Partial Public Class Functions
 	End Function
 
 	Public Function ValidTaskID(ByVal ProjectKey As Long, ByVal TaskID As String, Optional ByVal OverrideIfBlank As Long = -1) As Long
-		If Len(TaskID) = 0 Or Len(ProjectKey) = 0 Then Return OverrideIfBlank
+		If Len(TaskID) = 0 Or ProjectKey = 0 Then Return OverrideIfBlank
 		d.RemoveParameters()
 		d.AddParameter("@ProjectKey", ProjectKey)
 		d.AddParameter("@TaskID", Left(TaskID.Trim, 50))
