@@ -245,6 +245,7 @@ Partial Public Class Functions
 			' An empty Path returns here, before any storage call.
 			If sPath = "" Then
 				' this would be for old dox set - when they weren't being stored
+				d.CommitTransaction()
 				Return True
 			End If
 
@@ -686,6 +687,7 @@ Partial Public Class Functions
         End If
         If bPwdNoUsernameOk = False Then
             sErrMsg = sErrMsg & "Passwords may not be similar to the User ID<br />"
+            ReturnVal = -1
         End If
 
         ValidatePasswordFormat = ReturnVal
