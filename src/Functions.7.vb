@@ -124,6 +124,9 @@ Partial Public Class Functions
         If ContactCompanyKey > 0 Then
             dv.RowFilter = "ContactCompanyKey = " & ContactCompanyKey.ToString
         End If
+        If dv.Count = 0 Then
+            Return 0
+        End If
         Return u.OverrideNull(dv(0)("LeadKey"), 0)
     End Function
 
@@ -470,7 +473,7 @@ Partial Public Class Functions
         Select Case value.ToUpper
             Case "GREEN"
                 Return taskStatus.InProcess
-            Case "YELLO"
+            Case "YELLOW", "YELLO"
                 Return taskStatus.Alert
             Case "RED"
                 Return taskStatus.Stop
