@@ -136,7 +136,7 @@ Partial Public Class Functions
                                 sCurAssigned += ", "
                             End If
                             sCurAssigned += sTU
-                            If sendPlatinumAssignmentEmail Then
+                            If sendPlatinumAssignmentEmail AndAlso lUserKey = CLng(dtrNotify("UserKey")) Then
                                 Dim enId As String = u.Encrypt("aid=projects.production.assignment&k=" & u.OverrideNull(dtrTU("TaskUserKey"), 0), True)
                                 Dim installLocation As String
                                 If u.GetAppSetting("InstallLocation").ToUpper = "DEVELOPMENT" Then
@@ -144,9 +144,9 @@ Partial Public Class Functions
                                 Else
                                     installLocation = u.EndsWith(u.GetAppSetting("PublicSiteAddress"), "/") & "platinum?QS=" & enId
                                 End If
-                                ' The link goes after each assignee's line and carries that
-                                ' assignee's TaskUserKey, so every assignee of the task gets a
-                                ' link of their own.
+                                ' The link goes after the recipient's own line and carries that
+                                ' assignee's TaskUserKey, so the recipient gets only a link of
+                                ' their own.
                                 sAssigned += "<a href='" & installLocation & "'>Click here to view your assignment</a><br><br>"
                             End If
                         Next
