@@ -272,7 +272,7 @@ Partial Public Class Functions
                             End If
                         Case 2
                             ' Task 17186
-                            If u.OverrideNull(dr("UserKey"), 0) = u.OverrideNull(proj.Item("AccountManager"), 0) Then
+                            If u.OverrideNull(dr("UserKey"), -1) = u.OverrideNull(proj.Item("AccountManager"), 0) Then
                                 .AddTo(u.OverrideNull(dr("Email")))
                             End If
                         Case 3
@@ -468,8 +468,10 @@ Partial Public Class Functions
 
         dr = GetPreferenceRow(companyKey)
         ' The alternate path always comes from company preferences, whichever server is chosen.
-        alternatePath = u.OverrideNull(dr.Item("WebDavAlternatePath"))
-        If webDavServerKey = 0 Then webDavServerKey = u.OverrideNull(dr.Item("WebDavServerKey"), 0)
+        If dr IsNot Nothing Then
+            alternatePath = u.OverrideNull(dr.Item("WebDavAlternatePath"))
+            If webDavServerKey = 0 Then webDavServerKey = u.OverrideNull(dr.Item("WebDavServerKey"), 0)
+        End If
 
         Dim serverKey As Int64
         If webDavServerKey > 0 Then
