@@ -123,7 +123,9 @@ Partial Public Class Functions
         dAL.AddParameter("@UserKey", SqlDbType.Int, lUserKey)
         dr = dAL.ExecuteDataRow("sptUserGet")
 
-        Return dr("TimeZone")
+        If dAL.Populated Then Return dr("TimeZone")
+
+        Return Nothing
     End Function
 
     Public Function DefaultServiceKey(ByVal UserKey As Long) As Long
