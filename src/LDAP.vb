@@ -68,10 +68,10 @@ Public Class LDAP
         End If
         If mbUseAD Then
             Dim sLDAPServer$ = "LDAP://" & msServerName
-            Dim sLDAPServerRoot$ = sLDAPServer
             If miServerPort <> 389 Then
                 sLDAPServer &= ":" & miServerPort
             End If
+            Dim sLDAPServerRoot$ = sLDAPServer
 
             Dim sAdmin, sRootDN As String
             ' An AdminUserID such as "account/root" provides both the admin account and the
@@ -102,7 +102,7 @@ Public Class LDAP
                 ' The search runs under the RootDN given to the constructor, not the one taken
                 ' from AdminUserID.
                 deServer.Path = sLDAPServer
-                Dim ds As New DirectorySearcher(deServer)
+                Using ds As New DirectorySearcher(deServer)
                 ' When SearchAttr is empty, cn is tried first and uid only if cn finds
                 ' nothing. FindOne keeps only the first match.
                 If msSearchAttr.Length > 0 Then
@@ -120,6 +120,7 @@ Public Class LDAP
                         End If
                     End With
                 End If
+                End Using
                 If IsNothing(mResult) Then
                     Return AuthenticateResult.LDAPUserNotFound
                 Else
@@ -136,6 +137,8 @@ Public Class LDAP
                     Catch
                         msErrorString &= "Invalid login information  - 007"
                         Return AuthenticateResult.InvalidPassword
+                    Finally
+                        validate.Dispose()
                     End Try
                 End If
 
@@ -143,6 +146,8 @@ Public Class LDAP
                 Dim sTrace As String = ex.StackTrace
                 msErrorString &= "Administrator Login not valid for LDAP server."
                 Return AuthenticateResult.InvalidAdminCredentials
+            Finally
+                deServer.Dispose()
             End Try
         End If
         ' Reached only when UseAD is False, because every AD branch above returns.
@@ -157,6 +162,7 @@ Public Class LDAP
                 .Bind()
                 If .ResultCode = 0 Then
                     .DN = msRootDN
+                    msUserDN = ""
                     If msSearchAttr.Length > 0 Then
                         ' Search results arrive through OnSearchResult, which sets msUserDN,
                         ' so the Length checks below read what that handler stored.
@@ -184,10 +190,12 @@ Public Class LDAP
                             Return AuthenticateResult.InvalidPassword
                         End If
                     Else
+                        .Unbind()
                         Return AuthenticateResult.LDAPUserNotFound
                     End If
                 Else
                     msErrorString &= "Administrator Login not valid for LDAP server."
+                    .Unbind()
                     Return AuthenticateResult.InvalidAdminCredentials
                 End If
             End With
