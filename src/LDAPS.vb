@@ -77,6 +77,7 @@ Public Class LDAPS
             Dim sLDAPServerRoot$ = sLDAPServer
             If miServerPort <> 389 Then
                 sLDAPServer &= ":" & miServerPort
+                sLDAPServerRoot &= ":" & miServerPort
             End If
 
             Dim sAdmin, sRootDN As String
@@ -106,7 +107,7 @@ Public Class LDAPS
                 Dim direEntry = deServer.NativeObject
 
                 deServer.Path = sLDAPServer
-                Dim ds As New DirectorySearcher(deServer)
+                Using ds As New DirectorySearcher(deServer)
                 ' Without SearchAttr, cn is tried before uid, and only the first match is kept.
                 If msSearchAttr.Length > 0 Then
                     With ds
@@ -138,12 +139,17 @@ Public Class LDAPS
                     Catch
                         msErrorString &= "Invalid login information  - 009"
                         Return AuthenticateResult.InvalidPassword
+                    Finally
+                        validate.Dispose()
                     End Try
                 End If
+                End Using
 
             Catch ex As Exception
                 msErrorString &= "Administrator Login not valid for LDAP server."
                 Return AuthenticateResult.InvalidAdminCredentials
+            Finally
+                deServer.Dispose()
             End Try
         End If
         ' Only the non-AD path reaches here, because each AD branch returns.
@@ -158,6 +164,7 @@ Public Class LDAPS
                 .Bind()
                 If .ResultCode = 0 Then
                     .DN = msRootDN
+                    msUserDN = ""
                     If msSearchAttr.Length > 0 Then
                         ' Matches set msUserDN through OnSearchResult, and the Length checks below
                         ' depend on that.
