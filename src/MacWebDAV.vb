@@ -36,7 +36,7 @@ Public Class MacWebDAV ' see DORLEMEXWebDAV
     If f Is Nothing Then
       Return ""
     Else
-      Dim props As [Property]() = New [Property](1) {}
+      Dim props As [Property]() = New [Property](0) {}
       props(0) = New [Property](New PropertyName("Ping", "dorlemex"), "Test")
       Try
         f.UpdateProperties(props, Nothing)
