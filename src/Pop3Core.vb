@@ -186,6 +186,8 @@ Public Class Pop3Core
             ' The log path comes from the current HTTP request, so this needs a request context.
             u.WriteToFile(u.EndsWith(Web.HttpContext.Current.Request.PhysicalApplicationPath, "\") & "POPConnectError.wjlog", err.Message & vbCrLf & oMailMan.LastErrorText)
             Return False
+        Finally
+            oMailMan.Dispose()
         End Try
     End Function
     Public Overrides Function CanLogin() As Boolean
@@ -206,6 +208,8 @@ Public Class Pop3Core
         Catch err As Exception
             u.WriteToFile(u.EndsWith(Web.HttpContext.Current.Request.PhysicalApplicationPath, "\") & "POPConnectLogin.wjlog", err.Message & vbCrLf & oMailMan.LastErrorText)
             Return False
+        Finally
+            oMailMan.Dispose()
         End Try
     End Function
 
@@ -214,7 +218,9 @@ Public Class Pop3Core
         moMailMan.MailHost = msPopServer
         moMailMan.PopPassword = msPopPassword
         moMailMan.PopUsername = msPopUserID
-        ' Value is in seconds. Port and SSL are not set here.
+        If mlPopPort > 0 Then moMailMan.MailPort = mlPopPort
+        moMailMan.PopSsl = mbPopUseSSL
+        ' Value is in seconds.
         moMailMan.ConnectTimeout = 20
         Return moMailMan.CheckMail
     End Function
