@@ -143,6 +143,9 @@ Public Class RemoteObjectHandler
                                     Return False
                                 End If
                             End If
+                        ElseIf Not userKey = loggedUserKey Then
+                            appendError("Invalid Authentication")
+                            Return False
                         End If
                         If Not companyKey = u.OverrideNull(userRow("CompanyKey"), CLng(0)) Then
                             clientCompanyKey = u.OverrideNull(userRow("CompanyKey"), CLng(0))
@@ -650,16 +653,14 @@ Public Class RemoteObjectHandler
                     Dim userRow As DataRow = f.GetUserRow(userKey)
 
                     If u.OverrideBlank(userRow("RequestToken")) = reqToken Then
+                        HttpContext.Current.Application.Lock()
                         If HttpContext.Current.Application("RequestTokens") Is Nothing Then
-                            HttpContext.Current.Application.Lock()
                             HttpContext.Current.Application("RequestTokens") = New ASObject
                             HttpContext.Current.Application("RequestTokens").Add(userKey.ToString(), reqToken)
-                            HttpContext.Current.Application.UnLock()
                         Else
-                            HttpContext.Current.Application.Lock()
                             HttpContext.Current.Application("RequestTokens")(userKey.ToString()) = reqToken
-                            HttpContext.Current.Application.UnLock()
                         End If
+                        HttpContext.Current.Application.UnLock()
                         Return True
                     End If
 
@@ -908,7 +909,7 @@ Public Class RemoteObjectHandler
         Next
 
         Dim sql As String = ""
-        Dim children() As String = childrenKeys.Split(",")
+        Dim children() As String = If(childrenKeys.Length = 0, New String() {}, childrenKeys.Split(","))
         Dim safeEntity As String = entity.Replace("'", "''")
 
         'First remove all existing UserGroupKeys
@@ -964,7 +965,7 @@ Public Class RemoteObjectHandler
         Next
 
         Dim sql As String = ""
-        Dim children() As String = childrenKeys.Split(",")
+        Dim children() As String = If(childrenKeys.Length = 0, New String() {}, childrenKeys.Split(","))
 
         'First remove all existing UserGroupKeys
         If containsCompanyKey Then
