@@ -128,7 +128,7 @@ Public Class Rights
         If mods.Length = 0 Then mods = f.GetPreference(_companyKey, "Customizations")
         modName = modName.ToLower
         mods = mods.ToLower
-        If mods.IndexOf(modName) > 0 Then
+        If mods.IndexOf(modName) > -1 Then
             Return True
         Else
             Return False
@@ -249,7 +249,7 @@ Public Class Rights
     Public ReadOnly Property TimeZoneIndex As Long
         Get
             ' fall thru if user is -1 to use the system setting
-            If _userKey > 0 Then
+            If _userKey > 0 AndAlso user IsNot Nothing Then
                 Return u.OverrideNull(user("TimeZone"), u.OverrideBlank(u.GetAppSetting("SystemTimeZoneIndex"), 35L, ""))
             Else
                 Return u.OverrideBlank(u.GetAppSetting("SystemTimeZoneIndex"), 35L, "")
