@@ -122,7 +122,7 @@ Public Class SMTP
 
         End If
         Me.From = u.OverrideBlank(user("Email"))
-        Me.ReplyTo = u.OverrideBlank(user("Email"), Me.From)
+        If Not excludeReplyTo Then Me.ReplyTo = u.OverrideBlank(user("Email"), Me.From)
     End Sub
 
     Public Sub New(ByVal session As DBSession, Optional ByVal r As Rights = Nothing)
@@ -262,6 +262,7 @@ Public Class SMTP
     Public ReadOnly Property CanConnect() As Boolean
         Get
             Dim oMailer As New Chilkat.MailMan
+            Try
             With oMailer
                 .UnlockComponent("YOUR_CHILKAT_UNLOCK_CODE")
                 .SmtpHost = msSmtpServer
@@ -275,12 +276,16 @@ Public Class SMTP
                 End If
                 Return .VerifySmtpConnection
             End With
+            Finally
+                oMailer.Dispose()
+            End Try
         End Get
     End Property
 
     Public ReadOnly Property CanLogin() As Boolean
         Get
             Dim oMailer As New Chilkat.MailMan
+            Try
             With oMailer
                 .UnlockComponent("YOUR_CHILKAT_UNLOCK_CODE")
                 .SmtpHost = msSmtpServer
@@ -297,6 +302,9 @@ Public Class SMTP
                 End If
                 Return .VerifySmtpLogin
             End With
+            Finally
+                oMailer.Dispose()
+            End Try
         End Get
     End Property
 
@@ -353,6 +361,14 @@ Public Class SMTP
             If u.OverrideBlank(u.GetAppSetting("ForceSMTPPath"), False) Then msSMTPPath = u.OverrideBlank(u.GetAppSetting("SMTPPath"), "C:\SMTP\queue")
 
             If SendIndividual Then
+                Dim individualRecips As New Hashtable(Recipients)
+                For Each de As DictionaryEntry In Ccs
+                    If Not individualRecips.Contains(de.Key) Then individualRecips.Add(de.Key, de.Value)
+                Next
+                For Each de As DictionaryEntry In Bccs
+                    If Not individualRecips.Contains(de.Key) Then individualRecips.Add(de.Key, de.Value)
+                Next
+                recipEnum = individualRecips.GetEnumerator
                 While recipEnum.MoveNext
                     moEmail.AddTo(CStr(recipEnum.Value), CStr(recipEnum.Key))
                     Try
@@ -377,7 +393,7 @@ Public Class SMTP
                             sWMLFILE &= oMailer.RenderToMime(moEmail)
 
                             If u.FolderExists(msSMTPPath, True) Then
-                                u.WriteToFile(u.EndsWith(msSMTPPath, "\") & _companyKey & "_" & _userKey & "_" & Now.Year & "_" & Now.Month & "_" & Now.Day & "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Millisecond & ".WML", sWMLFILE)
+                                u.WriteToFile(u.EndsWith(msSMTPPath, "\") & _companyKey & "_" & _userKey & "_" & Now.Year & "_" & Now.Month & "_" & Now.Day & "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Second & "_" & Now.Millisecond & "_" & Guid.NewGuid().ToString("N") & ".WML", sWMLFILE)
                             End If
 
                         Else
@@ -401,6 +417,7 @@ Public Class SMTP
                     Catch ex As Exception
                         LogError("An error has occurred during send: " & ex.Message)
                         u.ErrorAdd("An error has occurred during send: " & ex.Message)
+                        Return False
                     Finally
                         moEmail.ClearTo()
                     End Try
@@ -438,7 +455,7 @@ Public Class SMTP
                     sWMLFILE &= oMailer.RenderToMime(moEmail)
 
                     If u.FolderExists(msSMTPPath, True) Then
-                        u.WriteToFile(u.EndsWith(msSMTPPath, "\") & _companyKey & "_" & _userKey & "_" & Now.Year & "_" & Now.Month & "_" & Now.Day & "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Millisecond & ".WML", sWMLFILE)
+                        u.WriteToFile(u.EndsWith(msSMTPPath, "\") & _companyKey & "_" & _userKey & "_" & Now.Year & "_" & Now.Month & "_" & Now.Day & "_" & Now.Hour & "_" & Now.Minute & "_" & Now.Second & "_" & Now.Millisecond & "_" & Guid.NewGuid().ToString("N") & ".WML", sWMLFILE)
                     End If
 
                     Return True
@@ -457,6 +474,7 @@ Public Class SMTP
             End If
         Catch ex As Exception
             LogError(ex.Message)
+            Return False
         Finally
             oMailer.Dispose()
             oMailer = Nothing
@@ -507,6 +525,7 @@ Public Class SMTP
 
         End If
 
+        Return True
     End Function
 
     Public Function AddMultipleTo(ByVal Emails As String) As Boolean
@@ -520,6 +539,7 @@ Public Class SMTP
                 End If
             End If
         Next
+        Return True
     End Function
 
     Public Function AddCc(ByVal Email As String, Optional ByVal DisplayName As String = "") As Boolean
@@ -566,6 +586,7 @@ Public Class SMTP
             End If
 
         End If
+        Return True
     End Function
 
     Public Function AddMultipleCc(ByVal Emails As String) As Boolean
@@ -579,6 +600,7 @@ Public Class SMTP
                 End If
             End If
         Next
+        Return True
     End Function
 
     Public Function AddBcc(ByVal Email As String, Optional ByVal DisplayName As String = "") As Boolean
@@ -625,6 +647,7 @@ Public Class SMTP
             End If
 
         End If
+        Return True
     End Function
 
     Public Function AddMultipleBcc(ByVal Emails As String) As Boolean
@@ -638,6 +661,7 @@ Public Class SMTP
                 End If
             End If
         Next
+        Return True
     End Function
 
     Public Sub SetHTMLBody(ByVal BodyHTML As String)
