@@ -103,6 +103,7 @@ Public Class WebDAV
     Sub New(ByVal userKey As Long, ByVal companyKey As Long, ByRef server As HttpServerUtility, Optional ByRef response As ASObject = Nothing, Optional ByVal webDAVOptionString As String = "")
 
 
+        Me.response = response
         If webDAVOptionString.Length > 0 Then
             serverOptions = New WebDAVServerOptions(webDAVOptionString)
         Else
@@ -173,6 +174,7 @@ Public Class WebDAV
              ByVal clientID As String, ByVal clientName As String, _
              ByVal webDAVOptionString As String, ByVal projectFilesArchived As Short)
 
+        Me.response = response
         'Keep this bit to trap the server option string (tested method so it will not change proces-wise)
         serverOptions = New WebDAVServerOptions(webDAVOptionString)
         ' The option string is always parsed here. This constructor does not look up company
@@ -225,6 +227,7 @@ Public Class WebDAV
 
     Sub New(ByVal userKey As Long, ByVal companyKey As Long, ByRef server As HttpServerUtility, ByRef response As ASObject, ByVal projectKey As Long, Optional ByVal webDAVOptionString As String = "")
 
+        Me.response = response
         ' When the option string is empty, serverOptions is filled only further down, from the
         ' project row's office.
         If webDAVOptionString.Length > 0 Then serverOptions = New WebDAVServerOptions(webDAVOptionString)
@@ -622,12 +625,12 @@ Public Class WebDAV
         End If
     End Function
     Private Shared Function replaceMultipleDots(fileName As String) As String
-        ' Only the first run of two or more dots sets the length to replace, and the replace
-        ' runs once. "a...b" becomes "a.b", but in "a..b...c" the ".." length is also applied
-        ' to the longer run, giving "a.b..c".
+        ' The first run of two or more dots sets the length to replace, and the function
+        ' repeats until no such run is left. "a...b" becomes "a.b", and "a..b...c" becomes
+        ' "a.b.c".
         Dim startIndex = fileName.IndexOf("..")
         If startIndex < 0 Then Return fileName
-        Dim endIndex As Integer = startIndex + 1
+        Dim endIndex As Integer = fileName.Length
         For i As Integer = startIndex To fileName.Length - 1
             Dim isDot As Boolean = fileName.Substring(i, 1) = "."
             If Not isDot Then
@@ -639,7 +642,7 @@ Public Class WebDAV
         Dim dotLength As Integer = endIndex - startIndex
         Dim replaceString = StrDup(dotLength, ".")
 
-        Return fileName.Replace(replaceString, ".")
+        Return replaceMultipleDots(fileName.Replace(replaceString, "."))
     End Function
     Public Shared Function requiresDialog(serverOptions As WebDAVServerOptions) As Boolean
 
