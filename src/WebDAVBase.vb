@@ -78,7 +78,7 @@ Public MustInherit Class WebDAVBase
     End Sub
     Public ReadOnly Property webDAVServerURL As String
         Get
-            Return IIf(serverOptions IsNot Nothing, serverOptions.serverURL, "")
+            Return If(serverOptions IsNot Nothing, serverOptions.serverURL, "")
         End Get
     End Property
     Public mode As String = "normal"
@@ -138,7 +138,7 @@ Public MustInherit Class WebDAVBase
             item("ID") = folder("ID")
             stringList.Add(item)
             If folder.Contains("children") Then
-                buildFolderPathStrings(stringList, fullPathString, folder("children"))
+                buildFolderPathStrings(stringList, fullPathString, folder("children"), extraSpace)
             End If
         Next
     End Sub
@@ -513,7 +513,7 @@ Public MustInherit Class WebDAVBase
         For Each item As Object In arrResults
             Dim projectNumber As String = u.OverrideBlank(item("ProjectNumber"))
             Dim projectPath As String = u.OverrideBlank(item("ProjectPath"))
-            Dim projectKey As Int64
+            Dim projectKey As Int64 = 0
             Dim project As ASObject
             If dictProjects.Contains(projectNumber) Then
                 project = dictProjects(projectNumber)
@@ -632,7 +632,7 @@ Public MustInherit Class WebDAVBase
                 projectUpdateHeader(newProjectNumber)
                 Return renameFolder(pathEndsWith(destPath, False) & projectNode, newProjectNode, False)
             Else
-
+                Return True
             End If
         Else
             Return False
@@ -664,7 +664,7 @@ Public MustInherit Class WebDAVBase
         ' The company's alternate download path is read only after the app-setting server is
         ' built, so it overrides the app setting for database servers only.
         Dim dr = f.GetPreferenceRow(companyKey)
-        altDownloadPath = u.OverrideNull(dr("WebDavAlternatePath"), altDownloadPath)
+        If dr IsNot Nothing Then altDownloadPath = u.OverrideNull(dr("WebDavAlternatePath"), altDownloadPath)
         Dim DAL As New dataAccessLayer.DAL
         DAL.RemoveParameters()
         DAL.AddParameter("@CompanyKey", companyKey)
