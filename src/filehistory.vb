@@ -86,14 +86,16 @@ Public Class FileHistory
       If d.Populated Then
         ' in each file record, move the Folders' parent path to align with the destination folder
         Dim ix As Integer = srcPath.LastIndexOf("/")
-        If ix >= 0 And ix < srcPath.Length Then srcPath = srcPath.Substring(0, ix)
+        If mode <> WebDAVBase.moveCopyMode.RENAME Then srcPath = If(ix >= 0, srcPath.Substring(0, ix), "")
         For Each dr As DataRowView In dv
           Dim subPath As String = getSubPath(srcPath, u.OverrideNull(dr("Path"))) ' get the portion of this item's path below the specified folder
           Dim desiredPath As String = "" ' gotta calc desired file path ourself and feed it directly into the file move command; 
-          If destPath.Length > 0 Then
+          If destPath.Length > 0 And subPath.Length > 0 Then
             desiredPath = u.EndsWith(destPath, "/") & subPath
-          Else
+          ElseIf subPath.Length > 0 Then
             desiredPath = subPath
+          Else
+            desiredPath = destPath
           End If
           Dim fileName As String = u.OverrideNull(dr("FileName"))
           moveCopyFile(mode, u.OverrideNull(dr("Path")), fileName, desiredPath, fileName) ' file paths don't contain the filename, so both filenames at the same now
@@ -128,9 +130,9 @@ Public Class FileHistory
     'of the file path that extends from that folder on down (less the trailing slash). If the file
     'is [filename] or [foldername]/[filename] the sub path will be blank, if the path is not a sub-path
     'of the parent then the whole path passed is returned 
-    parentPath = u.OverrideBlank(parentPath).ToLower
-    path = u.OverrideBlank(path).ToLower
-    If path.StartsWith(parentPath) Then
+    parentPath = u.OverrideBlank(parentPath)
+    path = u.OverrideBlank(path)
+    If parentPath.Length > 0 AndAlso path.StartsWith(parentPath, StringComparison.OrdinalIgnoreCase) Then
       If path.Length > parentPath.Length Then
         Return path.Substring(parentPath.Length + 1)
       Else
