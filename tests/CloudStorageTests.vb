@@ -190,14 +190,17 @@ Public Class CloudStorageTests
         wd.getFolderItems("")
         wd.newFolder("", "Drawings")
         Upload(backend, wd, "Drawings", "plan.pdf", "plan")
+        wd.newFolder("", "Specs")
+        Upload(backend, wd, "Specs", "spec.pdf", "spec")
         Upload(backend, wd, "", "brief.pdf", "brief")
         Dim dest As New WebDAV(14001, companies(backend), HttpContext.Current.Server, response, Key(backend, 5), wd.serverOptions.optionsString)
 
         For Each entry As ASObject In wd.copyProjectFolderDialogInit(dest)
             Assert.True(wd.copyProjectFolderDialogNextItem(dest, entry))
         Next
-        Assert.Equal({"Drawings", "brief.pdf"}, Names(dest.getFolderItems("")))
+        Assert.Equal({"Drawings", "Specs", "brief.pdf"}, Names(dest.getFolderItems("")))
         Assert.Equal({"plan.pdf"}, Names(dest.getFolderItems("Drawings")))
+        Assert.Equal({"spec.pdf"}, Names(dest.getFolderItems("Specs")))
     End Sub
 
     <Theory, InlineData("box"), InlineData("s3"), InlineData("dropbox")>

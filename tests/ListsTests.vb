@@ -60,7 +60,9 @@ Public Class ListsTests
         Assert.Equal(-99, New ListManager().loadStandardLists(Envelope("7001|7000", "stale", "lists", "offices"))("ErrorCode"))
         Assert.Equal("Invalid Authentication", New ListManager().loadStandardLists(Envelope("nonsense", "", "lists", "offices"))("errors")(0)("message"))
 
-        ' A client login acting for contact 7002 of company 7000 gets the default contact group; another company may not.
+        ' A client login acting for contact 7002 of company 7000 gets the default contact group; another company may not,
+        ' nor may it act for a staff user.
+        Assert.False(New RemoteObjectHandler().initRequest(Envelope("7001|7000", "tok7001", "asUserKey", 1), True, True))
         Assert.True(New RemoteObjectHandler().initRequest(Envelope("7001|7000", "tok7001", "asUserKey", 7002), True, True))
         Assert.Equal(7010L, CLng(Scalar("SELECT SecurityGroupKey FROM tUser WHERE UserKey = 7002")))
         Assert.False(New RemoteObjectHandler().initRequest(Envelope("7001|7099", "tok7001", "asUserKey", 7002), True, True))

@@ -54,6 +54,7 @@ Public Class MailTests
         Dim s As New SMTP(1)
         s.AddTo("ann@demo.example;bob@demo.example")
         s.AddTo("not-an-address")
+        s.AddCc("cat@demo.example")
         s.From = "Pat <pat@demo.example>"
         s.Subject = "Meeting [DAY]"
         s.SetHTMLBody("<p>Agenda</p>")
@@ -63,7 +64,7 @@ Public Class MailTests
         Assert.True(s.SendMail())
 
         Dim mails As List(Of MimeMessage) = Received()
-        Assert.Equal({"ann@demo.example", "bob@demo.example"}, mails.Select(Function(m) Addresses(m.To)).OrderBy(Function(a) a).ToArray())
+        Assert.Equal({"ann@demo.example", "bob@demo.example", "cat@demo.example"}, mails.Select(Function(m) Addresses(m.To)).OrderBy(Function(a) a).ToArray())
         For Each mail As MimeMessage In mails
             Assert.Equal("Meeting Monday", mail.Subject)
             Assert.Equal("pat@demo.example", Addresses(mail.From))
@@ -223,6 +224,11 @@ Public Class MailTests
         Assert.Contains("T2 - Build", mails("bob@demo.example").TextBody)
         Assert.Equal("pm@demo.example", Addresses(mails("bob@demo.example").From))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM tActionLog WHERE ProjectKey = 11001 AND Action = 'Sent Notification'"))
+
+        ClearFolder("sink")
+        f.SendAssignmentNotification(11001, 0, "New assignment", "Please start", 1, "pm@demo.example", 1033, 1, sendPlatinumAssignmentEmail:=True)
+        Dim html As String = Received().Single(Function(m) Addresses(m.To) = "ann@demo.example").HtmlBody
+        Assert.Equal(1, System.Text.RegularExpressions.Regex.Matches(html, "view your assignment").Count)
     End Sub
 
     <Fact>
