@@ -50,7 +50,7 @@ CREATE FUNCTION fnGLCompanyAllowed(CompanyKey INT, RowGLCompanyKey INT, GLCompan
         AND (IFNULL(UserKey, 0) = 0 OR NOT EXISTS (SELECT 1 FROM tPreference p WHERE p.CompanyKey = CompanyKey AND p.RestrictToGLCompany = 1)
             OR EXISTS (SELECT 1 FROM tUserGLCompanyAccess ua WHERE ua.UserKey = UserKey AND ua.GLCompanyKey = RowGLCompanyKey)))//
 
--- Companies, clients, vendors, people, leads and folders (J92)
+-- Companies, clients, vendors, people, leads and folders
 
 CREATE PROCEDURE sptCompanyValidClient(IN CompanyKey INT, IN CustomerID VARCHAR(50), IN ActiveOnly SMALLINT, OUT ReturnValue INT)
     SET ReturnValue = IFNULL((SELECT c.CompanyKey FROM tCompany c WHERE c.OwnerCompanyKey = CompanyKey AND c.BillableClient = 1
@@ -178,7 +178,7 @@ BEGIN
     END IF;
 END//
 
--- Projects, tasks, requests, campaigns and project setup codes (J93)
+-- Projects, tasks, requests, campaigns and project setup codes
 
 CREATE PROCEDURE sptProjectGet(IN ProjectKey INT)
 BEGIN
@@ -324,7 +324,7 @@ CREATE PROCEDURE sptTitleValid(IN CompanyKey INT, IN TitleNameOrID VARCHAR(200),
 CREATE PROCEDURE sptSkillValid(IN CompanyKey INT, IN SkillName VARCHAR(300), OUT ReturnValue INT)
     SET ReturnValue = IFNULL((SELECT s.SkillKey FROM tSkill s WHERE s.CompanyKey = CompanyKey AND s.SkillName = SkillName LIMIT 1), 0)//
 
--- Accounting and organisation codes (J94)
+-- Accounting and organisation codes
 
 -- AccountType 0 takes any type; rollup accounts only when Rollup is 1.
 CREATE PROCEDURE sptGLAccountValidAccount(IN CompanyKey INT, IN AccountNumber VARCHAR(100), IN AccountType INT, IN Rollup TINYINT, IN UserKey INT, IN GLCompanyKey INT, OUT ReturnValue INT)
@@ -484,7 +484,7 @@ BEGIN
     SET ReturnValue = 1;
 END//
 
--- Items, purchase orders and media records (J95)
+-- Items, purchase orders and media records
 
 CREATE PROCEDURE sptItemGet(IN ItemKey INT)
 BEGIN
@@ -531,7 +531,7 @@ CREATE PROCEDURE sptCompanyMediaValidID(IN CompanyKey INT, IN MediaKind SMALLINT
         WHERE m.CompanyKey = CompanyKey AND m.MediaKind = MediaKind AND m.StationID = StationID
         AND (VendorID IS NULL OR v.VendorID = VendorID) LIMIT 1), 0)//
 
--- Rates and default accounts (J97, J98)
+-- Rates and default accounts
 
 CREATE PROCEDURE sptItemRateSheetDetailGetRate(IN ItemRateSheetKey INT, IN ItemKey INT)
 BEGIN
@@ -560,7 +560,7 @@ BEGIN
     WHERE p.CompanyKey = CompanyKey;
 END//
 
--- Task rules (J99)
+-- Task rules
 
 -- 1 when the project's purchase costs (the task's, with a task) pass its expense budget, else 0.
 CREATE PROCEDURE spProjectOverBudget(IN ProjectKey INT, IN TaskKey INT, IN ItemKey INT, OUT ReturnValue INT)
@@ -598,7 +598,7 @@ BEGIN
     SET ReturnValue = IF(@complete > 0, -1, 1);
 END//
 
--- Working days (J100): the company's blackout events, in the company's time zone.
+-- Working days: the company's blackout events, in the company's time zone.
 CREATE PROCEDURE sptCalendarGetBlockOutOnSchedule(IN Entity VARCHAR(50), IN EntityKey INT)
 BEGIN
     SELECT c.CalendarKey, c.Subject, c.EventStart, c.EventEnd, co.TimeZoneIndex
@@ -606,7 +606,7 @@ BEGIN
     WHERE Entity = 'Company' AND c.CompanyKey = EntityKey AND c.BlockOutOnSchedule = 1 AND c.Deleted = 0;
 END//
 
--- Rights and registration (J101)
+-- Rights and registration
 
 -- 1 when the user's security group holds the right.
 CREATE PROCEDURE sptUserGetRight(IN UserKey INT, IN RightID VARCHAR(100), OUT ReturnValue INT)

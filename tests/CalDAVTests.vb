@@ -4,7 +4,7 @@ Imports GALTEVIO.Framework
 Imports GALTEVIO.Framework.Sync
 
 ''' <summary>
-''' CalDAV (J46-J55): requests go in process through WJHttpHandler to Sync.CalDAV, as the web application hands
+''' CalDAV: requests go in process through WJHttpHandler to Sync.CalDAV, as the web application hands
 ''' them on, behind the licence check with the time-zone rules that the application loads at start. User 9001
 ''' (cal9001) owns calendar 9101 "Work"; user 9002 owns 9102 "Team", which 9001 may only see.
 ''' </summary>
@@ -111,7 +111,7 @@ Public Class CalDAVTests
             String.Join(vbCrLf, lines) & vbCrLf & "END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf
     End Function
 
-    ' J46, J47: a client signs in with Digest and lists its calendars, each in the user's colour for it; without the
+    ' A client signs in with Digest and lists its calendars, each in the user's colour for it; without the
     ' user's password it is challenged.
     <Fact>
     Public Sub ClientSignsInAndListsItsCalendars()
@@ -128,7 +128,7 @@ Public Class CalDAVTests
         Assert.Contains("<d:href>/caldav/cal9001/activities/</d:href>", home.Text)
     End Sub
 
-    ' J47: a calendar by the owner's folder name carries the user's colour and write right; another user's, by key, is read-only.
+    ' A calendar by the owner's folder name carries the user's colour and write right; another user's, by key, is read-only.
     <Fact>
     Public Sub CalendarByNameOrKeyWithRightsAndColour()
         Dim own As String = Dav("PROPFIND", "/caldav/cal9001/Work/", depth:="0").Text
@@ -144,7 +144,7 @@ Public Class CalDAVTests
         Assert.Contains("<a:calendar-color>#336699</a:calendar-color>", byKey)
     End Sub
 
-    ' J51, J48, J49, J50: a new event PUT shows in the calendar screen, one GET gives it, the calendar's GET holds it
+    ' A new event PUT shows in the calendar screen, one GET gives it, the calendar's GET holds it
     ' in one VCALENDAR, and a changed PUT replaces its subject.
     <Fact>
     Public Sub PutEventShowsInCalendarScreenAndFeeds()
@@ -174,7 +174,7 @@ Public Class CalDAVTests
         Assert.Contains("SUMMARY:Review moved", Dav("REPORT", "/caldav/cal9001/Work/", "<c:calendar-query xmlns:c=""urn:ietf:params:xml:ns:caldav""/>").Text)
     End Sub
 
-    ' J50: a calendar's GET writes every event, one organized in Berlin too, in the user's zone, the one VTIMEZONE it carries,
+    ' A calendar's GET writes every event, one organized in Berlin too, in the user's zone, the one VTIMEZONE it carries,
     ' whose TZID line names that zone alone; an all-day event keeps the date it has in its organizer's zone.
     <Fact>
     Public Sub CalendarGetWritesEveryEventInTheUsersZone()
@@ -194,7 +194,7 @@ Public Class CalDAVTests
         Next
     End Sub
 
-    ' J51, J50: a weekly series with an excluded date is stored with a deleted exception, and comes back with its EXDATE.
+    ' A weekly series with an excluded date is stored with a deleted exception, and comes back with its EXDATE.
     <Fact>
     Public Sub RecurringEventKeepsItsExcludedDate()
         Dim uid As String = "rec-" & Guid.NewGuid.ToString & "@cal"
@@ -217,7 +217,7 @@ Public Class CalDAVTests
         Assert.Equal(404, Dav("DELETE", "/caldav/cal9001/Work/missing@cal.ics").Status)
     End Sub
 
-    ' J53: DELETE removes the event.
+    ' DELETE removes the event.
     <Fact>
     Public Sub DeleteRemovesTheEvent()
         Dim uid As String = "del-" & Guid.NewGuid.ToString & "@cal"
@@ -226,7 +226,7 @@ Public Class CalDAVTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE UID = '" & uid & "'"))
     End Sub
 
-    ' J52, J53: a to-do PUT into the activities folder becomes an activity sent to the attendee's user, and DELETE removes it.
+    ' A to-do PUT into the activities folder becomes an activity sent to the attendee's user, and DELETE removes it.
     ' The user (in Sydney) has no web session: the to-do is stored and read back in the user's own time.
     <Fact>
     Public Sub ActivityFromClient()
@@ -244,7 +244,7 @@ Public Class CalDAVTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tActivity WHERE ActivityKey = " & key))
     End Sub
 
-    ' J48, J49: the activities, tasks and forms folders are feeds of the user's items; tasks and forms are read-only.
+    ' The activities, tasks and forms folders are feeds of the user's items; tasks and forms are read-only.
     <Fact>
     Public Sub ActivityTaskAndFormFeeds()
         Sql("INSERT IGNORE INTO tActivity (ActivityKey, AssignedUserKey, Subject, ActivityDate, StartTime, EndTime, LastModified) VALUES (9201, 9001, 'Call Brand', '2024-03-06', '2024-03-06 09:00', '2024-03-06 09:30', '2024-03-01')",
@@ -258,7 +258,7 @@ Public Class CalDAVTests
         Assert.Equal(403, Dav("PUT", "/caldav/cal9001/tasks/t.ics", Vcal("t@cal", "SUMMARY:No", "DTSTART:20240305T140000Z")).Status)
     End Sub
 
-    ' J54: the .ics attachment of a stored event, with the organizer's zone written from the time-zone rules.
+    ' The .ics attachment of a stored event, with the organizer's zone written from the time-zone rules.
     <Fact>
     Public Sub IcsAttachmentOfStoredEvent()
         Dim uid As String = "att-" & Guid.NewGuid.ToString & "@cal"
@@ -273,7 +273,7 @@ Public Class CalDAVTests
         Assert.Contains("MAILTO:cal9002@cal.example", text)
     End Sub
 
-    ' J55: the Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule.
+    ' The Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule.
     <Fact>
     Public Sub FunambolEventFromProperties()
         Dim props As New icsParserEventProperties(New icsParser(Vcal("f@cal", "SUMMARY:Lunch", "DTSTART;VALUE=DATE:20240305", "DTEND;VALUE=DATE:20240306",

@@ -1,7 +1,7 @@
 Imports GALTEVIO.Framework
 
 ''' <summary>
-''' The calendar screen (CalendarManager, J33-J45). Users 8001 (organizer), 8002 and 8003 with their calendars
+''' The calendar screen (CalendarManager). Users 8001 (organizer), 8002 and 8003 with their calendars
 ''' 8101-8103 and the public calendar 8110; each test adds its own rows in the 8000-8999 range.
 ''' </summary>
 Public Class CalendarTests
@@ -45,7 +45,7 @@ Public Class CalendarTests
         Return reply("data")(table)
     End Function
 
-    ' J36, J33, J38: the event saved with two attendees shows in the calendar view, and its delete is queued for sync.
+    ' The event saved with two attendees shows in the calendar view, and its delete is queued for sync.
     <Fact>
     Public Sub SavedEventShowsInTheCalendarViewAndItsDeleteIsQueued()
         Dim key As Long = SaveEvent("Kick-off", "2024-03-05 14:00", "2024-03-05 15:00", {8002, 8003})
@@ -62,7 +62,7 @@ Public Class CalendarTests
         Assert.Equal("D", Scalar("SELECT Action FROM tSyncCalendar WHERE CalendarKey = " & key & " ORDER BY SyncCalendarKey DESC LIMIT 1"))
     End Sub
 
-    ' J33: activities, tasks, forms, time entries and reminders load beside events under their key-range prefixes.
+    ' Activities, tasks, forms, time entries and reminders load beside events under their key-range prefixes.
     <Fact>
     Public Sub CalendarViewLoadsActivitiesTasksFormsTimeAndReminders()
         Sql("INSERT IGNORE INTO tActivity (ActivityKey, AssignedUserKey, Subject, ActivityDate, StartTime, EndTime) VALUES (8201, 8001, 'Call Brand', '2024-03-06', '2024-03-06 09:00', '2024-03-06 09:30')",
@@ -87,7 +87,7 @@ Public Class CalendarTests
         Assert.Contains(Rows(view, "Reminders").Rows.Cast(Of DataRow), Function(r) r("Subject") = "Reminded")
     End Sub
 
-    ' J34: the calendar list with the default calendar, and a new default that is included in sync.
+    ' The calendar list with the default calendar, and a new default that is included in sync.
     <Fact>
     Public Sub CalendarListsAndDefaultCalendar()
         Dim list As ASObject = Cal(8002).getAvailableCalendarList(Request("entity", "user"))
@@ -107,7 +107,7 @@ Public Class CalendarTests
         Sql("UPDATE tUser SET DefaultCMFolderKey = 8102 WHERE UserKey = 8002")
     End Sub
 
-    ' J35: the organizer may edit; an attendee without edit rights gets VIEW; attendees and calendars come with it.
+    ' The organizer may edit; an attendee without edit rights gets VIEW; attendees and calendars come with it.
     <Fact>
     Public Sub OpenEventGivesEditLevelByRights()
         Dim key As Long = SaveEvent("Review", "2024-04-02 14:00", "2024-04-02 15:00", {8002})
@@ -124,7 +124,7 @@ Public Class CalendarTests
         Assert.False(asAttendee("isPublic"))
     End Sub
 
-    ' J36: a save without the application parameter is refused with -5.
+    ' A save without the application parameter is refused with -5.
     <Fact>
     Public Sub SaveWithoutApplicationIsRefused()
         Dim cm As CalendarManager = Cal()
@@ -134,7 +134,7 @@ Public Class CalendarTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE Subject = 'No app'"))
     End Sub
 
-    ' J36 split: saving "this and following" of a weekly series starts a new series there, ends the old one the day before,
+    ' Split: saving "this and following" of a weekly series starts a new series there, ends the old one the day before,
     ' and deletes the old series' exceptions from that date on.
     <Fact>
     Public Sub ThisAndFollowingSplitsTheSeries()
@@ -160,7 +160,7 @@ Public Class CalendarTests
                                 "WHERE c.Subject = 'Weekly later' AND c.Recurring = 1 AND c.EventStart = '2024-05-20 09:00'"))
     End Sub
 
-    ' J37: the rule is saved and the attendees are to be notified again.
+    ' The rule is saved and the attendees are to be notified again.
     <Fact>
     Public Sub RecurrenceRuleIsSavedAndNoticesReset()
         Dim key As Long = SaveEvent("Standup", "2024-06-03 09:00", "2024-06-03 09:15", {8002})
@@ -171,7 +171,7 @@ Public Class CalendarTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendarAttendee WHERE NoticeSent IS NOT NULL AND CalendarKey = " & key))
     End Sub
 
-    ' J38: deleting a series takes its exceptions; a user neither organizer nor attendee cannot delete (-3) and changes
+    ' Deleting a series takes its exceptions; a user neither organizer nor attendee cannot delete (-3) and changes
     ' nothing; an attendee who leaves the series leaves its exceptions too, which stay.
     <Fact>
     Public Sub DeleteSeriesAndRefusedDelete()
@@ -191,7 +191,7 @@ Public Class CalendarTests
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tCalendar WHERE CalendarKey IN (" & series & "," & child & ")"))
     End Sub
 
-    ' J38: an attendee who may not edit only leaves the event, which keeps its attachment (on company 8900's DORLEMEX
+    ' An attendee who may not edit only leaves the event, which keeps its attachment (on company 8900's DORLEMEX
     ' server); the organizer's delete takes it.
     <Fact>
     Public Sub AnAttendeeWhoMayNotEditOnlyLeavesTheEvent()
@@ -217,7 +217,7 @@ Public Class CalendarTests
         Assert.Equal(0L, attachments())
     End Sub
 
-    ' J39: each attendee gets the invitation with the event's .ics, and the attendees are marked as notified.
+    ' Each attendee gets the invitation with the event's .ics, and the attendees are marked as notified.
     <Fact>
     Public Sub InvitationsAreMailedWithIcsAndMarkedSent()
         Dim key As Long = SaveEvent("Launch", "2024-08-05 14:00", "2024-08-05 15:00", {8002, 8003})
@@ -239,7 +239,7 @@ Public Class CalendarTests
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM tCalendarAttendee WHERE NoticeSent = 1 AND Entity = 'Attendee' AND CalendarKey = " & key))
     End Sub
 
-    ' J40: the answer is stored, mailed to the organizer and queued for sync.
+    ' The answer is stored, mailed to the organizer and queued for sync.
     <Fact>
     Public Sub AnswerIsStoredMailedAndQueued()
         Dim key As Long = SaveEvent("Offsite", "2024-09-10 09:00", "2024-09-10 17:00", {8002})
@@ -256,7 +256,7 @@ Public Class CalendarTests
         Assert.Contains("has accepted your meeting invitation", mail.HtmlBody)
     End Sub
 
-    ' J41: an activity and a time entry move on the calendar; a time entry on a submitted time sheet is refused (-4).
+    ' An activity and a time entry move on the calendar; a time entry on a submitted time sheet is refused (-4).
     <Fact>
     Public Sub ActivitiesAndTimeEntriesMove()
         Sql("INSERT IGNORE INTO tActivity (ActivityKey, AssignedUserKey, Subject, ActivityDate) VALUES (8401, 8001, 'Visit', '2024-03-05')",
@@ -275,7 +275,7 @@ Public Class CalendarTests
         Assert.Equal(#3/7/2024#, Rows(refused).Rows(0)("WorkDate"))
     End Sub
 
-    ' J42: a distribution group expands into its members not already listed.
+    ' A distribution group expands into its members not already listed.
     <Fact>
     Public Sub DistributionGroupExpandsIntoNewAttendees()
         Sql("INSERT IGNORE INTO tDistributionGroup (DistributionGroupKey, CompanyKey, GroupName) VALUES (8501, 1, 'Team')",
@@ -286,7 +286,7 @@ Public Class CalendarTests
         Assert.Equal("Gina Guest", Rows(reply).Rows(0)("UserName"))
     End Sub
 
-    ' J43: an attendee busy at the time (an occurrence of a weekly series) is reported; at a free time there is no warning.
+    ' An attendee busy at the time (an occurrence of a weekly series) is reported; at a free time there is no warning.
     <Fact>
     Public Sub ConflictsFoundAndNoneFound()
         SaveEvent("Busy", "2024-09-24 14:30", "2024-09-24 15:30", {8002}, "ShowTimeAs", 3, "Recurring", 1, "Freq", "WEEKLY", "Interval", 1, "Tu", 1)
@@ -299,7 +299,7 @@ Public Class CalendarTests
         Assert.Null(free("warnings"))
     End Sub
 
-    ' J44: projects, companies and opportunities found to link, a company card and its open opportunities.
+    ' Projects, companies and opportunities found to link, a company card and its open opportunities.
     <Fact>
     Public Sub LinkSearchFindsRecords()
         Sql("INSERT IGNORE INTO tCompany (CompanyKey, CompanyName, OwnerCompanyKey, AccountManagerKey, Phone) VALUES (8601, 'Brandworks', 1, 8001, '555-0101')",
@@ -315,7 +315,7 @@ Public Class CalendarTests
         Assert.Equal(8631, Rows(Cal().checkForOpps(Request("contactCompanyKey", 8601, "asUserKey", 8001))).Rows(0)("EntityKey"))
     End Sub
 
-    ' J45: keys found by UID, by parent and original start, and by subject and date.
+    ' Keys found by UID, by parent and original start, and by subject and date.
     <Fact>
     Public Sub KeysFoundByUidParentAndSubject()
         Dim series As Long = SaveEvent("Sync me", "2024-11-04 09:00", "2024-11-04 10:00", {8002}, "Recurring", 1, "Freq", "DAILY", "Interval", 1)

@@ -4,7 +4,7 @@ Imports System.Net
 Imports GALTEVIO.Framework
 
 ''' <summary>
-''' Cloud storage (J61–J73) against the servers that stubs/start-cloud.sh starts: the Box and Dropbox
+''' Cloud storage against the servers that stubs/start-cloud.sh starts: the Box and Dropbox
 ''' stand-in and moto's S3. Companies 14001 (Box), 14002 (S3), 14003 (Dropbox) and 14004 (the own S3
 ''' storage) each keep their files on their server; each run stores under client folders, a bucket and
 ''' a Dropbox account of its own.

@@ -2,7 +2,7 @@ Imports System.Net
 Imports GALTEVIO.Framework
 
 ''' <summary>
-''' Helper library, part 2 (J103–J108, J111–J119), on company 18000 (Eastern time, Monday to Friday)
+''' Helper library, part 2, on company 18000 (Eastern time, Monday to Friday)
 ''' and its project 18001: task chain 18011 → 18012 → 18013.
 ''' </summary>
 Public Class Functions2Tests

@@ -1,7 +1,7 @@
 Imports GALTEVIO.Framework.CommonFunctions
 
 ''' <summary>
-''' The type-ahead lookups (J20-J32), each run behind the licence check as user 6001 of company 6000,
+''' The type-ahead lookups, each run behind the licence check as user 6001 of company 6000,
 ''' and the ledger-company branches as user 6901 of company 6900, whose preferences restrict users to
 ''' their ledger companies and who may see ledger company 61 only.
 ''' </summary>
@@ -38,7 +38,7 @@ Public Class LookupTests
     End Function
 
     <Fact>
-    Public Sub J20ProjectsByNumberNameClientAndAssignment()
+    Public Sub ProjectsByNumberNameClientAndAssignment()
         Sql("INSERT INTO tProjectStatus (ProjectStatusKey, ProjectStatus) VALUES (6200, 'Open')",
             "INSERT INTO tCompany (CompanyKey, CompanyName, CustomerID, ParentCompanyKey) VALUES (6201, 'Acme Foods', 'ACM', NULL), (6202, 'Acme Kids', 'ACK', 6201), (6203, 'Bolt', 'BLT', NULL)",
             "INSERT INTO tProject (ProjectKey, CompanyKey, ProjectNumber, ProjectName, ClientKey, ProjectStatusKey, Active, NonBillable, BillingMethod, AnyoneChargeTime) VALUES " &
@@ -56,7 +56,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J21ClientsCompaniesDivisionsAndProducts()
+    Public Sub ClientsCompaniesDivisionsAndProducts()
         Sql("INSERT INTO tCompany (CompanyKey, CompanyName, CustomerID, OwnerCompanyKey, BillableClient, Active, PrimaryContact, ContactOwnerKey) VALUES " &
             "(6250, 'Delta Foods', 'DLF', 6000, 1, 1, 6001, NULL), (6251, 'Delta Old', 'DLO', 6000, 1, 0, NULL, NULL), (6252, 'Dune Ltd', 'DUN', 6000, 1, 1, NULL, NULL), (6253, 'Delta Vendor', 'DLV', 6000, 0, 1, NULL, 9999)",
             "INSERT INTO tClientDivision (ClientDivisionKey, CompanyKey, ClientKey, DivisionName, Active) VALUES (6260, 6000, 6250, 'East', 1), (6261, 6000, 6250, 'West', 0), (6262, 6000, 6252, 'North', 1)",
@@ -73,7 +73,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J22CampaignsAndSegments()
+    Public Sub CampaignsAndSegments()
         Sql("INSERT INTO tCompany (CompanyKey, CompanyName, CustomerID, Active) VALUES (6300, 'Acme Foods', 'ACM', 1)",
             "INSERT INTO tCampaign (CampaignKey, CompanyKey, ClientKey, CampaignID, CampaignName, Active) VALUES (6310, 6000, 6300, 'SPR24', 'Spring Sale', 1), (6311, 6000, 6300, 'SPR23', 'Spring Old', 0)",
             "INSERT INTO tCampaignSegment (CampaignSegmentKey, CampaignKey, SegmentName, DisplayOrder) VALUES (6320, 6310, 'Radio', 2), (6321, 6310, 'Print', 1)")
@@ -86,7 +86,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J23PeopleInEachSearchMode()
+    Public Sub PeopleInEachSearchMode()
         Sql("INSERT INTO tCompany (CompanyKey, CompanyName, OwnerCompanyKey, ParentCompanyKey) VALUES (6350, 'Smith & Co', 6000, NULL), (6356, 'Junior Ltd', 6000, 6350)",
             "INSERT INTO tUser (UserKey, CompanyKey, OwnerCompanyKey, OwnerKey, UserID, FirstName, LastName, Email, Title, Active, Contractor) VALUES " &
             "(6351, 6000, NULL, NULL, 'ssmith', 'Sam', 'Smith', NULL, NULL, 1, 0), (6352, 6000, NULL, NULL, 'ssmithers', 'Sally', 'Smithers', NULL, NULL, 0, 0), " &
@@ -118,7 +118,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J24LeadsAndOpportunities()
+    Public Sub LeadsAndOpportunities()
         Sql("INSERT INTO tUserLead (UserLeadKey, CompanyKey, FirstName, LastName, CompanyName, OwnerKey, Active) VALUES " &
             "(6400, 6000, 'Jo', 'Brown', NULL, 6001, 1), (6401, 6000, 'Joan', 'Black', NULL, 6001, 0), (6402, 6000, 'Jon', 'White', NULL, 9999, 1), (6403, 6000, NULL, NULL, 'Jolly Co', 6001, 1)",
             "INSERT INTO tCompany (CompanyKey, CompanyName) VALUES (6420, 'Orbit Ltd'), (6421, 'Other Orbit')",
@@ -142,7 +142,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J25BillingDocumentsAndCodes()
+    Public Sub BillingDocumentsAndCodes()
         Sql("INSERT INTO tCompany (CompanyKey, CompanyName) VALUES (6460, 'Echo Client'), (6461, 'Echo Other')",
             "INSERT INTO tRetainer (RetainerKey, CompanyKey, ClientKey, Title, Active) VALUES (6450, 6000, 6460, 'Monthly Retainer', 1), (6451, 6000, 6460, 'Monthly Old', 0), (6452, 6000, 6461, 'Monthly Other', 1)",
             "INSERT INTO tBillingGroup (BillingGroupKey, CompanyKey, BillingGroupCode, Description, Active) VALUES (6453, 6000, 'BG1', 'Retail', 1), (6454, 6000, 'BG2', 'Retail Old', 0)",
@@ -171,7 +171,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J26VendorsAndOpenVouchers()
+    Public Sub VendorsAndOpenVouchers()
         Sql("INSERT INTO tGLAccount (GLAccountKey, CompanyKey, AccountNumber, AccountName, AccountType) VALUES (6510, 6000, '5000', 'Printing', 51)",
             "INSERT INTO tCompany (CompanyKey, CompanyName, VendorID, OwnerCompanyKey, Vendor, Active, DefaultExpenseAccountKey) VALUES " &
             "(6500, 'Prime Print', 'PRI', 6000, 1, 1, 6510), (6501, 'Pristine Paper', 'PRS', 6000, 1, 0, NULL), (6502, 'Print Hub', 'PHB', 6000, 1, 1, NULL), (6503, 'Pringle', 'PRG', 6000, 1, 1, NULL)",
@@ -193,7 +193,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J27PurchaseOrdersTypesAndItems()
+    Public Sub PurchaseOrdersTypesAndItems()
         Sql("INSERT INTO tCompany (CompanyKey, CompanyName, VendorID) VALUES (6560, 'Foxtrot Supply', 'FOX'), (6561, 'Foxtrot Other', 'FOO')",
             "INSERT INTO tPurchaseOrder (PurchaseOrderKey, CompanyKey, VendorKey, PurchaseOrderNumber, Status, Closed) VALUES " &
             "(6550, 6000, 6560, 'PO-1', 4, 0), (6551, 6000, 6560, 'PO-2', 1, 0), (6552, 6000, 6560, 'PO-3', 4, 1), (6553, 6000, 6561, 'PO-4', 4, 0)",
@@ -217,7 +217,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J28GLAccountsByGroupRollupAndLedgerCompany()
+    Public Sub GLAccountsByGroupRollupAndLedgerCompany()
         Sql("INSERT INTO tGLAccount (GLAccountKey, CompanyKey, AccountNumber, AccountName, AccountType, Active, Rollup, DisplayOrder, RestrictToGLCompany) VALUES " &
             "(6600, 6000, '4000', 'Sales', 40, 1, 0, 2, 0), (6601, 6000, '4010', 'Sales Total', 41, 1, 1, 1, 0), (6602, 6000, '4020', 'Old Sales', 40, 0, 0, 3, 0), " &
             "(6603, 6000, '4030', 'Sales Costs', 50, 1, 0, 4, 0), (6604, 6000, '4040', 'Sales Abroad', 40, 1, 0, 5, 1)",
@@ -233,7 +233,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J29CompanySetupLists()
+    Public Sub CompanySetupLists()
         Sql("INSERT INTO tOffice (OfficeKey, CompanyKey, OfficeID, OfficeName, Active) VALUES (6650, 6000, 'NY', 'New York', 1), (6651, 6000, 'NYW', 'New York West', 0), (6652, 6000, 'LA', 'Los Angeles', 1)",
             "INSERT INTO tTeam (TeamKey, CompanyKey, TeamName, Active) VALUES (6653, 6000, 'Creative', 1), (6654, 6000, 'Creative Old', 0)",
             "INSERT INTO tLayout (LayoutKey, CompanyKey, LayoutName, Entity, Active) VALUES (6655, 6000, 'Invoice Standard', 'billing', 1), (6656, 6000, 'Estimate', 'estimate', 1), (6657, 6000, 'Invoice Old', 'billing', 0)",
@@ -253,7 +253,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J30DeliverablesAndRequests()
+    Public Sub DeliverablesAndRequests()
         Sql("INSERT INTO tReviewDeliverable (ReviewDeliverableKey, CompanyKey, ProjectKey, DeliverableName, Completed) VALUES (6700, 6000, 6710, 'Logo Draft', 0), (6701, 6000, 6710, 'Logo Final', 1), (6702, 6000, 6711, 'Logo Other', 0)",
             "INSERT INTO tCompany (CompanyKey, CompanyName) VALUES (6712, 'Golf Client'), (6713, 'Golf Other'), (6714, 'Golf Busy')",
             "INSERT INTO tRequestDef (RequestDefKey, RequestName) VALUES (6715, 'Creative Brief')",
@@ -271,7 +271,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J31MediaOutletsContractsEstimatesAndWorksheets()
+    Public Sub MediaOutletsContractsEstimatesAndWorksheets()
         Sql("INSERT INTO tCompany (CompanyKey, CompanyName, VendorID) VALUES (6760, 'Hotel Media', 'HMV')",
             "INSERT INTO tCompanyMedia (CompanyMediaKey, CompanyKey, VendorKey, MediaKind, StationID, Name, Active) VALUES " &
             "(6750, 6000, 6760, 1, 'WABC', 'WABC Radio', 1), (6751, 6000, 6760, 2, 'WABD', 'WABD TV', 1), (6752, 6000, 6760, 1, 'WABE', 'WABE Radio', 0), (6753, 6000, NULL, 1, 'WABF', 'WABF Radio', 1)",
@@ -295,7 +295,7 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub J32MediaMasterData()
+    Public Sub MediaMasterData()
         Sql("INSERT INTO tMediaMarket (MediaMarketKey, CompanyKey, POKind, MarketID, MarketName, Active) VALUES (6800, 6000, 1, 'FULL', 'Full Market', 1), (6801, 6000, NULL, 'FULL2', 'Full Any', 1), (6802, 6000, 2, 'FULL3', 'Full TV', 1), (6803, 6000, 1, 'FULL4', 'Full Old', 0)",
             "INSERT INTO tMediaDayPart (MediaDayPartKey, CompanyKey, POKind, DayPartID, Description, Active) VALUES (6804, 6000, 1, 'AM', 'Morning', 1), (6805, 6000, 1, 'AM2', 'Morning Old', 0)",
             "INSERT INTO tMediaDemographic (MediaDemographicKey, CompanyKey, POKind, DemographicID, DemographicName, Active) VALUES (6806, 6000, 1, 'A25', 'Adults 25-54', 1), (6807, 6000, 2, 'A18', 'Adults 18+', 1)",

@@ -2,13 +2,13 @@ Imports System.Text
 Imports nsoftware.InPay
 
 ''' <summary>
-''' Card charges (J89, J90) through the InPay stand-in, which declines every sale unless the test sets
-''' Icharge.Approve, and vPayment requests (J91) answered by a listener on web.config's vPaymentAddress,
+''' Card charges through the InPay stand-in, which declines every sale unless the test sets
+''' Icharge.Approve, and vPayment requests answered by a listener on web.config's vPaymentAddress,
 ''' logged for users 16001 and 16002.
 ''' </summary>
 Public Class PaymentTests
 
-    ''' <summary>J89's charge with the address, postal code and hash secret that ValidateCharge also asks for.</summary>
+    ''' <summary>A charge with the address, postal code and hash secret that ValidateCharge also asks for.</summary>
     Private Shared Function Charge(ByVal processor As enumCCProcessors) As ChargeMgr
         Dim c As New ChargeMgr
         c.CCProcessor = processor
@@ -34,7 +34,7 @@ Public Class PaymentTests
     <InlineData(enumCCProcessors._AuthorizeDotNet, "2", "Authorization Failed (Authorize.Net):  Code=2 - Declined")>
     <InlineData(enumCCProcessors._VeriSign_PayFlow, "12", "Authorization Failed (Payflow Pro):  Code=12 - Declined")>
     <InlineData(enumCCProcessors._iATS, "12", "Authorization Failed (Payflow Link):  Code=12 - Declined")>
-    Public Sub J89EachGatewayReportsTheDecline(ByVal processor As enumCCProcessors, ByVal code As String, ByVal message As String)
+    Public Sub EachGatewayReportsTheDecline(ByVal processor As enumCCProcessors, ByVal code As String, ByVal message As String)
         Dim c As ChargeMgr = Charge(processor)
         Assert.False(c.ProcessCharge())
         Assert.Equal(code, c.ResponseCode)
@@ -44,7 +44,7 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub J89AnApprovedSaleGivesAuthCodeAndTransactionIDAndChargesOnce()
+    Public Sub AnApprovedSaleGivesAuthCodeAndTransactionIDAndChargesOnce()
         Icharge.Approve = True
         Try
             Dim c As ChargeMgr = Charge(enumCCProcessors._AuthorizeDotNet)
@@ -61,7 +61,7 @@ Public Class PaymentTests
 
     ''' <summary>The admin site's charge goes to Payflow Pro whatever the processor set.</summary>
     <Fact>
-    Public Sub J90AdminSiteChargeReportsThePayflowDecline()
+    Public Sub AdminSiteChargeReportsThePayflowDecline()
         Dim c As ChargeMgr = Charge(enumCCProcessors._AuthorizeDotNet)
         c.Amount = 99
         Assert.False(c.ProcessCharge(True))
@@ -108,7 +108,7 @@ Public Class PaymentTests
     End Function
 
     <Fact>
-    Public Sub J91vPaymentCardRequestIsLoggedAndReportsTheDecline()
+    Public Sub vPaymentCardRequestIsLoggedAndReportsTheDecline()
         Sql("DELETE FROM tVPaymentLog WHERE UserKey = 16001")
         Dim declined As String = "{""hasError"":true,""errorMessage"":""Declined""}"
         Dim payload As String = Nothing
@@ -121,7 +121,7 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub J91AnAnsweredTokenAndCardComeBackDecrypted()
+    Public Sub AnAnsweredTokenAndCardComeBackDecrypted()
         Dim u As New Utilities
         Dim payload As String = Nothing
         Dim token As String = Answer("{""authToken"":""" & u.Encrypt("T16", True, True) & """}", Function() New Functions().vPaymentGetAuthToken("ann", "pw", 16001), payload)
@@ -138,7 +138,7 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub J91AnUnreachableServiceIsReportedAsAnErrorAndLeavesTheRequestLogged()
+    Public Sub AnUnreachableServiceIsReportedAsAnErrorAndLeavesTheRequestLogged()
         Sql("DELETE FROM tVPaymentLog WHERE UserKey = 16002")
         WebContext(registered:=False)
         Dim r As vPaymentResponse = New Functions().vPaymentPost(Functions.vPaymentMethod.PreAuth, "pool", "sender", New Hashtable, 16002)

@@ -2,7 +2,7 @@ Imports GALTEVIO.Framework
 Imports GALTEVIO.Framework.Sync
 
 ''' <summary>
-''' The Exchange and Google sync engine (Sync.Core, J56-J60), driven as the sync client drives it: a session, then
+''' The Exchange and Google sync engine (Sync.Core), driven as the sync client drives it: a session, then
 ''' each folder with the items the client read from its store. User 10001 syncs with the delete preferences off,
 ''' 10002 with them on; 10003 organizes events. Each test resets its own folder (10100-10499).
 ''' </summary>
@@ -51,7 +51,7 @@ Public Class SyncTests
         Return c.syncFolderBegin(folder, False, New ArrayList(items), mode, check)
     End Function
 
-    ' J56, J59: a session opens with the user's preferences (an unknown user has none), gives the client its lists, and
+    ' A session opens with the user's preferences (an unknown user has none), gives the client its lists, and
     ' endSync clears the truth rows' Active flags.
     <Fact>
     Public Sub SessionOpensListsAndCloses()
@@ -74,7 +74,7 @@ Public Class SyncTests
         Assert.Null(c.dispose()("errors"))
     End Sub
 
-    ' J57, J58: two store contacts and one application contact end on both sides with three truth rows; a second run
+    ' Two store contacts and one application contact end on both sides with three truth rows; a second run
     ' with nothing changed gives the client nothing.
     <Fact>
     Public Sub ContactsSyncBothWays()
@@ -129,7 +129,7 @@ Public Class SyncTests
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM tSyncItem WHERE DataStoreDeletion = 1 AND ApplicationItemKey IN (10251, 10252)"))
     End Sub
 
-    ' J60: a contact the store added is written with its business address; updated without one, the address goes.
+    ' A contact the store added is written with its business address; updated without one, the address goes.
     <Fact>
     Public Sub ContactIsAddedAndUpdatedWithItsAddress()
         Dim folder As Folder = Contacts(10261)
@@ -167,7 +167,7 @@ Public Class SyncTests
         If organizer <> 10001 Then Sql("INSERT INTO tCalendarAttendee (CalendarKey, Entity, EntityKey, Status, CMFolderKey) VALUES (" & key & ", 'Attendee', 10001, 0, " & folder & ")")
     End Sub
 
-    ' J57, J58: an event from Google goes into the calendar and the calendar's event to the client, whose commit
+    ' An event from Google goes into the calendar and the calendar's event to the client, whose commit
     ' stores the truth row and the event's Google UID.
     <Fact>
     Public Sub CalendarSyncsBothWaysAndTheCommitStoresTheGoogleUID()
@@ -189,7 +189,7 @@ Public Class SyncTests
         Assert.Equal("g2", Scalar("SELECT DataStoreItemID FROM tSyncItem WHERE ApplicationFolderKey = 10301 AND ApplicationItemKey = 10311"))
     End Sub
 
-    ' J57: on a first sync an event of the calendar pairs with the store's event of its UID, and the store's other new
+    ' On a first sync an event of the calendar pairs with the store's event of its UID, and the store's other new
     ' events go in as well.
     <Fact>
     Public Sub FirstCalendarSyncPairsAnEventAndAddsTheStoresNewOnes()
@@ -204,7 +204,7 @@ Public Class SyncTests
         Assert.Equal("Lunch,Retro,Review", Scalar("SELECT GROUP_CONCAT(c.Subject ORDER BY c.Subject) FROM tCalendar c JOIN tCalendarAttendee a ON a.CalendarKey = c.CalendarKey WHERE a.CMFolderKey = 10321"))
     End Sub
 
-    ' J57, J58: one Exchange session syncs a contacts folder, commits a contact (whose key is also an event's: the event
+    ' One Exchange session syncs a contacts folder, commits a contact (whose key is also an event's: the event
     ' keeps its UID), then a calendar folder whose event goes to the client.
     <Fact>
     Public Sub OneSessionSyncsContactsThenACalendar()
@@ -223,7 +223,7 @@ Public Class SyncTests
         Assert.Equal(10281L, DirectCast(events("add")(0), icsParserEventProperties).applicationItemKey)
     End Sub
 
-    ' SyncManager (through J40's answer to an invitation): the queued answer on an event of a linked calendar is handed
+    ' SyncManager (through an answer to an invitation): the queued answer on an event of a linked calendar is handed
     ' to the sync engine, whose next sync of that calendar gives the event to the client as changed.
     <Fact>
     Public Sub AnswerOnALinkedCalendarReachesTheNextSync()

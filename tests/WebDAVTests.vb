@@ -4,7 +4,7 @@ Imports System.Net
 Imports GALTEVIO.Framework
 
 ''' <summary>
-''' File storage (J61–J72, J74) against the servers that stubs/start-webdav.sh starts: the DORLEMEX
+''' File storage against the servers that stubs/start-webdav.sh starts: the DORLEMEX
 ''' server's stand-in (company 13001's server) and apache2 (its Mac server, named by office 13001).
 ''' </summary>
 Public Class WebDAVTests
