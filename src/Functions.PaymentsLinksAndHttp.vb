@@ -139,8 +139,7 @@ Partial Public Class Functions
 				"inner join #TmpProjKeys tmp (nolock) ON t.ProjectKey = tmp.ProjectKey " & _
 				"Order By t.ProjectKey, t.PlanStart, t.ProjectOrder"
 
-			Dim dt As DataTable = d.ExecuteDataTable(CommandType.Text, str)
-			Return dt
+			Return d.ExecuteDataTable(CommandType.Text, str)
 		Finally
 			d.AutoCloseConnection = True
 		End Try

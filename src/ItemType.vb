@@ -1,5 +1,5 @@
 ''' <summary>
-''' Kind of a billing item. The numbers are the stored codes (Functions.5.vb ItemTypeName).
+''' Kind of a billing item. The numbers are the stored codes (Functions.NamesAttachmentsAndPasswords.vb ItemTypeName).
 ''' DORLEMEXWebDAV also compares WebDAV client item types with these values.
 ''' </summary>
 Public Enum ItemType
