@@ -214,8 +214,9 @@ Public Class ListsTests
             "INSERT INTO tCalendar (CalendarKey, CompanyKey, Subject, EventStart, EventEnd, BlockOutOnSchedule) VALUES " &
                 "(7001, 7000, 'Closure', DATE_ADD(CURDATE(), INTERVAL 249 HOUR), DATE_ADD(CURDATE(), INTERVAL 299 HOUR), 1), " &
                 "(7002, 7000, 'Party', DATE_ADD(CURDATE(), INTERVAL 249 HOUR), DATE_ADD(CURDATE(), INTERVAL 250 HOUR), 0), " &
-                "(7003, 7000, 'Leave', DATE_ADD(CURDATE(), INTERVAL 489 HOUR), DATE_ADD(CURDATE(), INTERVAL 490 HOUR), 1)",
-            "INSERT INTO tCalendarAttendee (CalendarKey, Entity, EntityKey, CMFolderKey) VALUES (7001, 'Organizer', 7001, 7001), (7002, 'Organizer', 7001, 7001), (7003, 'Organizer', 7001, 7002)")
+                "(7003, 7000, 'Leave', DATE_ADD(CURDATE(), INTERVAL 489 HOUR), DATE_ADD(CURDATE(), INTERVAL 490 HOUR), 1), " &
+                "(7004, 7000, 'Night shift', DATE_ADD(CURDATE(), INTERVAL 358 HOUR), DATE_ADD(CURDATE(), INTERVAL 362 HOUR), 1)",
+            "INSERT INTO tCalendarAttendee (CalendarKey, Entity, EntityKey, CMFolderKey) VALUES (7001, 'Organizer', 7001, 7001), (7002, 'Organizer', 7001, 7001), (7003, 'Organizer', 7001, 7002), (7004, 'Organizer', 7001, 7002)")
         WebContext(registered:=False)
 
         Dim days As DataTable = Lists(7000, 7001).loadStandardLists(Request("lists", "companyBlockoutDays"))("data")("companyBlockoutDays")
@@ -228,6 +229,7 @@ Public Class ListsTests
 
         Dim all As DataTable = Lists(7000, 7001).getBlockOutOnScheduleAll(False, False, Nothing, Today, Today.AddDays(30))
         Assert.Equal(7001L, all.Select("Subject = 'Leave'").Single()("UserKey"))
+        Assert.Equal({14, 15}.Select(Function(n) Today.AddDays(n).ToString("yyyyMMdd")), all.Select("Subject = 'Night shift'").Select(Function(r) CStr(r("CalendarDate"))))
     End Sub
 
 End Class

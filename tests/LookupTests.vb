@@ -353,7 +353,7 @@ Public Class LookupTests
     <Fact>
     Public Sub GLRestrictedUserSeesDocumentsOfTheirLedgerCompanyOnly()
         Sql("INSERT INTO tProjectStatus (ProjectStatusKey, ProjectStatus) VALUES (6930, 'Open')",
-            "INSERT INTO tProject (ProjectKey, CompanyKey, ProjectNumber, ProjectName, ProjectStatusKey, GLCompanyKey) VALUES (6920, 6900, 'G-1', 'Gamma Project', 6930, 61), (6921, 6900, 'G-2', 'Gamma Project', 6930, 62)",
+            "INSERT INTO tProject (ProjectKey, CompanyKey, ProjectNumber, ProjectName, ProjectStatusKey, GLCompanyKey, AnyoneChargeTime) VALUES (6920, 6900, 'G-1', 'Gamma Project', 6930, 61, 0), (6921, 6900, 'G-2', 'Gamma Project', 6930, 62, 1)",
             "INSERT INTO tCampaign (CampaignKey, CompanyKey, ClientKey, CampaignID, CampaignName, GLCompanyKey) VALUES (6922, 6900, 6910, 'G1', 'Gamma Campaign', 61), (6923, 6900, 6910, 'G2', 'Gamma Campaign', 62)",
             "INSERT INTO tRetainer (RetainerKey, CompanyKey, ClientKey, Title, GLCompanyKey) VALUES (6924, 6900, 6910, 'Gamma Retainer', 61), (6925, 6900, 6910, 'Gamma Retainer', 62)",
             "INSERT INTO tBillingGroup (BillingGroupKey, CompanyKey, BillingGroupCode, GLCompanyKey) VALUES (6926, 6900, 'GAMMA1', 61), (6927, 6900, 'GAMMA2', 62)",

@@ -167,7 +167,9 @@ Public Class WebDAVTests
         wd.moveFile("", "", "b.pdf", "Final", "")
         Assert.Equal("First draft", wd.getFolderItems("Final").Cast(Of ASObject).Single()("Description"))
         Assert.Empty(New FileHistory With {.projectKey = 13106}.getList(""))
-        wd.deleteFolder("Final", "")
+        wd.renameFolder("Final", "", "Done")
+        Assert.Equal("First draft", wd.getFolderItems("Done").Cast(Of ASObject).Single()("Description"))
+        wd.deleteFolder("Done", "")
         Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM tWebDavFile WHERE ProjectKey = 13106")))
     End Sub
 
