@@ -180,10 +180,9 @@ BEGIN
     SELECT c.CompanyKey, c.CompanyName FROM tCompany c WHERE c.ParentCompanyKey = CompanyKey;
 END//
 
--- The company named by UserKey (the caller's parameter name).
-CREATE PROCEDURE sptCompanyGetKey(IN UserKey VARCHAR(50), OUT ReturnValue INT)
+CREATE PROCEDURE sptCompanyGetKey(IN CompanyName VARCHAR(50), OUT ReturnValue INT)
 BEGIN
-    SET ReturnValue = (SELECT MIN(c.CompanyKey) FROM tCompany c WHERE c.CompanyName = UserKey);
+    SET ReturnValue = (SELECT MIN(c.CompanyKey) FROM tCompany c WHERE c.CompanyName = CompanyName);
 END//
 
 CREATE PROCEDURE sptCampaignGet(IN CampaignKey INT)

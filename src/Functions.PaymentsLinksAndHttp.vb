@@ -440,9 +440,8 @@ Public Class HTTPService
 			If encodedContentLength Then
 				request.ContentLength = Encoding.UTF8.GetBytes(PostData).Length
 			Else
-				' Without encodedContentLength the length counts characters. Non-ASCII text is
-				' longer in UTF-8; for example, "é" is 1 character but 2 bytes.
-				request.ContentLength = PostData.Length
+				' The body is written as UTF-8, so its length counts bytes here too.
+				request.ContentLength = Encoding.UTF8.GetBytes(PostData).Length
 			End If
 		End If
 

@@ -47,7 +47,7 @@ Partial Public Class Functions
 
     Public Function GetCompanyKey(ByVal CompanyName As String) As Int64
         d.RemoveParameters()
-        d.AddParameter("@UserKey", SqlDbType.VarChar, 50, CompanyName)
+        d.AddParameter("@CompanyName", SqlDbType.VarChar, 50, CompanyName)
         d.ExecNonQuery("sptCompanyGetKey")
         ' Returns 0 when the procedure yields nothing.
         If d.Populated Then

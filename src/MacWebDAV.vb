@@ -48,6 +48,7 @@ Public Class MacWebDAV ' see DORLEMEXWebDAV
           Dim iy As Integer = errorMsg.IndexOf("]]")
           Return errorMsg.Substring(ix, iy - ix)
         End If
+        Return errorMsg
       End Try
     End If
   End Function

@@ -4,6 +4,7 @@ Public Class MacWebDAVDigestAuthentication
   Private requestRemoteAddr, requestHTTPMethod As String
   Private u As New Utilities
   Private _companyKey, _userKey As Long
+  Private Shared lastNonceCounts As New Dictionary(Of String, Long), lastNonceDay As Date ' nonce:cnonce -> highest nc accepted today
   Public Sub New(digestAuthorizationHeader As String, requestRemoteAddr As String, requestHTTPMethod As String)
     Me.digestAuthorizationHeader = digestAuthorizationHeader
     Me.requestRemoteAddr = requestRemoteAddr
@@ -93,6 +94,14 @@ Public Class MacWebDAVDigestAuthentication
         r = crypt.MD5Hash(ha1 & ":" & nonce & ":" & nc & ":" & cNonce & ":" & qop & ":" & ha2, "", True)
       End If
       If r.ToLower <> response.ToLower Then Return False
+      If cNonce IsNot Nothing Then
+        SyncLock lastNonceCounts
+          If lastNonceDay <> Today Then lastNonceCounts.Clear() : lastNonceDay = Today
+          Dim count As Long = Convert.ToInt64(nc, 16), lastCount As Long
+          If lastNonceCounts.TryGetValue(nonce & ":" & cNonce, lastCount) AndAlso count <= lastCount Then Return False
+          lastNonceCounts(nonce & ":" & cNonce) = count
+        End SyncLock
+      End If
       _userKey = drDB("UserKey")
       _companyKey = u.OverrideNull(drDB("OwnerCompanyKey"), drDB("CompanyKey"))
       Return True
@@ -102,7 +111,7 @@ Public Class MacWebDAVDigestAuthentication
   End Function
   Function nonceValue() As String 'see http://www.ietf.org/rfc/rfc2617.txt for the specification
     'nonce-value    = H(client-IP ":" time-stamp ":" private-key)
-    Return crypt.MD5Hash(requestRemoteAddr & ":" & Now.Day & ":" & cryptKey, "", True)
+    Return crypt.MD5Hash(requestRemoteAddr & ":" & Today.ToString("yyyyMMdd") & ":" & cryptKey, "", True)
   End Function
   Private Function createURI(vals() As String) As String
     Dim retval As String = ""

@@ -23,11 +23,11 @@ Public Class Pop3Imap
 
     End Sub
     Public Overrides Sub ReadMail()
-        ' A port of zero or below falls back to 995.
+        ' A port of zero or below falls back to the IMAP port: 993 with SSL, else 143.
         If (mlPopPort > 0) Then
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = If(mbPopUseSSL, 993, 143)
         End If
         oImap.Ssl = mbPopUseSSL
         oImap.Connect(msPopServer)
@@ -50,13 +50,13 @@ Public Class Pop3Imap
         If (mlPopPort > 0) Then
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = If(mbPopUseSSL, 993, 143)
         End If
         oImap.Ssl = mbPopUseSSL
 
-        oImap.Connect(msPopServer)
+        If Not oImap.Connect(msPopServer) Then Return Nothing
 
-        oImap.Login(msPopUserID, msPopPassword)
+        If Not oImap.Login(msPopUserID, msPopPassword) Then Return Nothing
 
         ' IMAP is stateful -- you must first select a mailbox before performing most operations ...
 
@@ -103,7 +103,7 @@ Public Class Pop3Imap
         If (mlPopPort > 0) Then
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = If(mbPopUseSSL, 993, 143)
         End If
         oImap.Ssl = mbPopUseSSL
         If (oImap.Connect(msPopServer) = True) Then
@@ -121,7 +121,7 @@ Public Class Pop3Imap
         If (mlPopPort > 0) Then
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = If(mbPopUseSSL, 993, 143)
         End If
         oImap.Ssl = mbPopUseSSL
 

@@ -86,12 +86,13 @@ Public Class CalDAVTests
         WebContext(registered:=False)
     End Sub
 
-    ''' <summary>The Authorization header a Digest client sends for the nonce CalDAV gives 127.0.0.1.</summary>
+    ''' <summary>The Authorization header a Digest client sends for the nonce CalDAV gives 127.0.0.1, with a new client nonce each time.</summary>
     Private Function Digest(ByVal verb As String, ByVal uri As String, ByVal user As String, ByVal password As String) As String
         Dim md5 = Function(t As String) New Encryptor().MD5Hash(t, "", True)
         Dim nonce As String = New MacWebDAVDigestAuthentication("", "127.0.0.1", verb).nonceValue()
-        Dim answer As String = md5(md5(user & ":CalDAV:" & password) & ":" & nonce & ":00000001:Y2Fs=:auth:" & md5(verb & ":" & uri))
-        Return "Digest username=""" & user & """, realm=""CalDAV"", nonce=""" & nonce & """, uri=""" & uri & """, cnonce=""Y2Fs="", nc=00000001, qop=auth, response=""" & answer & """"
+        Dim cnonce As String = Guid.NewGuid.ToString("N")
+        Dim answer As String = md5(md5(user & ":CalDAV:" & password) & ":" & nonce & ":00000001:" & cnonce & ":auth:" & md5(verb & ":" & uri))
+        Return "Digest username=""" & user & """, realm=""CalDAV"", nonce=""" & nonce & """, uri=""" & uri & """, cnonce=""" & cnonce & """, nc=00000001, qop=auth, response=""" & answer & """"
     End Function
 
     Private Function Dav(ByVal verb As String, ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal depth As String = "1",
@@ -269,16 +270,19 @@ Public Class CalDAVTests
         Dim text As String = Encoding.UTF8.GetString(attachment.ICSData)
         Assert.Contains(vbLf & "TZID:America/New_York" & vbCrLf, text)
         Assert.Contains("DTSTART;TZID=America/New_York:20240705T120000", text)
-        Assert.Contains("ORGANIZER:CN=Carl Client:MAILTO:cal9001@cal.example", text)
+        Assert.Contains("ORGANIZER;CN=Carl Client:MAILTO:cal9001@cal.example", text)
         Assert.Contains("MAILTO:cal9002@cal.example", text)
     End Sub
 
-    ' The Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule.
+    ' The Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule, also after another rule.
     <Fact>
     Public Sub FunambolEventFromProperties()
         Dim props As New icsParserEventProperties(New icsParser(Vcal("f@cal", "SUMMARY:Lunch", "DTSTART;VALUE=DATE:20240305", "DTEND;VALUE=DATE:20240306",
                                                                      "RRULE:FREQ=WEEKLY;BYDAY=TU;COUNT=4", "BEGIN:VALARM", "TRIGGER:-PT15M", "END:VALARM")).events(0), icsParser.PARSER_COMPONENT.DDAY, 35)
-        Dim text As String = New ICS(New DAL, "cal@example.com").BuildICS(props, 35)
+        Dim builder As New ICS(New DAL, "cal@example.com")
+        Assert.Contains("RRULE:W1 TH #0", builder.BuildICS(New icsParserEventProperties(New icsParser(Vcal("g@cal", "SUMMARY:Gym", "DTSTART:20240307T160000Z",
+                                                                     "DTEND:20240307T170000Z", "RRULE:FREQ=WEEKLY;BYDAY=TH")).events(0), icsParser.PARSER_COMPONENT.DDAY, 35), 35))
+        Dim text As String = builder.BuildICS(props, 35)
         Assert.Contains("X-FUNAMBOL-ALLDAY:1", text)
         Assert.Contains("AALARM:", text)
         Assert.Contains("RRULE:W1 TU #4", text)

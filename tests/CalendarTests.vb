@@ -232,7 +232,7 @@ Public Class CalendarTests
         Dim ics As MimeKit.MimePart = mails(0).Attachments.OfType(Of MimeKit.MimePart)().Single()
         Assert.Equal("Event" & key & ".ics", ics.FileName)
         Dim text As String = New IO.StreamReader(ics.Content.Open()).ReadToEnd()
-        Assert.Contains("ORGANIZER:CN=Olga Organizer:MAILTO:olga@cal.example", text)
+        Assert.Contains("ORGANIZER;CN=Olga Organizer:MAILTO:olga@cal.example", text)
         Assert.Contains("ATTENDEE;CN=""Adam Attendee"";PARTSTAT=NEEDS-ACTION", text)
 
         Assert.Equal(3, Rows(reply, "attendees").Rows.Count)

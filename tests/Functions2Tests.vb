@@ -258,7 +258,7 @@ Public Class Functions2Tests
                             ctx.Response.Close()
                         End Sub
             Dim server = Threading.Tasks.Task.Run(serve)
-            Assert.Equal("POST a b=1", HTTPService.Send("http://127.0.0.1:18080/x", "b=1", HTTPService.HTTPMethod.HTTP_POST, "", "X-Test: a"))
+            Assert.Equal("POST a b=é", HTTPService.Send("http://127.0.0.1:18080/x", "b=é", HTTPService.HTTPMethod.HTTP_POST, "", "X-Test: a"))
             server.Wait()
             server = Threading.Tasks.Task.Run(serve)
             Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() HTTPService.Send("http://127.0.0.1:18080/missing"))

@@ -70,6 +70,8 @@ Public Class LookupTests
         Assert.Equal({6250L, 6253L}, Keys(Look().company(Request("value", "delta", "viewOtherCompaniesRight", True, "activeOnly", True))))
         Assert.Equal({6260L}, Keys(Look().clientDivision(Request("clientKey", 6250, "activeOnly", True))))
         Assert.Equal({6263L, 6264L}, Keys(Look().clientProduct(Request("clientKey", 6250, "clientDivisionKey", 6260))).OrderBy(Function(k) k))
+        Assert.Empty(Keys(Look(6901).clientDivision(Request("clientKey", 6250))))
+        Assert.Empty(Keys(Look(6901).clientProduct(Request("clientKey", 6250, "clientDivisionKey", 6260))))
     End Sub
 
     <Fact>
@@ -115,6 +117,7 @@ Public Class LookupTests
         Assert.Equal({6351L}, Keys(Look().contact(Request("searchMode", "taskUserOnly", "taskKey", 6361))))
         Dim vendorContacts As DataRow() = Rows(Look().vendorContact(Request("vendorKey", 6350))).OrderBy(Function(r) r("UserKey")).ToArray()
         Assert.Equal({"Sue Smith-Buyer", "Tom Jones"}, vendorContacts.Select(Function(r) CStr(r("NameTitle"))))
+        Assert.Empty(Rows(Look(6901).vendorContact(Request("vendorKey", 6350))))
     End Sub
 
     <Fact>

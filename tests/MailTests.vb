@@ -184,6 +184,8 @@ Public Class MailTests
         Assert.Equal("Second", p.FetchByID(ids.GetString(0)).Subject)
         p.ReadMail()
         Assert.Equal(1, p.bundle.MessageCount)
+        p.Password = "wrong"
+        Assert.Null(p.GetMailIDs())
         p.Dispose()
     End Sub
 

@@ -309,6 +309,7 @@ Public Class WebDAVTests
         Assert.True(auth.authenticated())
         Assert.Equal(13002L, auth.userKey)
         Assert.Equal(13001L, auth.companyKey)
+        Assert.False(New MacWebDAVDigestAuthentication(header, "10.0.0.5", "PROPFIND").authenticated())
         Assert.False(New MacWebDAVDigestAuthentication(header, "10.0.0.6", "PROPFIND").authenticated())
         Assert.False(New MacWebDAVDigestAuthentication(header, "10.0.0.5", "DELETE").authenticated())
     End Sub

@@ -63,7 +63,8 @@ Namespace CommonFunctions
 				& " AS NameTitle" _
 				& " FROM tUser u (nolock)" _
 				& " WHERE    u.CompanyKey = " & vendorKey.ToString & "" _
-				& " AND    u.Active = 1"
+				& " AND    u.Active = 1" _
+				& " AND    u.OwnerCompanyKey = " & companyKey
 
 			execQuery()
 			Return setResponse()
@@ -167,7 +168,7 @@ Namespace CommonFunctions
 			If clientKey = 0 Then
 				sql &= "WHERE CompanyKey = " & companyKey
 			Else
-				sql &= "WHERE ClientKey = " & clientKey.ToString
+				sql &= "WHERE ClientKey = " & clientKey.ToString & " AND CompanyKey = " & companyKey
 			End If
 
 			If activeOnly Then
@@ -190,6 +191,7 @@ Namespace CommonFunctions
 			sql = "SELECT ClientProductKey, ProductName "
 			sql &= "FROM tClientProduct (nolock) "
 			sql &= "WHERE ClientKey = " & clientKey.ToString
+			sql &= " AND ClientKey IN (SELECT CompanyKey FROM tCompany (nolock) WHERE OwnerCompanyKey = " & companyKey & ")"
 			If clientDivisionKey = 0 Then
 				sql &= " AND isnull(ClientDivisionKey, 0) = 0 "
 			Else

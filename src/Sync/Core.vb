@@ -728,6 +728,10 @@ Partial Public Class Core
                 Next
 
                 Dim re As Hashtable = getAppItemsCheckForDeletes(syncCurrentFolder)
+                If re.ContainsKey("errors") Then
+                    appendErrors(re("errors"))
+                    Exit Sub
+                End If
 
                 Dim di As IDictionaryEnumerator = syncTruthItems.GetEnumerator()
                 While di.MoveNext()
@@ -1396,11 +1400,11 @@ Partial Public Class Core
                             apItem = dsItem
                             Exit Sub
                         End If
-                        fieldValue = System.Convert.ChangeType(propInfo.GetValue(apItem, Nothing), propInfo.PropertyType).ToString
+                        fieldValue = System.Convert.ChangeType(propInfo.GetValue(dsItem, Nothing), propInfo.PropertyType).ToString
                         If apItem.GetType.GetProperty(propInfo.Name).PropertyType.Name.ToLower = "string" Then
                             apItem.GetType.GetProperty(propInfo.Name).SetValue(apItem, fieldValue, Nothing)
                         Else
-                            apItem.GetType.GetProperty(propInfo.Name).SetValue(apItem, propInfo.GetValue(apItem, Nothing), Nothing)
+                            apItem.GetType.GetProperty(propInfo.Name).SetValue(apItem, propInfo.GetValue(dsItem, Nothing), Nothing)
                         End If
                     End If
             End Select
@@ -1662,7 +1666,7 @@ Partial Public Class Core
             hr.Add("items", itemList)
 
         Catch ex As Exception
-            addError(ex.Message)
+            hr("errors") = New ArrayList From {ex.Message}
         End Try
 
         Return hr
@@ -1724,7 +1728,7 @@ Partial Public Class Core
 
 
         Catch ex As Exception
-            addError(ex.Message)
+            returnList("errors") = New ArrayList From {ex.Message}
         End Try
 
         Return returnList

@@ -653,8 +653,8 @@ Public Class ICS
                 AddLine("DESCRIPTION:" & u.OverrideNull(mrowCalendar("Description")).Replace(vbCrLf, " "))
             End If
             ' GetOrganizer returns Nothing when sptUserGet leaves d.Populated False, which writes
-            ' an empty ORGANIZER value.
-            AddLine("ORGANIZER:" & GetOrganizer())
+            ' a bare ORGANIZER; line.
+            AddLine("ORGANIZER;" & GetOrganizer())
 
             GetAttendees()
 
@@ -1043,6 +1043,7 @@ Public Class ICS
 
         ' RecurringEndType must match "NoEndDate", "Occurence" or "Date" exactly. Any other value
         ' writes neither COUNT nor UNTIL.
+        mbRangeNoEnd = False : mbRangeEndOccurence = False : mbRangeEndByDate = False
         If msRangeEndType = "NoEndDate" Then
             mbRangeNoEnd = True
             msRecurRangeEndDate = ""
@@ -1220,6 +1221,7 @@ Public Class ICS
         miPattern = u.OverrideNull(mrowCalendar("Pattern"), 0)
         msRangeEndType = u.OverrideNull(mrowCalendar("RecurringEndType"), "")
 
+        mbRangeNoEnd = False : mbRangeEndOccurence = False : mbRangeEndByDate = False
         If msRangeEndType = "NoEndDate" Then
             mbRangeNoEnd = True
             msRecurRangeEndDate = ""
@@ -1376,6 +1378,7 @@ Public Class ICS
             Case "WEEKLY"
                 mbWeekPattern = True
                 miWeeks = u.OverrideNull(mrowCalendar("Interval"), 0)
+                mbSunday = False : mbMonday = False : mbTuesday = False : mbWednesday = False : mbThursday = False : mbFriday = False : mbSaturday = False
                 If u.OverrideNull(mrowCalendar("Su"), 0) <> 0 Then mbSunday = True
                 If u.OverrideNull(mrowCalendar("Mo"), 0) <> 0 Then mbMonday = True
                 If u.OverrideNull(mrowCalendar("Tu"), 0) <> 0 Then mbTuesday = True
