@@ -259,7 +259,8 @@ Public Class CalDAVTests
         Assert.Equal(403, Dav("PUT", "/caldav/cal9001/tasks/t.ics", Vcal("t@cal", "SUMMARY:No", "DTSTART:20240305T140000Z")).Status)
     End Sub
 
-    ' The .ics attachment of a stored event, with the organizer's zone written from the time-zone rules.
+    ' The .ics attachment of a stored event, with the organizer's zone written from the time-zone rules; a build that
+    ' fails leaves nothing of itself in a feed that goes on.
     <Fact>
     Public Sub IcsAttachmentOfStoredEvent()
         Dim uid As String = "att-" & Guid.NewGuid.ToString & "@cal"
@@ -272,9 +273,19 @@ Public Class CalDAVTests
         Assert.Contains("DTSTART;TZID=America/New_York:20240705T120000", text)
         Assert.Contains("ORGANIZER;CN=Carl Client:MAILTO:cal9001@cal.example", text)
         Assert.Contains("MAILTO:cal9002@cal.example", text)
+
+        Dim row As DataRow = New DAL().ExecuteDataRow(CommandType.Text, "SELECT * FROM tCalendar WHERE UID = '" & uid & "'")
+        Dim feed As New ICS(New DAL, "cal@example.com")
+        feed.BuildICS(row, True, False, 35)
+        Dim modified As Object = row("LastModified")
+        row("LastModified") = DBNull.Value
+        Assert.Equal("", feed.BuildICS(row, False, False, 35))
+        row("LastModified") = modified
+        Assert.Equal(2, feed.BuildICS(row, False, True, 35).Split({"BEGIN:VEVENT"}, StringSplitOptions.None).Length - 1)
     End Sub
 
-    ' The Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule, also after another rule.
+    ' The Funambol VEVENT of parsed properties: all-day flag, absolute alarm and the vCalendar 1.0 rule, also after another
+    ' rule; a monthly rule by weekday keeps its start, and a yearly rule's end moves as far as its start.
     <Fact>
     Public Sub FunambolEventFromProperties()
         Dim props As New icsParserEventProperties(New icsParser(Vcal("f@cal", "SUMMARY:Lunch", "DTSTART;VALUE=DATE:20240305", "DTEND;VALUE=DATE:20240306",
@@ -286,6 +297,11 @@ Public Class CalDAVTests
         Assert.Contains("X-FUNAMBOL-ALLDAY:1", text)
         Assert.Contains("AALARM:", text)
         Assert.Contains("RRULE:W1 TU #4", text)
+
+        Dim rule = Function(line As String) builder.BuildICS(New icsParserEventProperties(New icsParser(Vcal("r@cal", "SUMMARY:Board", "DTSTART:20240312T160000Z",
+                                                                     "DTEND:20240312T170000Z", line)).events(0), icsParser.PARSER_COMPONENT.DDAY, 35), 35)
+        Assert.Contains("DTSTART;TZID=America/New_York:20240312T160000", rule("RRULE:FREQ=MONTHLY;BYDAY=2TU"))
+        Assert.Contains("DTEND;TZID=America/New_York:20260512T170000", rule("RRULE:FREQ=YEARLY;INTERVAL=2;BYMONTH=5"))
     End Sub
 
 End Class

@@ -51,8 +51,9 @@ Public Class SyncTests
         Return c.syncFolderBegin(folder, False, New ArrayList(items), mode, check)
     End Function
 
-    ' A session opens with the user's preferences (an unknown user has none), gives the client its lists, and
-    ' endSync clears the truth rows' Active flags.
+    ' A session opens with the user's preferences (an unknown user has none), gives the client its lists, syncs a
+    ' folder in a mode it has no sync for, then one without a check list, and endSync clears the Active flags of
+    ' its company's truth rows in the folders it synced.
     <Fact>
     Public Sub SessionOpensListsAndCloses()
         Dim unknown As New Core
@@ -60,6 +61,7 @@ Public Class SyncTests
         Assert.Equal("There was an error retrieving application configuration", unknown.startSync()("errors")(0))
 
         Dim c As Core = Session()
+        Assert.Null(c.syncFolderBegin(Contacts(10101), False, New ArrayList, "Outlook")("errors"))
         Sql("DELETE FROM tFolder", "INSERT INTO tFolder (ApplicationCMFolderKey, DataStoreFolderID, FolderType, LastSync, SyncDirection) VALUES " &
             "(10101, 'contacts', 1, '2024-02-01', 1), (10102, NULL, 2, NULL, 1)")
         Dim local As Folder = DirectCast(c.getLocalList()("folders"), ArrayList).Cast(Of Folder).Single()
@@ -67,10 +69,13 @@ Public Class SyncTests
         Assert.Equal("contacts", local.dataStoreFolderID)
         Assert.Equal(2, c.getFolders()("folderList").Count)
         Assert.True(c.getServerList()("serverList").Contains(Core.MODE_GOOGLE))
-        Run(c, Contacts(10101), Core.MODE_EXCHANGE, StoreContact("s1", "Sue"))
-        Assert.True(Scalar("SELECT COUNT(*) FROM tSyncItem WHERE Active = 1") > 0)
-        c.endSync(Nothing)
-        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM tSyncItem WHERE Active = 1"))
+        Dim synced As Folder = Contacts(10101)
+        Assert.Null(c.syncFolderBegin(synced, False, New ArrayList From {StoreContact("s1", "Sue")})("errors"))
+        Sql("DELETE FROM tSyncItem WHERE ApplicationFolderKey = 10102",
+            "INSERT INTO tSyncItem (CompanyKey, ApplicationItemKey, ApplicationFolderKey, Active) VALUES (2, 10191, 10101, 1), (1, 10192, 10102, 1)")
+        Assert.Equal(3L, Scalar("SELECT COUNT(*) FROM tSyncItem WHERE Active = 1 AND ApplicationFolderKey IN (10101, 10102)"))
+        Assert.Null(c.endSync(New ArrayList From {synced})("errors"))
+        Assert.Equal("10191,10192", Scalar("SELECT GROUP_CONCAT(ApplicationItemKey ORDER BY ApplicationItemKey) FROM tSyncItem WHERE Active = 1 AND ApplicationFolderKey IN (10101, 10102)"))
         Assert.Null(c.dispose()("errors"))
     End Sub
 
@@ -202,6 +207,17 @@ Public Class SyncTests
         Dim result As Hashtable = Run(Session(application:=Core.MODE_GOOGLE), folder, Core.MODE_GOOGLE, store("n1", "Lunch", 12), store("n2", "Retro", 12), store("p1", "Review", 10))
         Assert.Null(result("errors"))
         Assert.Equal("Lunch,Retro,Review", Scalar("SELECT GROUP_CONCAT(c.Subject ORDER BY c.Subject) FROM tCalendar c JOIN tCalendarAttendee a ON a.CalendarKey = c.CalendarKey WHERE a.CMFolderKey = 10321"))
+    End Sub
+
+    ' A store event like a calendar event whose paired store item is gone from the store is not added as another event.
+    <Fact>
+    Public Sub StoreEventLikeOnePairedWithAGoneItemIsNotAdded()
+        Dim folder As Folder = Calendar(10341)
+        AppEvent(10351, 10341, "Sprint", 10001)
+        Sql("INSERT INTO tSyncItem (CompanyKey, ApplicationItemKey, ApplicationFolderKey, DataStoreItemID, DataStoreFolderID, LastSync) VALUES (1, 10351, 10341, 'old1', 'primary', '2024-06-01')")
+        Run(Session(application:=Core.MODE_GOOGLE), folder, Core.MODE_GOOGLE, New icsParserEventProperties With {.dataStoreItemID = "new1", .subject = "Sprint",
+            .eventStart = #1/10/2030 9:00:00 AM#, .eventEnd = #1/10/2030 10:00:00 AM#, .lastSync = #6/1/2024#})
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM tCalendarAttendee WHERE CMFolderKey = 10341"))
     End Sub
 
     ' One Exchange session syncs a contacts folder, commits a contact (whose key is also an event's: the event

@@ -115,9 +115,9 @@ Partial Public Class Core
         End If
 
         ' clean house, just in case
-        If syncDSAdd IsNot Nothing Then syncDSAdd.Clear()
-        If syncDSUpdate IsNot Nothing Then syncDSUpdate.Clear()
-        If syncDSDelete IsNot Nothing Then syncDSDelete.Clear()
+        syncDSAdd = New Hashtable
+        syncDSUpdate = New Hashtable
+        syncDSDelete = New Hashtable
         If syncCommit IsNot Nothing Then syncCommit.Clear()
 
 
@@ -310,7 +310,10 @@ Partial Public Class Core
 
     Public Function endSync(ByRef folders As ArrayList, Optional ByVal userKey As Int64 = 0) As Hashtable
 
-        execUserData("update tSyncItem set Active = 0")
+        initRequest()
+        Dim folderKeys As String = If(folders Is Nothing, "", String.Join(",", folders.Cast(Of Folder).Select(Function(f) f.applicationCMFolderKey)))
+        execUserData("update tSyncItem set Active = 0 where CompanyKey = " & companyKey.ToString & If(folderKeys = "", "", " and ApplicationFolderKey in (" & folderKeys & ")"))
+        Return setResult()
 
     End Function
 
@@ -600,7 +603,7 @@ Partial Public Class Core
 
                     truth = di.Value
 
-                    If syncDataStoreCheckItems.ContainsKey(truth.dataStoreItemID) = False Then
+                    If syncDataStoreCheckItems IsNot Nothing AndAlso syncDataStoreCheckItems.ContainsKey(truth.dataStoreItemID) = False Then
                         If truth.dataStoreDeletion = 0 Then
 
                             Select Case syncCurrentFolder.folderType
@@ -834,9 +837,10 @@ Partial Public Class Core
             End If
 
         Catch ex As Exception
+            addError(ex.Message)
             u.logToFile("Core.syncItems exception -->" + ex.Message, 1, LOG_FILE)
-            u.logToFile("dsItem -->" & dsItem.dataStoreItemID, 1, LOG_FILE)
-            u.logToFile("appItem -->" & appItem.applicationItemKey, 1, LOG_FILE)
+            u.logToFile("dsItem -->" & If(dsItem Is Nothing, "", dsItem.dataStoreItemID), 1, LOG_FILE)
+            u.logToFile("appItem -->" & If(appItem Is Nothing, "", appItem.applicationItemKey), 1, LOG_FILE)
         End Try
 
     End Sub
@@ -1049,10 +1053,10 @@ Partial Public Class Core
             If d.Populated Then
                 'check if the datastore item is in the check list 
                 If dr.Table.Rows.Count > 0 Then
-                    If syncDataStoreCheckItems.ContainsKey(dr("DataStoreItemID")) = False Then
+                    If syncDataStoreCheckItems IsNot Nothing AndAlso syncDataStoreCheckItems.ContainsKey(dr("DataStoreItemID")) = False Then
                         If calendarEvent.dataStoreItemID <> dr("DataStoreItemID") Then
                             'don't insert the data store appointment 
-                            Return Nothing
+                            Return True
                         End If
                     End If
                 End If

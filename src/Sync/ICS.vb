@@ -397,9 +397,10 @@ Public Class ICS
 
     ''' <summary>
     ''' Writes one VEVENT from mrowCalendar, with optional header, VTIMEZONE and footer. Any
-    ''' exception returns False and leaves whatever was already appended in msICS.
+    ''' exception returns False and drops what this call appended to msICS.
     ''' </summary>
     Private Function BuildData(ByVal beginTag As Boolean, ByVal endTag As Boolean, ByVal timeZoneIndex As Integer, Optional ByVal ver10 As Boolean = False, Optional clientID As Integer = 0, Optional CMFolderKey As Long = -1, Optional RequestSource As String = "") As Boolean
+        Dim icsLength As Integer = msICS.Length
         Try
 
             Dim yearOffset As Boolean = False
@@ -439,7 +440,8 @@ Public Class ICS
                     ' month, moves DTSTART onto the rule's own month and day. Example: MONTHLY,
                     ' start on day 20, ByMonthDay 5, ByMonth 0. The date is rebuilt as day 5 of
                     ' the start month, then moved one month on (monthOffset), so it lands on day 5
-                    ' of the next month at the original time.
+                    ' of the next month at the original time. A rule by weekday (ByMonthDay 0)
+                    ' keeps its start.
                     If Day(u.OverrideNull(mrowCalendar("EventStart"), CDate("1/1/1900"))) > u.OverrideNull(mrowCalendar("ByMonthDay"), 0) Or u.OverrideNull(mrowCalendar("ByMonth"), 0) > Month(u.OverrideNull(mrowCalendar("EventStart"), CDate("1/1/1900"))) Then
                         Dim recurNxtYear As Integer
                         ' Interval 0 in the same month with the start day already past ByMonthDay
@@ -476,7 +478,7 @@ Public Class ICS
                         ' makes this constructor throw. BuildData then returns False.
                         Dim startDate As New DateTime(recurNxtYear, recurNxtMonth, recurNxtDay, Hour(mrowCalendar("EventStart")), Minute(mrowCalendar("EventStart")), Second(mrowCalendar("EventStart")))
 
-                        If Day(mrowCalendar("EventStart")) > mrowCalendar("ByMonthDay") And mrowCalendar("Freq").ToString.ToUpper = "MONTHLY" Then
+                        If mrowCalendar("ByMonthDay") > 0 And Day(mrowCalendar("EventStart")) > mrowCalendar("ByMonthDay") And mrowCalendar("Freq").ToString.ToUpper = "MONTHLY" Then
                             startDate = startDate.AddMonths(1)
                             monthOffset = True
                         End If
@@ -520,7 +522,7 @@ Public Class ICS
                         End If
 
                         Dim startDate As New DateTime(recurNxtYear, recurNxtMonth, recurNxtDay, Hour(mrowCalendar("EventStart")), Minute(mrowCalendar("EventStart")), Second(mrowCalendar("EventStart")))
-                        If Day(mrowCalendar("EventStart")) > mrowCalendar("ByMonthDay") And mrowCalendar("Freq").ToString.ToUpper = "MONTHLY" Then
+                        If mrowCalendar("ByMonthDay") > 0 And Day(mrowCalendar("EventStart")) > mrowCalendar("ByMonthDay") And mrowCalendar("Freq").ToString.ToUpper = "MONTHLY" Then
                             startDate = startDate.AddMonths(1)
                             monthOffset = True
                         End If
@@ -542,8 +544,8 @@ Public Class ICS
                         ' The end is rebuilt the same way and the original length is added back.
                         ' DateDiff counts calendar boundaries, so an event from day 30 of a 31-day
                         ' month to day 2 of the next adds both monthDiff 1 and dayDiff 3. endYear
-                        ' repeats the start-to-end year gap, or adds one year when yearOffset was
-                        ' set. monthOffset adds the same extra month the start got.
+                        ' moves by the years the start moved: one when yearOffset was set, else
+                        ' YEARLY's Interval. monthOffset adds the same extra month the start got.
                         Dim monthDiff As Long = DateDiff(DateInterval.Month, mrowCalendar("EventStart"), mrowCalendar("EventEnd"))
                         Dim dayDiff As Long = DateDiff(DateInterval.Day, mrowCalendar("EventStart"), mrowCalendar("EventEnd"))
 
@@ -552,7 +554,7 @@ Public Class ICS
                         If yearOffset Then
                             endYear = Year(mrowCalendar("EventEnd")) + 1
                         Else
-                            endYear = Year(mrowCalendar("EventEnd")) + (Year(mrowCalendar("EventEnd")) - Year(mrowCalendar("EventStart")))
+                            endYear = Year(mrowCalendar("EventEnd")) + If(mrowCalendar("Freq").ToString.ToUpper = "YEARLY", mrowCalendar("Interval"), 0)
                         End If
 
                         Dim endMonth As Integer
@@ -599,7 +601,7 @@ Public Class ICS
                         If yearOffset Then
                             endYear = Year(mrowCalendar("EventEnd")) + 1
                         Else
-                            endYear = Year(mrowCalendar("EventEnd")) + (Year(mrowCalendar("EventEnd")) - Year(mrowCalendar("EventStart")))
+                            endYear = Year(mrowCalendar("EventEnd")) + If(mrowCalendar("Freq").ToString.ToUpper = "YEARLY", mrowCalendar("Interval"), 0)
                         End If
 
                         Dim endMonth As Integer
@@ -772,6 +774,7 @@ Public Class ICS
 
         Catch ex As Exception
 
+            msICS = msICS.Substring(0, icsLength)
             Return False
 
         End Try
